@@ -1,0 +1,235 @@
+using System;
+using System.Data;
+using System.IO;
+using Microsoft.SqlServer.Management.Smo;
+using Microsoft.SqlServer.Management.Common;
+using EUSMOInterface;
+
+namespace SMO2005
+{
+     /// <summary>
+     /// Restores a database from a file device, forwarding SMO progress and messages to the host
+     /// through m_event.
+     /// </summary>
+     public class CEUSMO2005Restore : CVirtualEUSMORestore
+     {
+         /// <summary>
+         /// Restore without moving files; when Replace is false the database stays in NoRecovery so
+         /// further log backups can be applied.
+         /// </summary>
+         protected override void OnRestore( IEUSMOInstance instance, string sourceFileName, int nFileNumber ) 
+         {
+             try
+             {
+
+
+                 Console.WriteLine("<<<smo2005:get server>>>");
+
+                 Server server = ( Server )instance.GetInstance( );
+                 Console.WriteLine("<<<smo2005:create restore>>>");
+
+                 m_Restore = new Microsoft.SqlServer.Management.Smo.Restore( );
+                 m_Restore.PercentComplete += new PercentCompleteEventHandler( RestorePercentComplete );
+                 m_Restore.Information += new Microsoft.SqlServer.Management.Common.ServerMessageEventHandler( RestoreInformation );
+                 m_Restore.Complete += new Microsoft.SqlServer.Management.Common.ServerMessageEventHandler( RestoreComplete );
+
+                 Console.WriteLine("<<<smo2005:create device item>>>");
+
+                 BackupDeviceItem item = new BackupDeviceItem( sourceFileName, DeviceType.File );
+                 m_Restore.Devices.Add( item );
+                 m_Restore.FileNumber = nFileNumber;
+                 m_Restore.Database = this.DataBasename;
+                 // Progress is reported at every 1 percent, so a 0 to 100 run fires up to 100
+                 // PercentComplete events.
+                 m_Restore.PercentCompleteNotification = 1;
+                 m_Restore.ReplaceDatabase = true;
+
+                 if ( this.IsActionDB ) 
+                 {
+                     m_Restore.Action = RestoreActionType.Database;
+                 }
+                 else
+                 {
+                     m_Restore.Action = RestoreActionType.Log;
+                 }
+
+                 // Leaving recovery off keeps the database in restoring state; setting it online
+                 // and verifying therefore only happen on the Replace path.
+                 if ( !this.Replace ) 
+                 {
+                     m_Restore.NoRecovery = true;
+                 }
+
+                 Console.WriteLine("<<<smo2005:restore start>>>");
+                 m_Restore.SqlRestore( server );
+                 Console.WriteLine("<<<smo2005:set database online>>>");
+
+                 if ( this.Replace ) 
+                 {
+                    server.Databases[this.DataBasename].SetOnline( );
+                     string strError;
+                     if ( !m_Restore.SqlVerify( server, true, out strError ) ) 
+                     {
+                         throw new Exception( strError );
+                     }
+                 }
+             }
+             catch ( Exception ex )
+             {
+                 // On failure the database is forced back online before rethrowing, so a half
+                 // finished restore does not leave it offline.
+                 try 
+                 {
+                     Server server = ( Server )instance.GetInstance( );
+                     server.Databases[this.DataBasename].SetOnline( );
+                 }
+                 catch ( Exception innerEx ) 
+                 {
+                    throw innerEx.InnerException;
+                 }
+                 // Rethrows the inner exception, which holds the server error; if it is null this
+                 // line itself throws a NullReferenceException.
+                 Console.WriteLine("<<<error :" + ex.InnerException.Message + ">>>");
+                 throw ex.InnerException;
+             }
+         }
+
+         #region "Event fire"
+         private void RestoreComplete(object sender, ServerMessageEventArgs e)
+         {
+             if ( null != m_event )
+             {
+                 Console.WriteLine("<<<smo2005:restore complete>>>");
+                 m_event.CommpleteEvent( e.Error.Message );
+             }
+         }
+
+         private void RestoreInformation(object sender, ServerMessageEventArgs e)
+         {
+             if ( null != m_event )
+             {
+                 Console.WriteLine( string.Format( "<<<smo2005:restore notify:{0}>>>", e.Error.Message ) );
+                 m_event.NotifyEvent( e.Error.Message );
+             }
+         }
+
+         private void RestorePercentComplete(object sender, PercentCompleteEventArgs e)
+         {
+             if ( null != m_event )
+             {
+                 Console.WriteLine( string.Format( "<<<smo2005:restore percent:{0}>>>", e.Percent ) );
+                 m_event.PercentEvent( e.Percent );
+             }
+         }
+
+         /// <summary>
+         /// Restore that moves every file from the backup into destFolder, creating the database
+         /// first when it does not exist.
+         /// </summary>
+         protected override void OnRestore( IEUSMOInstance instance, string sourceFileName, string destFolder, int nFileNumber ) 
+         {
+             bool bCreate = false;
+             try
+             {
+                 Server server = ( Server )instance.GetInstance( );
+                 if ( !server.Databases.Contains( this.DataBasename ) )
+                 {
+                     instance.CreateDataBase( this.DataBasename );
+                     bCreate = true;
+                 }
+                 Database db = server.Databases[this.DataBasename];
+                 m_Restore = new Microsoft.SqlServer.Management.Smo.Restore( );
+                 m_Restore.PercentComplete += new PercentCompleteEventHandler( RestorePercentComplete );
+                 m_Restore.Information += new Microsoft.SqlServer.Management.Common.ServerMessageEventHandler( RestoreInformation );
+                 m_Restore.Complete += new Microsoft.SqlServer.Management.Common.ServerMessageEventHandler( RestoreComplete );
+                 
+                 BackupDeviceItem item = new BackupDeviceItem( sourceFileName, DeviceType.File );
+                 m_Restore.Devices.Add( item );
+
+
+                 // Each file list row gives the logical name in column 0 and the original physical
+                 // path in column 1; only the file name part is kept and placed under destFolder,
+                 // for example D:\old\a.mdf becomes destFolder\a.mdf.
+                 DataTable tableFiles = m_Restore.ReadFileList( server );
+                 foreach ( DataRow dr in tableFiles.Rows ) 
+                 {
+                     string strFileType = dr[0].ToString();
+                     CDBFileName dbNmae = new CDBFileName( );
+                     dbNmae.Path = dr[1].ToString( );
+                     string strNewFileName = string.Format( @"{0}\{1}", destFolder, dbNmae.FileName );
+                     RelocateFile relocatefile = new RelocateFile( strFileType, strNewFileName );
+                     m_Restore.RelocateFiles.Add( relocatefile );
+                 }
+
+
+                m_Restore.FileNumber = nFileNumber;
+                m_Restore.Database = this.DataBasename;
+
+                // Progress here is coarser than in the other overload: one event per 10 percent,
+                // so at most 10 events.
+                m_Restore.PercentCompleteNotification = 10;
+                m_Restore.ReplaceDatabase = true;
+
+                m_Restore.SqlRestore( server );
+                server.Databases[this.DataBasename].SetOnline( );
+                string strError;
+                if ( !m_Restore.SqlVerify( server, true, out strError ) ) 
+                {
+                    throw new Exception( strError );
+                }
+             }
+             catch ( Exception ex )
+             {
+                 try
+                 {
+                     // A database this method created is dropped again so a failed restore leaves
+                     // no empty shell behind; an existing one is only brought back online.
+                     if ( bCreate  ) 
+                     {
+                         instance.KillDataBase( this.DataBasename );
+                     }
+                     else
+                     {
+                         Server server = ( Server )instance.GetInstance( );
+                         server.Databases[this.DataBasename].SetOnline( );
+                     }
+                 }
+                 catch ( Exception innerEx )
+                 {
+                     throw innerEx.InnerException;
+                 }
+                 throw ex.InnerException;
+             }
+         }
+
+         #endregion
+
+         protected override void OnAbort()
+         {
+             if ( null != m_Restore )
+             {
+                 m_Restore.Abort( );
+             }
+         }
+
+         /// <summary>
+         /// Reads the header of a backup file; m_Restore is reused when present, so each call
+         /// appends another device to it.
+         /// </summary>
+         protected override DataTable OnGetBackFileHead( IEUSMOInstance instance, string sourceFileName )
+         {
+             if ( null == m_Restore ) 
+             {
+                 m_Restore = new Microsoft.SqlServer.Management.Smo.Restore( );
+             }
+             Server server = ( Server )instance.GetInstance( );
+
+             BackupDeviceItem item = new BackupDeviceItem( sourceFileName, DeviceType.File );
+             m_Restore.Devices.Add( item );
+          
+             return m_Restore.ReadBackupHeader( server );
+         }
+
+         private Restore m_Restore;
+     }
+}
