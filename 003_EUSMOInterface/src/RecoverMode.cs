@@ -14,6 +14,10 @@ namespace EUSMOInterface
         //快速日志恢复
         Simple,
         //不可恢复
-        NONERecover
+        NONERecover,
+        Full = FullRecover,
+        BulkLogged = LogRecover,
+        None = NONERecover,
+        Unknow = NONERecover
     };
 }
