@@ -8,10 +8,11 @@ Imports System.Runtime.InteropServices
 Public Class SMOBackupFileHeadItem
     ''' <summary>
     ''' These are column ordinals into the header row that Attach reads. Fields are read by index,
-    ''' not by name, so each ordinal must match that column's position in the row passed in.
+    ''' not by name, so each ordinal is that column's position in RESTORE HEADERONLY's documented
+    ''' column order (BackupName 0, Position 5).
     ''' </summary>
-    Private Const DEF_BACKUPNAME = 46
-    Private Const DEF_POSITION = 2
+    Private Const DEF_BACKUPNAME = 0
+    Private Const DEF_POSITION = 5
     Private Const DEF_USERNAME = 7
     Private Const DEF_SERVERNAME = 8
     Private Const DEF_DATABASENAME = 9
