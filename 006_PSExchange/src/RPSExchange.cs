@@ -138,9 +138,8 @@ namespace PSExchange
                 {
                     fff = new Dictionary<string,string>();
                     string[] xx = filter.Split('|');
-                    // Starts at 1, so the first '|'-separated token is never used as a property
-                    // name; "x|Name" keeps only Name.
-                    for (int i = 1; i < xx.Length; i++)
+                    // Every '|'-separated token is a wanted property name, as in LPSExchange.
+                    for (int i = 0; i < xx.Length; i++)
                     {
                         fff[xx[i]] = xx[i];
                     }
