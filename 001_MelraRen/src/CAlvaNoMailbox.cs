@@ -201,11 +201,14 @@ namespace MelraRen
             for (int i = 1; i < parts.Length; i++)
             {
                 lastfolder = null;
-                // A missing segment leaves lastfolder null, but later segments still search the
-                // last folder found, so the result reflects only the final segment's lookup.
+                // A missing segment leaves lastfolder null and ends the walk, so the path gives -1.
                 if (virfolder != null && virfolder.GetFolder2(new EuEWSID() { name = parts[i] }, out lastfolder))
                 {
                     virfolder = lastfolder;
+                }
+                else
+                {
+                    virfolder = null;
                 }
             }
             if (lastfolder == null)

@@ -85,9 +85,8 @@ namespace MelraRen
             for (int i = 0; i < data.Length; ++i)
             {
                 // Each step takes the low byte of crc XOR the input byte as the table index, then
-                // XORs that entry with crc shifted left by 8. Bits shifted past 64 are dropped,
-                // which is intended unsigned wrap-around, not an overflow error.
-                crc = s_CRC64Table[(crc ^ data[i]) & 0xFF] ^ (crc << 8);
+                // XORs that entry with crc shifted right by 8, as the reflected table requires.
+                crc = s_CRC64Table[(crc ^ data[i]) & 0xFF] ^ (crc >> 8);
             }
             // The final XOR inverts every bit, so a result computed by another CRC64
             // implementation matches only if it also uses this table, this initial value and this

@@ -1,7 +1,9 @@
 // Command line of the Exchange stand-in's organisation store (see README):
 //   ExchangeStandIn.exe create DOMAIN VERSION SERVER
 //   ExchangeStandIn.exe adduser ACCOUNT "DISPLAY NAME" SMTP PASSWORD [ROLE ...]
+//   ExchangeStandIn.exe deliver ACCOUNT FOLDER\PATH MAIL.eml   (a received, unread mail)
 using System;
+using System.IO;
 using System.Linq;
 
 namespace ExchangeStandIn
@@ -25,7 +27,19 @@ namespace ExchangeStandIn
                 Organisation.Open().AddUser(args[1], args[2], args[3], args[4], args.Skip(5).ToArray());
                 return 0;
             }
-            Console.Error.WriteLine("usage: create DOMAIN VERSION SERVER | adduser ACCOUNT DISPLAYNAME SMTP PASSWORD [ROLE ...]");
+            if (args.Length == 4 && args[0] == "deliver" && Organisation.Open() != null && Organisation.Open().FindUser(args[1]) != null)
+            {
+                StoreFolder folder = Mailboxes.MessageRoot(Organisation.Open().FindUser(args[1]));
+                foreach (string name in args[2].Split('\\', '/'))
+                    folder = Mailboxes.SubFolders(folder).First(f => string.Equals(f.DisplayName, name, StringComparison.OrdinalIgnoreCase));
+                StoreItem mail = new StoreItem { ItemClass = "IPM.Note", Content = File.ReadAllBytes(args[3]) };
+                ItemContent.ReadMime(mail);
+                mail["Flags"] = "0";
+                mail["Size"] = mail.Content.Length.ToString();
+                Mailboxes.Save(mail, folder);
+                return 0;
+            }
+            Console.Error.WriteLine("usage: create DOMAIN VERSION SERVER | adduser ACCOUNT DISPLAYNAME SMTP PASSWORD [ROLE ...] | deliver ACCOUNT FOLDER MAIL.eml");
             return 2;
         }
     }
