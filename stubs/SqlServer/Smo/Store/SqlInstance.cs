@@ -45,9 +45,22 @@ namespace SqlServerStandIn
 
         // ---------------------------------------------------------------- catalog I/O
 
-        /// <summary>Runs an update of the catalog under the instance lock (one process and thread at a time).</summary>
+        [ThreadStatic] static InstanceState t_current;
+        [ThreadStatic] static string t_currentFile;
+
+        /// <summary>Runs an update of the catalog under the instance lock (one process and thread at a
+        /// time); a call made inside another on the same thread works on the same catalog.</summary>
         internal T Update<T>(Func<InstanceState, T> change)
         {
+            return Locked(change, true);
+        }
+
+        T Locked<T>(Func<InstanceState, T> change, bool save)
+        {
+            if (t_current != null && t_currentFile == StateFile)
+            {
+                return change(t_current);
+            }
             lock (s_processLock)
             {
                 Directory.CreateDirectory(InstanceDirectory);
@@ -70,18 +83,25 @@ namespace SqlServerStandIn
                 try
                 {
                     InstanceState st = Load();
+                    t_current = st;
+                    t_currentFile = StateFile;
                     T result = change(st);
-                    string tmp = StateFile + ".tmp";
-                    using (var w = new StreamWriter(tmp, false, Encoding.UTF8))
+                    if (save)
                     {
-                        s_stateXml.Serialize(w, st);
+                        string tmp = StateFile + ".tmp";
+                        using (var w = new StreamWriter(tmp, false, Encoding.UTF8))
+                        {
+                            s_stateXml.Serialize(w, st);
+                        }
+                        if (File.Exists(StateFile)) File.Delete(StateFile);
+                        File.Move(tmp, StateFile);
                     }
-                    if (File.Exists(StateFile)) File.Delete(StateFile);
-                    File.Move(tmp, StateFile);
                     return result;
                 }
                 finally
                 {
+                    t_current = null;
+                    t_currentFile = null;
                     lockStream.Dispose();
                     File.Delete(LockFile);
                 }
@@ -108,7 +128,7 @@ namespace SqlServerStandIn
         /// <summary>A copy of the whole catalog (changes to it are not saved).</summary>
         public InstanceState Snapshot()
         {
-            return Update(st => st);
+            return Locked(st => st, false);
         }
 
         /// <summary>A copy of one database's catalog entry, or null.</summary>
