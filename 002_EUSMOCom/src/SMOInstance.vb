@@ -86,7 +86,7 @@ Public Class SMOInstance
                 Case AttachDBOptions.RebuildLog
                     attachOption = EUSMOInterface.AttachDBOptions.ATTACH_REBUILD_LOG
             End Select
-            m_Server.AttachDataBase(databaseName, col, attachOption)
+            If Not m_Server.AttachDataBase(databaseName, col, attachOption) Then Return False
         Catch ex As Exception
             EUSMOInterface.CEULogFile.OutPutDebug("[smocom]AttachDatabase() Error:" & ex.Message)
             Throw ex.InnerException
