@@ -59,7 +59,7 @@ namespace Microsoft.SqlServer.Management.Smo
         public event ServerMessageEventHandler Information;
         public event ServerMessageEventHandler Complete;
 
-        /// <summary>Stops the running SqlBackup / SqlRestore, which then fails.</summary>
+        /// <summary>Stops the running SqlBackup / SqlRestore (or the next one to start), which then fails.</summary>
         public void Abort()
         {
             m_abortRequested = true;
@@ -104,7 +104,6 @@ namespace Microsoft.SqlServer.Management.Smo
                     if (h != null) h(this, new ServerMessageEventArgs(error));
                 }
             };
-            m_abortRequested = false;
             m_running = op;
             try
             {
@@ -118,6 +117,7 @@ namespace Microsoft.SqlServer.Management.Smo
             finally
             {
                 m_running = null;
+                m_abortRequested = false;
             }
         }
     }
