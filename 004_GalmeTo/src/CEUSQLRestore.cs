@@ -92,7 +92,9 @@ namespace GalmeTo
             }
             catch (Exception)
             {
-                iRet = 3;
+                // A missing database keeps its 2; any other failure is 3.
+                if (iRet != 2)
+                    iRet = 3;
             }
 
             CRenvaZaLog.WriteLogFile(string.Format("OnRestore ret={0}", iRet));
