@@ -55,7 +55,12 @@ Public Class SMOInstanceTests
             Assert.True(server.AttachDatabase(name, files, opt))
             Assert.Contains(name & ".Normal", Names(server))
         Next
+        ' Another client working in the database loses its session.
+        Dim other As SqlServerStandIn.SqlInstance = SqlServerStandIn.SqlStore.OpenInstance(".\SQL" & version)
+        Dim session As SqlServerStandIn.SqlSession = other.Login("sa", StandInFixture.Password)
+        other.UseDatabase(session, name)
         Assert.True(server.KillProcess(name))
+        Assert.False(other.IsAlive(session))
 
         Assert.True(server.DetachDatabase(name, True))
         Assert.DoesNotContain(name & ".Normal", Names(server))
