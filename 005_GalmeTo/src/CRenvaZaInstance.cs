@@ -1065,8 +1065,8 @@ namespace GalmeTo
             return r;
         }
         /// <summary>
-        /// Only the last assignment is executed, so the batch is the single DROP DATABASE
-        /// statement. r starts at 1 and the success path never changes it.
+        /// Runs the whole batch (backup history, USE master, MULTI_USER, OFFLINE, DROP DATABASE).
+        /// Returns 0 on success and 1 on failure.
         /// </summary>
         public Int32  DeleteDdByOffLine(String strDbName)
         {
@@ -1078,13 +1078,14 @@ namespace GalmeTo
                     throw new Exception("no init server");
                 }
                 String sqlStr = "EXEC msdb.dbo.sp_delete_database_backuphistory @database_name = N'"+ strDbName.Replace("'", "''") + "'";
-                sqlStr = "\n USE [master]";
-                sqlStr = "\n ALTER DATABASE [" + strDbName.Replace("]", "]]") + "] SET  MULTI_USER WITH NO_WAIT";
-                sqlStr = "\n ALTER DATABASE [" + strDbName.Replace("]", "]]") + "] SET OFFLINE";
-                sqlStr = "\n DROP DATABASE [" + strDbName.Replace("]", "]]") + "]";
+                sqlStr += "\n USE [master]";
+                sqlStr += "\n ALTER DATABASE [" + strDbName.Replace("]", "]]") + "] SET  MULTI_USER WITH NO_WAIT";
+                sqlStr += "\n ALTER DATABASE [" + strDbName.Replace("]", "]]") + "] SET OFFLINE";
+                sqlStr += "\n DROP DATABASE [" + strDbName.Replace("]", "]]") + "]";
                 SqlCommand command = new SqlCommand(sqlStr, m_server);
                 SqlDataReader reader = command.ExecuteReader();
                 reader.Close();
+                r = 0;
             }
             catch (Exception ex)
             {

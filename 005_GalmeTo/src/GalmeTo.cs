@@ -280,13 +280,14 @@ namespace GalmeTo
                     dwOptionsMask |= 0x00400000;
                 }
                 
-                // Page verify is stored as a two-bit code: 01 for checksum, 10 for torn page
-                // detection and 11 for any other value. The field is never left at 00.
+                // Page verify is stored as a two-bit code: 01 for checksum, 10 for none and 11 for
+                // any other value (torn page detection), as ChangeDBAttribute reads it. The field is
+                // never left at 00.
                 if (m_listDBs[indexDB].m_DBOptions.m_PageVerify == (int)PageVerify.Checksum)
                 {
                     dwOptionsMask |= 0x00040000;
                 }
-                else if (m_listDBs[indexDB].m_DBOptions.m_PageVerify == (int)PageVerify.TornPageDetection)
+                else if (m_listDBs[indexDB].m_DBOptions.m_PageVerify == (int)PageVerify.None)
                 {
                     dwOptionsMask |= 0x00080000;
                 }

@@ -1,0 +1,393 @@
+// Stand-in for SQL Server: SELECT for the T-SQL interpreter: the catalog views with SQL Server's
+// column names and types, the server functions, and the tables kept in a database's content.
+using System;
+using System.Collections.Generic;
+using System.Data;
+using System.Globalization;
+using System.Linq;
+
+namespace SqlServerStandIn
+{
+    partial class TSqlBatch
+    {
+        class Item
+        {
+            public bool Star;
+            public string Column;       // a column of the source
+            public object Value;        // a constant (literal or function)
+            public string Alias;
+        }
+
+        class Condition
+        {
+            public Item Left, Right;
+            public string Op;
+        }
+
+        void Select()
+        {
+            var items = new List<Item>();
+            do
+            {
+                var item = new Item();
+                if (Accept("*")) item.Star = true;
+                else if (Peek.Kind == 's' || Peek.Kind == 'n' || Peek.Is("NULL") || (Peek.Kind == 'w' && (Peek.Text.StartsWith("@@") || m_tok[m_pos + 1].Text == "(")))
+                    item.Value = Literal();
+                else item.Column = Name().Last();
+                if (Accept("AS")) item.Alias = Ident();
+                items.Add(item);
+            } while (Accept(","));
+
+            DataTable source = null;
+            if (Accept("FROM")) source = Source(Name());
+            var conditions = new List<Condition>();
+            if (Accept("WHERE"))
+            {
+                do conditions.Add(ParseCondition()); while (Accept("AND"));
+            }
+            if (source == null)
+            {
+                source = new DataTable();
+                source.Rows.Add(source.NewRow());
+            }
+            foreach (Condition c in conditions) { Check(source, c.Left); Check(source, c.Right); }
+            IEnumerable<DataRow> rows = source.Rows.Cast<DataRow>().Where(r => conditions.All(c => Holds(r, c)));
+            if (Accept("ORDER"))
+            {
+                Expect("BY");
+                string col = Name().Last();
+                Check(source, new Item { Column = col });
+                bool desc = Accept("DESC");
+                if (!desc) Accept("ASC");
+                rows = desc ? rows.OrderByDescending(r => r[col] as IComparable) : rows.OrderBy(r => r[col] as IComparable);
+            }
+
+            var result = new DataTable("Table" + m_result.Tables.Count);
+            var getters = new List<Func<DataRow, object>>();
+            foreach (Item item in items)
+            {
+                if (item.Star)
+                {
+                    foreach (DataColumn dc in source.Columns)
+                    {
+                        var c = result.Columns.Add(dc.ColumnName, dc.DataType);
+                        c.MaxLength = dc.MaxLength;
+                        getters.Add(r => r[dc]);
+                    }
+                    continue;
+                }
+                if (item.Column != null)
+                {
+                    Check(source, item);
+                    DataColumn dc = source.Columns[item.Column];
+                    var c = result.Columns.Add(Unique(result, item.Alias ?? dc.ColumnName), dc.DataType);
+                    c.MaxLength = dc.MaxLength;
+                    getters.Add(r => r[dc]);
+                    continue;
+                }
+                object v = item.Value;
+                result.Columns.Add(Unique(result, item.Alias ?? ""), v == null ? typeof(int) : v.GetType());
+                getters.Add(r => v ?? DBNull.Value);
+            }
+            foreach (DataRow r in rows)
+            {
+                result.Rows.Add(getters.Select(g => g(r)).ToArray());
+            }
+            m_result.Tables.Add(result);
+        }
+
+        static string Unique(DataTable t, string name)
+        {
+            if (name == "") name = "Column" + (t.Columns.Count + 1);
+            string n = name;
+            for (int i = 1; t.Columns.Contains(n); i++) n = name + i;
+            return n;
+        }
+
+        Condition ParseCondition()
+        {
+            var c = new Condition { Left = Operand() };
+            if (Accept("IS"))
+            {
+                c.Op = Accept("NOT") ? "IS NOT" : "IS";
+                Expect("NULL");
+                c.Right = new Item();
+                return c;
+            }
+            TSqlToken t = Next();
+            if (t.Kind != 'p' || !new[] { "=", "!=", "<>", "<", ">", "<=", ">=" }.Contains(t.Text)) { m_pos--; throw Syntax(); }
+            c.Op = t.Text;
+            c.Right = Operand();
+            return c;
+        }
+
+        Item Operand()
+        {
+            if (Peek.Kind == 'i' || (Peek.Kind == 'w' && !Peek.Text.StartsWith("@@") && m_tok[m_pos + 1].Text != "(" && !Peek.Is("NULL")))
+                return new Item { Column = Name().Last() };
+            return new Item { Value = Literal() };
+        }
+
+        static void Check(DataTable t, Item item)
+        {
+            if (item.Column != null && !t.Columns.Contains(item.Column))
+            {
+                throw Error(207, "Invalid column name '" + item.Column + "'.");
+            }
+        }
+
+        static bool Holds(DataRow r, Condition c)
+        {
+            object a = c.Left.Column != null ? r[c.Left.Column] : c.Left.Value;
+            if (a is DBNull) a = null;
+            if (c.Op == "IS") return a == null;
+            if (c.Op == "IS NOT") return a != null;
+            object b = c.Right.Column != null ? r[c.Right.Column] : c.Right.Value;
+            if (b is DBNull) b = null;
+            if (a == null || b == null) return false;
+            int cmp = Compare(a, b);
+            switch (c.Op)
+            {
+                case "=": return cmp == 0;
+                case "<": return cmp < 0;
+                case ">": return cmp > 0;
+                case "<=": return cmp <= 0;
+                case ">=": return cmp >= 0;
+                default: return cmp != 0;
+            }
+        }
+
+        /// <summary>Numbers as numbers; strings case-insensitively with trailing blanks ignored (the default collation).</summary>
+        static int Compare(object a, object b)
+        {
+            if (IsNumber(a) && IsNumber(b)) return Convert.ToDecimal(a).CompareTo(Convert.ToDecimal(b));
+            if (IsNumber(a) || IsNumber(b))
+            {
+                decimal da, db;
+                string sa = Convert.ToString(a, CultureInfo.InvariantCulture), sb = Convert.ToString(b, CultureInfo.InvariantCulture);
+                if (!decimal.TryParse(sa, NumberStyles.Number, CultureInfo.InvariantCulture, out da) || !decimal.TryParse(sb, NumberStyles.Number, CultureInfo.InvariantCulture, out db))
+                {
+                    throw Error(245, "Conversion failed when converting the varchar value '" + (IsNumber(a) ? sb : sa) + "' to data type int.");
+                }
+                return da.CompareTo(db);
+            }
+            return string.Compare(Convert.ToString(a, CultureInfo.InvariantCulture).TrimEnd(), Convert.ToString(b, CultureInfo.InvariantCulture).TrimEnd(), StringComparison.OrdinalIgnoreCase);
+        }
+
+        static bool IsNumber(object o)
+        {
+            return o is int || o is short || o is byte || o is long || o is decimal || o is bool;
+        }
+
+        // ------------------------------------------------------------ functions
+
+        object Function()
+        {
+            TSqlToken t = Next();
+            string name = t.Text.ToUpperInvariant();
+            switch (name)
+            {
+                case "@@VERSION":
+                    return "Microsoft SQL Server " + VersionYear() + " - " + m_inst.Version + " (X64) (stand-in)";
+                case "@@SERVERNAME": return m_inst.ServerName;
+                case "@@SPID": return (short)m_session.Spid;
+            }
+            if (name.StartsWith("@@")) throw Error(137, "Must declare the scalar variable \"" + t.Text + "\".", 15);
+            Expect("(");
+            var args = new List<object>();
+            if (!Accept(")"))
+            {
+                do args.Add(Literal()); while (Accept(","));
+                Expect(")");
+            }
+            switch (name)
+            {
+                case "SERVERPROPERTY":
+                    string prop = args.Count == 1 ? Convert.ToString(args[0]) : "";
+                    switch (prop.ToUpperInvariant())
+                    {
+                        case "PRODUCTVERSION": return m_inst.Version;
+                        case "PRODUCTLEVEL": return "SP" + (m_inst.VersionMajor == 9 ? "4" : "3");
+                        case "EDITION": return "Enterprise Edition (64-bit)";
+                        case "ENGINEEDITION": return 3;
+                        case "SERVERNAME": return m_inst.ServerName;
+                        case "MACHINENAME": return SqlStore.MachineName;
+                        case "INSTANCENAME": return m_inst.Name == SqlStore.DefaultInstance ? null : m_inst.Name;
+                        case "ISSINGLEUSER": return m_inst.Snapshot().SingleUser ? 1 : 0;
+                        case "COLLATION": return "SQL_Latin1_General_CP1_CI_AS";
+                        default: return null;
+                    }
+                case "DB_ID":
+                    if (args.Count == 0) return CurrentDatabase().Id;
+                    var db = m_inst.GetDatabase(Convert.ToString(args[0]));
+                    return db == null ? null : (object)db.Id;
+                case "DB_NAME":
+                    if (args.Count == 0) return m_session.Database;
+                    int id = Convert.ToInt32(args[0]);
+                    var byId = m_inst.Snapshot().Databases.FirstOrDefault(d => d.Id == id);
+                    return byId == null ? null : byId.Name;
+                case "SUSER_SNAME":
+                case "SUSER_NAME":
+                    return m_session.Login;
+                default:
+                    throw Error(195, "'" + t.Text + "' is not a recognized built-in function name.", 15);
+            }
+        }
+
+        string VersionYear()
+        {
+            int major = m_inst.VersionMajor;
+            return major == 9 ? "2005" : major == 11 ? "2012" : m_inst.Version.StartsWith("10.50") ? "2008 R2" : "2008";
+        }
+
+        // ------------------------------------------------------------ sources
+
+        DataTable Source(List<string> parts)
+        {
+            string obj = parts.Last().ToLowerInvariant();
+            string schema = parts.Count >= 2 ? parts[parts.Count - 2].ToLowerInvariant() : "";
+            string dbName = parts.Count >= 3 ? parts[parts.Count - 3] : m_session.Database;
+            InstanceState st = m_inst.Snapshot();
+            DatabaseState scope = st.Databases.FirstOrDefault(d => SqlInstance.SameName(d.Name, dbName));
+            if (scope == null)
+            {
+                throw Error(911, "Database '" + dbName + "' does not exist. Make sure that the name is entered correctly.");
+            }
+            bool sys = schema == "sys" || (schema == "" && obj.StartsWith("sys"));
+            if (sys || schema == "dbo" && obj == "sysprocesses")
+            {
+                switch (obj)
+                {
+                    case "databases": return Databases(st);
+                    case "master_files": return Files(st.Databases, true);
+                    case "database_files": return Files(new List<DatabaseState> { scope }, false);
+                    case "data_spaces":
+                    case "filegroups": return DataSpaces(scope);
+                    case "sysprocesses": return Processes(st);
+                    case "database_filestream_options":
+                        if (m_inst.VersionMajor >= 11) return FilestreamOptions(st);
+                        break;
+                }
+                throw Error(208, "Invalid object name '" + string.Join(".", parts) + "'.");
+            }
+            return UserTable(scope.Name, obj, parts);
+        }
+
+        static DataTable Table(params object[] columns)
+        {
+            var t = new DataTable();
+            for (int i = 0; i < columns.Length; i += 2) t.Columns.Add((string)columns[i], (Type)columns[i + 1]);
+            return t;
+        }
+
+        static readonly string[] States = { "ONLINE", "RESTORING", "RECOVERING", "RECOVERY_PENDING", "SUSPECT", "EMERGENCY", "OFFLINE" };
+
+        /// <summary>sys.databases (documented columns and types, in their order).</summary>
+        static DataTable Databases(InstanceState st)
+        {
+            Type s = typeof(string), i = typeof(int), b = typeof(bool), y = typeof(byte);
+            DataTable t = Table("name", s, "database_id", i, "source_database_id", i, "create_date", typeof(DateTime),
+                "compatibility_level", y, "collation_name", s, "user_access", y, "user_access_desc", s,
+                "is_read_only", b, "is_auto_close_on", b, "is_auto_shrink_on", b, "state", y, "state_desc", s,
+                "is_in_standby", b, "is_cleanly_shutdown", b, "is_supplemental_logging_enabled", b,
+                "snapshot_isolation_state", y, "snapshot_isolation_state_desc", s, "is_read_committed_snapshot_on", b,
+                "recovery_model", y, "recovery_model_desc", s, "page_verify_option", y, "page_verify_option_desc", s,
+                "is_auto_create_stats_on", b, "is_auto_update_stats_on", b, "is_auto_update_stats_async_on", b,
+                "is_ansi_null_default_on", b, "is_ansi_nulls_on", b, "is_ansi_padding_on", b, "is_ansi_warnings_on", b,
+                "is_arithabort_on", b, "is_concat_null_yields_null_on", b, "is_numeric_roundabort_on", b,
+                "is_quoted_identifier_on", b, "is_recursive_triggers_on", b, "is_cursor_close_on_commit_on", b,
+                "is_local_cursor_default", b, "is_fulltext_enabled", b, "is_trustworthy_on", b, "is_db_chaining_on", b,
+                "is_parameterization_forced", b, "is_master_key_encrypted_by_server", b, "is_published", b,
+                "is_subscribed", b, "is_merge_published", b, "is_distributor", b, "is_sync_with_backup", b,
+                "service_broker_guid", typeof(Guid), "is_broker_enabled", b, "log_reuse_wait", y, "log_reuse_wait_desc", s,
+                "is_date_correlation_on", b);
+            string[] access = { "MULTI_USER", "SINGLE_USER", "RESTRICTED_USER" };
+            string[] recovery = { null, "FULL", "BULK_LOGGED", "SIMPLE" };
+            string[] verify = { "NONE", "TORN_PAGE_DETECTION", "CHECKSUM" };
+            foreach (DatabaseState d in st.Databases.OrderBy(x => x.Id))
+            {
+                DatabaseOptionsState o = d.Options;
+                int state = Array.IndexOf(States, d.Status);
+                t.Rows.Add(d.Name, d.Id, DBNull.Value, d.CreateDate, (byte)d.CompatibilityLevel, "SQL_Latin1_General_CP1_CI_AS",
+                    (byte)o.UserAccess, access[o.UserAccess], o.ReadOnly, o.AutoClose, o.AutoShrink, (byte)state, d.Status,
+                    false, false, false, (byte)0, "OFF", false,
+                    (byte)o.RecoveryModel, recovery[o.RecoveryModel], (byte)o.PageVerify, verify[o.PageVerify],
+                    o.AutoCreateStatistics, o.AutoUpdateStatistics, o.AutoUpdateStatisticsAsync,
+                    o.AnsiNullDefault, o.AnsiNullsEnabled, o.AnsiPaddingEnabled, o.AnsiWarningsEnabled,
+                    o.ArithmeticAbortEnabled, o.ConcatenateNullYieldsNull, o.NumericRoundAbortEnabled,
+                    o.QuotedIdentifiersEnabled, o.RecursiveTriggersEnabled, o.CloseCursorsOnCommitEnabled,
+                    o.LocalCursorsDefault, true, o.Trustworthy, o.DatabaseOwnershipChaining,
+                    o.IsParameterizationForced, false, false, false, false, false, false,
+                    o.ServiceBrokerGuid, o.BrokerEnabled, (byte)0, "NOTHING", o.DateCorrelationOptimization);
+            }
+            return t;
+        }
+
+        static List<string> FileGroups(DatabaseState d)
+        {
+            return d.Files.Where(f => f.Type != "L").Select(f => f.FileGroup ?? "PRIMARY").Distinct(StringComparer.OrdinalIgnoreCase)
+                .OrderBy(g => g.Equals("PRIMARY", StringComparison.OrdinalIgnoreCase) ? 0 : 1).ToList();
+        }
+
+        /// <summary>sys.master_files (with database_id) or sys.database_files.</summary>
+        static DataTable Files(List<DatabaseState> dbs, bool master)
+        {
+            Type s = typeof(string), i = typeof(int), y = typeof(byte), b = typeof(bool);
+            DataTable t = Table("database_id", i, "file_id", i, "file_guid", typeof(Guid), "type", y, "type_desc", s,
+                "data_space_id", i, "name", s, "physical_name", s, "state", y, "state_desc", s, "size", i, "max_size", i,
+                "growth", i, "is_media_read_only", b, "is_read_only", b, "is_sparse", b, "is_percent_growth", b);
+            if (!master) t.Columns.Remove("database_id");
+            foreach (DatabaseState d in dbs.OrderBy(x => x.Id))
+            {
+                List<string> groups = FileGroups(d);
+                foreach (DatabaseFileState f in d.Files.OrderBy(x => x.Id))
+                {
+                    bool log = f.Type == "L";
+                    int space = log ? 0 : groups.FindIndex(g => g.Equals(f.FileGroup ?? "PRIMARY", StringComparison.OrdinalIgnoreCase)) + 1;
+                    var row = new List<object> { f.Id, f.UniqueId, (byte)(log ? 1 : 0), log ? "LOG" : "ROWS", space, f.LogicalName,
+                        f.PhysicalName, (byte)(d.Status == "OFFLINE" ? 6 : 0), d.Status == "OFFLINE" ? "OFFLINE" : "ONLINE",
+                        (int)(f.SizeKB / 8), -1, log ? 10 : 128, false, false, false, log };
+                    if (master) row.Insert(0, d.Id);
+                    t.Rows.Add(row.ToArray());
+                }
+            }
+            return t;
+        }
+
+        /// <summary>sys.data_spaces of one database: its file groups (type FG).</summary>
+        static DataTable DataSpaces(DatabaseState d)
+        {
+            DataTable t = Table("name", typeof(string), "data_space_id", typeof(int), "type", typeof(string), "type_desc", typeof(string), "is_default", typeof(bool));
+            List<string> groups = FileGroups(d);
+            for (int i = 0; i < groups.Count; i++) t.Rows.Add(groups[i], i + 1, "FG", "ROWS_FILEGROUP", i == 0);
+            return t;
+        }
+
+        /// <summary>sys.database_filestream_options (SQL Server 2012 and later).</summary>
+        static DataTable FilestreamOptions(InstanceState st)
+        {
+            DataTable t = Table("database_id", typeof(int), "directory_name", typeof(string), "non_transacted_access", typeof(byte), "non_transacted_access_desc", typeof(string));
+            string[] desc = { "OFF", "READ_ONLY", "FULL" };
+            foreach (DatabaseState d in st.Databases.OrderBy(x => x.Id))
+            {
+                t.Rows.Add(d.Id, (object)d.FilestreamDirectoryName ?? DBNull.Value, (byte)d.FilestreamNonTransactedAccess, desc[d.FilestreamNonTransactedAccess]);
+            }
+            return t;
+        }
+
+        /// <summary>sysprocesses: one row per session.</summary>
+        static DataTable Processes(InstanceState st)
+        {
+            Type h = typeof(short), s = typeof(string);
+            DataTable t = Table("spid", h, "kpid", h, "blocked", h, "dbid", h, "uid", h, "login_time", typeof(DateTime),
+                "last_batch", typeof(DateTime), "status", s, "hostname", s, "program_name", s, "cmd", s, "loginame", s);
+            foreach (SessionState p in st.Sessions.OrderBy(x => x.Spid))
+            {
+                var db = st.Databases.FirstOrDefault(d => SqlInstance.SameName(d.Name, p.Database));
+                t.Rows.Add((short)p.Spid, (short)0, (short)0, (short)(db == null ? 0 : db.Id), (short)1, p.LoginTime, p.LoginTime,
+                    "sleeping", SqlStore.MachineName, ".Net SqlClient Data Provider", "AWAITING COMMAND", p.Login);
+            }
+            return t;
+        }
+    }
+}
