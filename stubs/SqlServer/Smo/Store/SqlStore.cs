@@ -6,7 +6,7 @@
 // API summary (every failure is a SqlStoreException carrying SQL Server's error numbers):
 //   SqlStore.Install(instance, version, sqlLogin, password) -> SqlInstance   (also the tool's `install`)
 //   SqlStore.OpenInstance(serverName) -> SqlInstance  (".", "(local)", "localhost", machine name, "X\INST")
-//   SqlStore.ListInstances(); SqlStore.Interpreter (hook for the T-SQL interpreter, null until set)
+//   SqlStore.ListInstances(); SqlStore.Interpreter (the T-SQL interpreter, TSql.cs)
 //   SqlInstance: Login(user, password) / LoginWindows(user) -> SqlSession (18456, 18461); Logout(session);
 //     IsAlive(session); SetSingleUser(on); Snapshot() / GetDatabase(name) (copies of the catalog);
 //     CreateDatabase(session, name) (1801, 5170); DropDatabase (3701, 3702); DetachDatabase (3701, 3703);
@@ -79,7 +79,7 @@ namespace SqlServerStandIn
         public const string RootVariable = "SQLSERVER_STANDIN_ROOT";
         public const string DefaultInstance = "MSSQLSERVER";
 
-        public static ISqlInterpreter Interpreter { get; set; }
+        public static ISqlInterpreter Interpreter { get; set; } = new TSqlInterpreter();
 
         public static string Root
         {
