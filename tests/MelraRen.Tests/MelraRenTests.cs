@@ -210,6 +210,32 @@ namespace MelraRen.Tests
         }
 
         [Fact]
+        public void CreateEmailFromPropSTMUploadsOverHttps()
+        {
+            CAlvaNoExchange exchange = Organisation(false);
+            using (UploadEndpoint endpoint = new UploadEndpoint(0))
+            {
+                Assert.Equal(0, exchange.Connect("localhost:" + endpoint.Port, "CONTOSO", "backup", "P@ss1", false));
+                IAlvaNoMailbox box = exchange.OpenMailBox("jsmith");
+                byte[] content = Folder(box, @"jsmith\Inbox").CreateEmail("IPM.Note", Encoding.ASCII.GetBytes(Mail)).GetContent();
+                IAlvaNoFolder target = box.Createfolder("Uploaded", "IPF.Note");
+                target.Initialize();
+                Assert.Equal("Quarterly report", target.CreateEmailFromPropSTM("", content).GetAttribute("subject"));
+                IAlvaNoEmail listed = Folder(exchange.OpenMailBox("jsmith"), @"jsmith\Uploaded").GetEmail(0);
+                listed.Initialize();
+                Assert.Equal("Alice Example <SMTP:alice@example.com>", listed.GetAttribute("from"));
+                Assert.Equal(Mail, Text(listed.GetContent()));
+
+                IAlvaNoFolder gone = box.Createfolder("Gone", "");
+                gone.Initialize();
+                string root = Environment.GetEnvironmentVariable("EXCHANGE_STANDIN_ROOT");
+                Directory.Delete(Path.GetDirectoryName(Directory.GetFiles(root, "folder.xml", SearchOption.AllDirectories)
+                    .First(f => File.ReadAllText(f).Contains("<DisplayName>Gone</DisplayName>"))), true);
+                Assert.Null(gone.CreateEmailFromPropSTM("", content));
+            }
+        }
+
+        [Fact]
         public void JsonDumpAndParseKeepEscapes()
         {
             CJsonSim json = new CJsonSim();

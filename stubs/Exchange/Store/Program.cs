@@ -2,6 +2,7 @@
 //   ExchangeStandIn.exe create DOMAIN VERSION SERVER
 //   ExchangeStandIn.exe adduser ACCOUNT "DISPLAY NAME" SMTP PASSWORD [ROLE ...]
 //   ExchangeStandIn.exe deliver ACCOUNT FOLDER\PATH MAIL.eml   (a received, unread mail)
+//   ExchangeStandIn.exe serve PORT   (HTTPS UploadItems endpoint at https://localhost:PORT/ews/Exchange.asmx)
 using System;
 using System.IO;
 using System.Linq;
@@ -39,7 +40,13 @@ namespace ExchangeStandIn
                 Mailboxes.Save(mail, folder);
                 return 0;
             }
-            Console.Error.WriteLine("usage: create DOMAIN VERSION SERVER | adduser ACCOUNT DISPLAYNAME SMTP PASSWORD [ROLE ...] | deliver ACCOUNT FOLDER MAIL.eml");
+            if (args.Length == 2 && args[0] == "serve")
+            {
+                UploadEndpoint endpoint = new UploadEndpoint(int.Parse(args[1]));
+                Console.WriteLine("listening on https://localhost:{0}/ews/Exchange.asmx", endpoint.Port);
+                System.Threading.Thread.Sleep(System.Threading.Timeout.Infinite);
+            }
+            Console.Error.WriteLine("usage: create DOMAIN VERSION SERVER | adduser ACCOUNT DISPLAYNAME SMTP PASSWORD [ROLE ...] | deliver ACCOUNT FOLDER MAIL.eml | serve PORT");
             return 2;
         }
     }
