@@ -433,7 +433,8 @@ namespace GalmeTo
                             if (readerFs.Read() && readerFs.IsDBNull(0) == false)
                             {
                                 lDB.ms_strFilestreamDirectoryName = readerFs.GetString(0);
-                                lDB.m_i32FsNonTransAccess = readerFs.GetInt16(1);
+                                // non_transacted_access is a tinyint column, so it is read as a byte.
+                                lDB.m_i32FsNonTransAccess = readerFs.GetByte(1);
                             }
                             else
                             {

@@ -367,10 +367,12 @@ namespace SqlServerStandIn
         static DataTable FilestreamOptions(InstanceState st)
         {
             DataTable t = Table("database_id", typeof(int), "directory_name", typeof(string), "non_transacted_access", typeof(byte), "non_transacted_access_desc", typeof(string));
-            string[] desc = { "OFF", "READ_ONLY", "FULL" };
+            // The store keeps SMO's values (0 off, 1 read only, 2 full); the view codes full access as 3.
+            string[] desc = { "NONE", "READ_ONLY", "FULL" };
             foreach (DatabaseState d in st.Databases.OrderBy(x => x.Id))
             {
-                t.Rows.Add(d.Id, (object)d.FilestreamDirectoryName ?? DBNull.Value, (byte)d.FilestreamNonTransactedAccess, desc[d.FilestreamNonTransactedAccess]);
+                int a = d.FilestreamNonTransactedAccess;
+                t.Rows.Add(d.Id, (object)d.FilestreamDirectoryName ?? DBNull.Value, (byte)(a == 2 ? 3 : a), desc[a]);
             }
             return t;
         }
