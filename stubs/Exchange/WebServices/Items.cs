@@ -312,7 +312,8 @@ namespace Microsoft.Exchange.WebServices.Data
         {
             get
             {
-                string address = Get("From.Address") ?? Get("From");
+                Get("From");
+                string address = stored["From.Address"];
                 return address == null ? null : new EmailAddress(address) { Name = stored["From.Name"], RoutingType = "SMTP" };
             }
         }
