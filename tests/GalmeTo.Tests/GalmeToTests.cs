@@ -251,6 +251,17 @@ namespace GalmeTo.Tests
         }
 
         [Fact]
+        public void ChangeDBAttributeWithNewBroker()
+        {
+            string db = m_si.NewDb("brk");
+            var ins = Login();
+            Guid before = m_si.Instance.GetDatabase(db).Options.ServiceBrokerGuid;
+            ins.ChangeDBAttribute(db, 0x400ul | 0x40000ul | 0x800000ul | 0x2000000ul, true);
+            Assert.NotEqual(before, m_si.Instance.GetDatabase(db).Options.ServiceBrokerGuid);
+            Assert.True(m_si.Instance.GetDatabase(db).Options.BrokerEnabled);
+        }
+
+        [Fact]
         public void BackupDBCodes()
         {
             string db = m_si.NewDb("bk");
@@ -301,6 +312,25 @@ namespace GalmeTo.Tests
             Assert.Equal(0, ins.AttachDataBase(db));
             Assert.Equal(1, ins.InsHaveDBforName(db));
             Assert.Equal(mdf, ins.EnumOneDataBase(db).GetDataFilePath(0, 0, 0));
+        }
+
+        [Fact]
+        public void ExecSqlScriptCodes()
+        {
+            string db = m_si.NewDb("sql");
+            var ins = Login();
+            ins.AddSqlScript("CREATE TABLE t (id int)", true);
+            ins.AddSqlScript("INSERT INTO t (id) VALUES (1)", false);
+            Assert.Equal(0, ins.ExecSqlScript(db, false));
+            // The table was made in db: dropping it works once.
+            ins.AddSqlScript("DROP TABLE t", true);
+            Assert.Equal(0, ins.ExecSqlScript(db, false));
+            Assert.Equal(1, ins.ExecSqlScript(db, false));
+            ins.AddSqlScript("ALTER DATABASE [" + db + "] SET RECOVERY SIMPLE", true);
+            Assert.Equal(0, ins.ExecSqlScript(null, true));
+            Assert.Equal(0x1800000ul, Options(ins, db) & 0x1800000ul);
+            ins.AddSqlScript("FROBNICATE THE SERVER", true);
+            Assert.Equal(1, ins.ExecSqlScript(db, false));
         }
 
         [Fact]
