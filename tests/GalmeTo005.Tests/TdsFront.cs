@@ -22,6 +22,14 @@ namespace GalmeTo005.Tests
         [System.Runtime.CompilerServices.ModuleInitializer]
         internal static void Init()
         {
+            // Windows authentication: Mono's SqlClient takes NTLM credentials (gss-ntlmssp) from the
+            // account file that NTLM_USER_FILE names; the TDS front checks the response against it.
+            if (Environment.GetEnvironmentVariable("NTLM_USER_FILE") == null)
+            {
+                string file = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "galmeto005-ntlm-" + Guid.NewGuid().ToString("N"));
+                System.IO.File.WriteAllText(file, SqlServerStandIn.SqlStore.MachineName + ":" + Environment.UserName + ":" + Guid.NewGuid().ToString("N") + "\n");
+                Environment.SetEnvironmentVariable("NTLM_USER_FILE", file);
+            }
             GalmeTo.Tests.StandIn.Server = "localhost," + Default.Start(0);
         }
     }

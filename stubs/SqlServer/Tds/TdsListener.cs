@@ -1,6 +1,6 @@
 // Stand-in for SQL Server: the TDS front. A listener on a loopback port that speaks the Tabular
 // Data Stream protocol (MS-TDS) to System.Data.SqlClient: PRELOGIN (no encryption), LOGIN7 (SQL
-// login; integrated security answered with an error), MARS session multiplexing (MC-SMP), SQL
+// login; integrated security through NTLM, Ntlm.cs), MARS session multiplexing (MC-SMP), SQL
 // batches answered with result sets, DONE, ERROR and INFO tokens, and attention. One listener
 // serves one instance of the store (SQLSERVER_STANDIN_ROOT); what a batch does is up to the store's
 // T-SQL interpreter (SqlStore.Interpreter).
@@ -128,7 +128,7 @@ namespace SqlServerTds
             if (Login == null) return;
             if (!m_instance.IsAlive(Login))
             {
-                SqlSession fresh = m_instance.Login(LoginUser, LoginPassword);
+                SqlSession fresh = OpenSession(LoginUser, LoginPassword);
                 Login.Spid = fresh.Spid;
                 Login.Database = fresh.Database;
             }
@@ -137,6 +137,11 @@ namespace SqlServerTds
         }
 
         public string LoginUser, LoginPassword, LoginDatabase;
+
+        public SqlSession OpenSession(string user, string password)
+        {
+            return password == null ? m_instance.LoginWindows(user) : m_instance.Login(user, password);
+        }
 
         static List<TdsConnection> Open(SqlInstance instance)
         {
@@ -322,6 +327,7 @@ namespace SqlServerTds
             {
                 case 0x12: PreLogin(msg); break;
                 case 0x10: Login7(msg); break;
+                case 0x11: Sspi(msg); break;
                 case 0x01: Batch(msg); break;
                 case 0x0E: Transaction(); break;
                 default:
@@ -374,13 +380,38 @@ namespace SqlServerTds
             return Encoding.Unicode.GetString(msg, ib, cch * 2);
         }
 
+        // A LOGIN7 with integrated security waits here for the client's SSPI answer.
+        uint m_tdsVersion;
+        int m_packetSize;
+        string m_database;
+        byte[] m_challenge;
+
         void Login7(byte[] msg)
         {
-            uint tdsVersion = BitConverter.ToUInt32(msg, 4);
-            int packetSize = BitConverter.ToInt32(msg, 8);
-            int clientPid = BitConverter.ToInt32(msg, 16);
+            m_tdsVersion = BitConverter.ToUInt32(msg, 4);
+            m_packetSize = BitConverter.ToInt32(msg, 8);
             bool integrated = (msg[25] & 0x80) != 0;
-            string user = Field(msg, 40), database = Field(msg, 68);
+            string user = Field(msg, 40);
+            m_database = Field(msg, 68);
+            if (integrated)
+            {
+                int ib = BitConverter.ToUInt16(msg, 78), cb = BitConverter.ToUInt16(msg, 80);
+                if (cb == 0xFFFF) cb = BitConverter.ToInt32(msg, 90);
+                byte[] token = new byte[cb];
+                Buffer.BlockCopy(msg, ib, token, 0, cb);
+                byte[] negotiate = Ntlm.Find(token, 1);
+                if (negotiate == null)
+                {
+                    FailLogin(new SqlStoreException(18452, "Login failed. The login is from an untrusted domain and cannot be used with Windows authentication.", 1, 14));
+                    return;
+                }
+                m_challenge = new byte[8];
+                new Random().NextBytes(m_challenge);
+                var sspi = new TdsWriter(this, m_conn);
+                sspi.Sspi(Ntlm.Challenge(negotiate, m_challenge, token[0] == 0x60));
+                sspi.Flush(0x04);
+                return;
+            }
             // The password is sent with each byte's nibbles swapped and XORed with 0xA5.
             int ibPwd = BitConverter.ToUInt16(msg, 44), cchPwd = BitConverter.ToUInt16(msg, 46);
             byte[] pwd = new byte[cchPwd * 2];
@@ -390,15 +421,41 @@ namespace SqlServerTds
                 pwd[i] = (byte)(((b & 0x0F) << 4) | (b >> 4));
             }
             string password = Encoding.Unicode.GetString(pwd);
+            CompleteLogin(user, password);
+        }
+
+        /// <summary>The client's SSPI message: NTLM AUTHENTICATE, checked, then the Windows login.</summary>
+        void Sspi(byte[] msg)
+        {
+            byte[] authenticate = m_challenge == null ? null : Ntlm.Find(msg, 3);
+            if (authenticate == null)
+            {
+                FailLogin(new SqlStoreException(18452, "Login failed. The login is from an untrusted domain and cannot be used with Windows authentication.", 1, 14));
+                return;
+            }
+            string who;
+            try { who = Ntlm.Verify(authenticate, m_challenge); }
+            catch (SqlStoreException ex) { FailLogin(ex); return; }
+            CompleteLogin(who, null);
+        }
+
+        void FailLogin(SqlStoreException ex)
+        {
             var w = new TdsWriter(this, m_conn);
+            foreach (SqlStoreError e in ex.Errors) w.Error(e, m_conn.Instance.ServerName);
+            w.Done(0x02, 0, 0);
+            w.Flush(0x04);
+            m_conn.Close();
+        }
+
+        /// <summary>Opens the store session (a SQL login, or a Windows login when password is null).</summary>
+        void CompleteLogin(string user, string password)
+        {
+            string database = m_database;
             SqlSession session = null;
             try
             {
-                if (integrated)
-                {
-                    throw new SqlStoreException(18452, "Login failed. The login is from an untrusted domain and cannot be used with Windows authentication.", 1, 14);
-                }
-                session = m_conn.Instance.Login(user, password);
+                session = m_conn.OpenSession(user, password);
                 if (!string.IsNullOrEmpty(database))
                 {
                     try { m_conn.Instance.UseDatabase(session, database); }
@@ -412,21 +469,19 @@ namespace SqlServerTds
             }
             catch (SqlStoreException ex)
             {
-                foreach (SqlStoreError e in ex.Errors) w.Error(e, m_conn.Instance.ServerName);
-                w.Done(0x02, 0, 0);
-                w.Flush(0x04);
-                m_conn.Close();
+                FailLogin(ex);
                 return;
             }
+            var w = new TdsWriter(this, m_conn);
             m_conn.Login = session;
             m_conn.LoginUser = user;
             m_conn.LoginPassword = password;
             m_conn.LoginDatabase = database;
-            if (packetSize >= 512 && packetSize <= 32767) m_conn.PacketSize = packetSize;
+            if (m_packetSize >= 512 && m_packetSize <= 32767) m_conn.PacketSize = m_packetSize;
             Version v = new Version(m_conn.Instance.Version);
             // TDS 7.2 for SQL Server 2005, 7.3 for 2008 and 2008 R2, 7.4 from 2012 on.
             uint ackVersion = v.Major <= 9 ? 0x72090002u : v.Major == 10 ? 0x730B0003u : 0x74000004u;
-            if (tdsVersion < ackVersion) ackVersion = tdsVersion;
+            if (m_tdsVersion < ackVersion) ackVersion = m_tdsVersion;
             w.EnvChange(1, session.Database, "master");
             w.Info(5701, 10, "Changed database context to '" + session.Database + "'.", m_conn.Instance.ServerName);
             w.EnvChangeBytes(7, TdsWriter.Collation, new byte[0]);

@@ -57,6 +57,12 @@ namespace SqlServerTds
             Token(0xE3, () => { B(type); B(newValue.Length); Bytes(newValue); B(oldValue.Length); Bytes(oldValue); });
         }
 
+        /// <summary>SSPI token (0xED) carrying the server's security token.</summary>
+        public void Sspi(byte[] token)
+        {
+            B(0xED); U16(token.Length); Bytes(token);
+        }
+
         public void LoginAck(uint tdsVersion, string progName, Version v)
         {
             Token(0xAD, () =>

@@ -120,7 +120,7 @@ namespace SqlServerStandIn
                 }
                 else Expect("NO_WAIT");
             }
-            if (db.IsSystem && (o.UserAccess != db.Options.UserAccess || o.ReadOnly != db.Options.ReadOnly) && db.Name != "msdb")
+            if ((db.Name == "master" || db.Name == "tempdb") && (o.UserAccess != db.Options.UserAccess || o.ReadOnly != db.Options.ReadOnly))
             {
                 throw Error(5058, "Option '" + (o.ReadOnly != db.Options.ReadOnly ? "READ_ONLY" : "SINGLE_USER") + "' cannot be set in database '" + db.Name + "'.");
             }
