@@ -21,6 +21,8 @@ namespace GalmeTo.Tests
             Root = Path.Combine(Path.GetTempPath(), "galmeto-" + Guid.NewGuid().ToString("N"));
             Environment.SetEnvironmentVariable(SqlStore.RootVariable, Root);
             Instance = SqlStore.Install(".", "11.0", "sa", Password);
+            // A second login for the refused logins (a client pool may remember a failed open).
+            SqlStore.Install(".", "11.0", "other", Password);
         }
 
         /// <summary>A new database, made by the store as a CREATE DATABASE would.</summary>
@@ -90,7 +92,7 @@ namespace GalmeTo.Tests
             try
             {
                 // Another session is open: the single-user server refuses with 18461.
-                Assert.Equal(1, new CRenvaZaInstance().LoginWithDBUser(StandIn.Server, "sa", StandIn.Password));
+                Assert.Equal(1, new CRenvaZaInstance().LoginWithDBUser(StandIn.Server, "other", StandIn.Password));
             }
             finally
             {
