@@ -47,6 +47,13 @@ namespace GalmeTo.Tests
         const ulong AgainstBits = 0xFFFFul | 0x20000ul | 0x100000ul | 0x400000ul;
         readonly StandIn m_si;
 
+#if GALMETO005
+        // The value 005 (SqlClient; tests/GalmeTo005.Tests defines GALMETO005) gives where it differs from 004 (SMO).
+        static T By<T>(T in004, T in005) { return in005; }
+#else
+        static T By<T>(T in004, T in005) { return in004; }
+#endif
+
         public GalmeToTests(StandIn si)
         {
             m_si = si;
@@ -92,7 +99,8 @@ namespace GalmeTo.Tests
             try
             {
                 // Another session is open: the single-user server refuses with 18461.
-                Assert.Equal(1, new CRenvaZaInstance().LoginWithDBUser(StandIn.Server, "other", StandIn.Password));
+                // 005: Open throws the SqlException itself, and IsSingleModeError reads only InnerException.
+                Assert.Equal(By(1, -1), new CRenvaZaInstance().LoginWithDBUser(StandIn.Server, "other", StandIn.Password));
             }
             finally
             {
@@ -109,8 +117,9 @@ namespace GalmeTo.Tests
             var ins = Login();
             Assert.Equal(1, ins.InsHaveDBforName(db));
             Assert.Equal(0, ins.InsHaveDBforName("nosuchdb"));
-            Assert.Equal(1, ins.HaveDBFsDirNameInIns("fsdir_" + db));
-            Assert.Equal(0, ins.HaveDBFsDirNameInIns("nosuchdir"));
+            // 005: GetString throws on the NULL directory_name of the databases without one.
+            Assert.Equal(By(1, -1), ins.HaveDBFsDirNameInIns("fsdir_" + db));
+            Assert.Equal(By(0, -1), ins.HaveDBFsDirNameInIns("nosuchdir"));
             string path = ins.GetInsDefaultWorkPath();
             Assert.EndsWith("master.mdf", path);
             Assert.True(File.Exists(path));
@@ -167,7 +176,8 @@ namespace GalmeTo.Tests
             string db = m_si.NewDb("one");
             m_si.Instance.SetFilestream(db, "dir_" + db, 1);
             var ins = Login();
-            Assert.Null(ins.EnumOneDataBase("nosuchdb"));
+            // 005 gives an empty collection.
+            Assert.Equal(By<int?>(null, 0), ins.EnumOneDataBase("nosuchdb")?.GetDBsCount());
             var d = ins.EnumOneDataBase(db);
             Assert.Equal(1, d.GetDBsCount());
             Assert.Equal(db, d.GetDbName(0));
@@ -274,11 +284,12 @@ namespace GalmeTo.Tests
             Assert.Equal(db, head.Rows[0]["DatabaseName"]);
             Assert.Equal(1, Convert.ToInt32(head.Rows[0]["BackupType"]));
             Assert.Equal(0, Convert.ToInt32(head.Rows[0]["Compressed"]));
-            Assert.Equal(1, Convert.ToInt32(m_si.Instance.ReadBackupHeader(packed).Rows[0]["Compressed"]));
-            // Initialize overwrites the file: still one set.
+            // 005 leaves compression to the server's default (off).
+            Assert.Equal(By(1, 0), Convert.ToInt32(m_si.Instance.ReadBackupHeader(packed).Rows[0]["Compressed"]));
+            // 004 initializes the file at each backup, 005 appends (NOINIT).
             Backup(ins, db, false);
-            Assert.Equal(1, m_si.Instance.ReadBackupHeader(plain).Rows.Count);
-            Assert.Equal(2, ins.BackupDB("nosuchdb", plain + "2", false));
+            Assert.Equal(By(1, 2), m_si.Instance.ReadBackupHeader(plain).Rows.Count);
+            Assert.Equal(By(2, 1), ins.BackupDB("nosuchdb", plain + "2", false));
             Assert.Equal(1, new CRenvaZaInstance().BackupDB(db, plain, false));
         }
 
@@ -293,8 +304,9 @@ namespace GalmeTo.Tests
             ins.ChangeDBAttribute(db, 0x1ul | 0x80000ul | 0x800000ul | 0x2000000ul, false);
             Assert.Equal(0, ins.RestoreDataBase(db, file));
             Assert.Equal(saved, Options(ins, db));
-            Assert.Equal(2, ins.RestoreDataBase("nosuchdb", file));
-            Assert.Equal(3, ins.RestoreDataBase(db, file + ".missing"));
+            // 005's RestoreDataBase gives 1 for every failure.
+            Assert.Equal(By(2, 1), ins.RestoreDataBase("nosuchdb", file));
+            Assert.Equal(By(3, 1), ins.RestoreDataBase(db, file + ".missing"));
             Assert.Equal(1, new CRenvaZaInstance().RestoreDataBase(db, file));
         }
 
