@@ -149,7 +149,7 @@ namespace SqlServerTds
                         B(0x6C); B(17); B(38); B(scales[c]); break;
                     case Kind.Guid: B(0x24); B(16); break;
                 }
-                BVarChar(dc.ColumnName);
+                BVarChar(t.ExtendedProperties.ContainsKey("NoName" + c) ? "" : dc.ColumnName);
             }
             foreach (DataRow row in t.Rows)
             {

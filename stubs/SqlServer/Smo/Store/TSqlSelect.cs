@@ -13,6 +13,7 @@ namespace SqlServerStandIn
         class Item
         {
             public bool Star;
+            public bool Count;          // COUNT(*)
             public string Column;       // a column of the source
             public object Value;        // a constant (literal or function)
             public string Alias;
@@ -31,6 +32,12 @@ namespace SqlServerStandIn
             {
                 var item = new Item();
                 if (Accept("*")) item.Star = true;
+                else if (Peek.Is("COUNT") && m_tok[m_pos + 1].Text == "(" && m_tok[m_pos + 2].Text == "*")
+                {
+                    m_pos += 3;
+                    Expect(")");
+                    item.Count = true;
+                }
                 else if (Peek.Kind == 's' || Peek.Kind == 'n' || Peek.Is("NULL") || (Peek.Kind == 'w' && (Peek.Text.StartsWith("@@") || m_tok[m_pos + 1].Text == "(")))
                     item.Value = Literal();
                 else item.Column = Name().Last();
@@ -63,6 +70,19 @@ namespace SqlServerStandIn
             }
 
             var result = new DataTable("Table" + m_result.Tables.Count);
+            if (items.Any(i => i.Count))
+            {
+                Item other = items.FirstOrDefault(i => !i.Count && i.Value == null);
+                if (other != null)
+                {
+                    throw Error(8120, "Column '" + (other.Column ?? "*") + "' is invalid in the select list because it is not contained in either an aggregate function or the GROUP BY clause.");
+                }
+                int n = rows.Count();
+                foreach (Item i in items) result.Columns.Add(Unique(result, i.Alias ?? ""), i.Count ? typeof(int) : (i.Value ?? 0).GetType());
+                result.Rows.Add(items.Select(i => i.Count ? n : i.Value ?? DBNull.Value).ToArray());
+                m_result.Tables.Add(result);
+                return;
+            }
             var getters = new List<Func<DataRow, object>>();
             foreach (Item item in items)
             {
@@ -96,9 +116,11 @@ namespace SqlServerStandIn
             m_result.Tables.Add(result);
         }
 
+        /// <summary>A column name unique in the table; an expression without alias gets "ColumnN" and is
+        /// marked "NoName" (SQL Server sends such a column without a name).</summary>
         static string Unique(DataTable t, string name)
         {
-            if (name == "") name = "Column" + (t.Columns.Count + 1);
+            if (name == "") { t.ExtendedProperties["NoName" + t.Columns.Count] = true; name = "Column" + (t.Columns.Count + 1); }
             string n = name;
             for (int i = 1; t.Columns.Contains(n); i++) n = name + i;
             return n;
