@@ -33,19 +33,19 @@ namespace GalmeTo
         #region Func_Link
 
         /// <summary>
-        /// Returns true only when the inner exception is a SqlException carrying error 18461. The
-        /// login methods use this to return 1 instead of -1. An exception thrown directly as
-        /// SqlException, with no inner exception, gives false.
+        /// Returns true only when the exception, or its inner exception, is a SqlException carrying
+        /// error 18461 (SqlConnection.Open throws the SqlException itself). The login methods use
+        /// this to return 1 instead of -1.
         /// </summary>
         public bool IsSingleModeError(Exception ex)
         {
             bool bSingle = false;
 
             //:: Check if细节信息exists
-            if (ex.InnerException is SqlException)
+            if (ex is SqlException || ex.InnerException is SqlException)
             {
                 SqlException InnerEx =
-                ex.InnerException as SqlException;
+                ex as SqlException ?? ex.InnerException as SqlException;
 
                 //::Iterate thru细节信息
                 foreach (SqlError Err
@@ -236,9 +236,9 @@ namespace GalmeTo
                     List<String> lDirName = new List<string>();
                     while (reader.Read())
                     {
-                        // GetString throws on a NULL directory_name. The whole call then returns
-                        // -1.
-                        lDirName.Add(reader.GetString(0));
+                        // A database without a FILESTREAM directory has a NULL directory_name.
+                        if (!reader.IsDBNull(0))
+                            lDirName.Add(reader.GetString(0));
                     }
                     reader.Close();
 

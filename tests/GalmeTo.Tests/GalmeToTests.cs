@@ -99,8 +99,7 @@ namespace GalmeTo.Tests
             try
             {
                 // Another session is open: the single-user server refuses with 18461.
-                // 005: Open throws the SqlException itself, and IsSingleModeError reads only InnerException.
-                Assert.Equal(By(1, -1), new CRenvaZaInstance().LoginWithDBUser(StandIn.Server, "other", StandIn.Password));
+                Assert.Equal(1, new CRenvaZaInstance().LoginWithDBUser(StandIn.Server, "other", StandIn.Password));
             }
             finally
             {
@@ -117,9 +116,8 @@ namespace GalmeTo.Tests
             var ins = Login();
             Assert.Equal(1, ins.InsHaveDBforName(db));
             Assert.Equal(0, ins.InsHaveDBforName("nosuchdb"));
-            // 005: GetString throws on the NULL directory_name of the databases without one.
-            Assert.Equal(By(1, -1), ins.HaveDBFsDirNameInIns("fsdir_" + db));
-            Assert.Equal(By(0, -1), ins.HaveDBFsDirNameInIns("nosuchdir"));
+            Assert.Equal(1, ins.HaveDBFsDirNameInIns("fsdir_" + db));
+            Assert.Equal(0, ins.HaveDBFsDirNameInIns("nosuchdir"));
             string path = ins.GetInsDefaultWorkPath();
             Assert.EndsWith("master.mdf", path);
             Assert.True(File.Exists(path));
