@@ -119,6 +119,7 @@ namespace MelraRen
                         propertiesTask.Add(TaskSchema.TotalWork);
                         propertiesTask.Add(ItemSchema.MimeContent);
                         propertiesTask.Add(ItemSchema.ReminderDueBy);
+                        propertiesTask.Add(ItemSchema.ReminderMinutesBeforeStart);
                         propertiesTask.Add(ItemSchema.Importance);
                         propertiesTask.Add(ItemSchema.Sensitivity);
                         Item item = Item.Bind(serviceref.Service(), itemref, propertiesTask);

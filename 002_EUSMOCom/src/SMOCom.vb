@@ -113,6 +113,7 @@ Public Class SMOApplication
     Public Function EnumInstances() As SMOStringCollection
         Dim cols As List(Of String) = smoApplication.EnumDataBases()
         Dim idx As Integer
+        instanceCols = New SMOStringCollection()
         For idx = 0 To cols.Count - 1
             instanceCols.Add(cols.Item(idx))
         Next

@@ -30,7 +30,7 @@ namespace SMO2005
                 this.InitBackup( );
                 Server server = (Server)instance.GetInstance();
                 Database db = server.Databases[this.DataBaseName];
-                // The chosen recovery model is assigned before the backup; unknown modes fall back
+                // The chosen recovery model is saved before the backup; unknown modes fall back
                 // to Full.
                 switch (modeRecover)
                 {
@@ -47,6 +47,7 @@ namespace SMO2005
                         db.DatabaseOptions.RecoveryModel = RecoveryModel.Full;
                         break;
                 }
+                db.Alter();
                  m_backup.Action = BackupActionType.Database;
                  BackupDeviceItem item = new BackupDeviceItem(destFileName, DeviceType.File);
                  m_backup.Devices.Add(item);
@@ -96,6 +97,7 @@ namespace SMO2005
                         db.DatabaseOptions.RecoveryModel = RecoveryModel.Full;
                         break;
                 }
+                db.Alter();
                  m_backup.Action = BackupActionType.Log;
                  BackupDeviceItem item = new BackupDeviceItem(destFileName, DeviceType.File);
                  m_backup.Devices.Add(item);

@@ -47,7 +47,7 @@ namespace SMO2005
                  return RecoverMode.None; 
              }
              // Other values, including None, are ignored and leave the model unchanged; the change
-             // is only set on the SMO object and is not altered on the server here.
+             // is saved to the server by Alter.
              set 
              {
                  if ( null != m_smoDataBase ) 
@@ -64,6 +64,7 @@ namespace SMO2005
                              m_smoDataBase.DatabaseOptions.RecoveryModel = RecoveryModel.BulkLogged;
                              break;
                      }
+                     m_smoDataBase.Alter();
                  }
              }
          }

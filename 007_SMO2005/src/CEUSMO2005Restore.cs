@@ -150,6 +150,7 @@ namespace SMO2005
                  // Each file list row gives the logical name in column 0 and the original physical
                  // path in column 1; only the file name part is kept and placed under destFolder,
                  // for example D:\old\a.mdf becomes destFolder\a.mdf.
+                 m_Restore.FileNumber = nFileNumber;
                  DataTable tableFiles = m_Restore.ReadFileList( server );
                  foreach ( DataRow dr in tableFiles.Rows ) 
                  {
@@ -162,7 +163,6 @@ namespace SMO2005
                  }
 
 
-                m_Restore.FileNumber = nFileNumber;
                 m_Restore.Database = this.DataBasename;
 
                 // Progress here is coarser than in the other overload: one event per 10 percent,

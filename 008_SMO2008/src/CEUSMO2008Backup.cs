@@ -67,6 +67,7 @@ namespace SMO2008
                         database.DatabaseOptions.RecoveryModel = Microsoft.SqlServer.Management.Smo.RecoveryModel.Full;
                         break;
                 }
+                database.Alter();
 
                 CEULogFile.OutPutDebug("---2-set backup action");
                 m_backup.Action = BackupActionType.Database;
@@ -180,6 +181,7 @@ namespace SMO2008
                         database.DatabaseOptions.RecoveryModel = Microsoft.SqlServer.Management.Smo.RecoveryModel.Full;
                         break;
                 }
+                database.Alter();
 
                 m_backup.Action = BackupActionType.Log;
                 BackupDeviceItem deviceItem = new BackupDeviceItem(destFileName, DeviceType.File);
@@ -221,9 +223,9 @@ namespace SMO2008
             {
                 m_backup.LogTruncation = BackupTruncateLogType.NoTruncate;
             }
-            // Initialize overwrites any existing backup sets in the destination file instead of
-            // appending to them.
-            m_backup.Initialize = true;
+            // Initialize overwrites any existing backup sets in the destination file; in append
+            // mode the new set is added after them.
+            m_backup.Initialize = !IsAppendMode;
             // A differential backup is any run where IsFullBackup is false.
             m_backup.Incremental = !IsFullBackup;
             m_backup.ExpirationDate = new DateTime(2006, 10, 5);

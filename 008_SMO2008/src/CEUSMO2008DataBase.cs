@@ -47,8 +47,8 @@ namespace SMO2008
                 }
                 return RecoverMode.Unknow;
             }
-            // Values outside Simple, Full and BulkLogged are ignored. The model is set on the SMO
-            // object only; this setter never saves it to the server.
+            // Values outside Simple, Full and BulkLogged are ignored. Alter saves the model to the
+            // server.
             set
             {
                 if (m_smoDataBase != null)
@@ -65,6 +65,7 @@ namespace SMO2008
                             m_smoDataBase.DatabaseOptions.RecoveryModel = RecoveryModel.BulkLogged; 
                             break;
                     }
+                    m_smoDataBase.Alter();
                 }
             }
         }

@@ -135,6 +135,7 @@ namespace SMO2008
                 // from the database name and a running index. For example, with database "Sales",
                 // the first file becomes destFolder\Sales0 plus its extension and the second
                 // Sales1.
+                m_Restore.FileNumber = nFileNumber;
                 DataTable dFile = m_Restore.ReadFileList(server);
                 foreach (DataRow row in dFile.Rows)
                 {
@@ -153,7 +154,6 @@ namespace SMO2008
                     m_Restore.RelocateFiles.Add(relocate);
                 }
                 CEULogFile.OutPutDebug("<<<smo restore create RelocateFile end>>>");
-                m_Restore.FileNumber = nFileNumber;
                 CEULogFile.OutPutDebug("restore database name:" + DataBasename);
                 m_Restore.Database = DataBasename;
                 m_Restore.PercentCompleteNotification = 10;

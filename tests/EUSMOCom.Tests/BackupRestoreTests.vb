@@ -21,7 +21,9 @@ Public Class BackupRestoreTests
         bk.IsFullBackup = True
         bk.IsCompression = True
         Dim file As String = NewFile(name)
-        Assert.True(bk.BackupDataBase(server, file, RecoverMode.FullRecover))
+        Assert.True(bk.BackupDataBase(server, file, RecoverMode.LogRecover))
+        ' The recovery model chosen for the backup is saved on the server.
+        Assert.Equal(RecoverMode.LogRecover, Connect(version).GetDataBase(name).RecoverMode)
         Assert.Equal(100, percents.Last())
         Assert.Equal(percents.OrderBy(Function(p) p), percents)
         Assert.NotEmpty(infos)
@@ -58,6 +60,15 @@ Public Class BackupRestoreTests
             Assert.InRange(item.BackupStartDate, before, item.BackupFinishDate)
         Next
         Assert.Null(sets.Item(sets.GetCount()))
+
+        ' In append mode both plug-ins keep every log backup.
+        Dim logs As String = NewFile(name)
+        Dim bk As New SMOBackup()
+        bk.DataBaseName = name
+        bk.IsAppendMode = True
+        Assert.True(bk.BackupDataLog(server, logs, RecoverMode.FullRecover))
+        Assert.True(bk.BackupDataLog(server, logs, RecoverMode.FullRecover))
+        Assert.Equal(2, New SMOBackupFileHead().ReadBackFileHead(server, logs).GetCount())
     End Sub
 
     <Theory>
@@ -92,6 +103,28 @@ Public Class BackupRestoreTests
         Dim expected As String() = If(version = "2005", {name & ".mdf", name & "_log.ldf"}, {name & "copy0.mdf", name & "copy1.ldf"})
         Assert.Equal(expected, Directory.GetFiles(folder).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
         Assert.Equal(2, completes.Count)
+    End Sub
+
+    <Theory>
+    <InlineData("2005")>
+    <InlineData("2008")>
+    Public Sub RestoreForceRelocatesTheChosenSet(version As String)
+        Dim server As SMOInstance = Connect(version)
+        Dim file As String = NewFile("sets" & version)
+        For Each name As String In {"first" & version, "second" & version}
+            server.CreateDataBase(name)
+            Dim bk As EUSMOInterface.IEUSMOBackup = SMOApplication.getBackup()
+            bk.DataBaseName = name
+            bk.IsFullBackup = True
+            bk.IsAppendMode = True
+            bk.BackupDataBase(Plugin(version), file, EUSMOInterface.RecoverMode.Full)
+        Next
+        Dim folder As String = Path.Combine(Fixture.Root, "set2-" & version)
+        Directory.CreateDirectory(folder)
+        Dim rs As New SMORestore()
+        rs.DataBaseName = "second" & version & "copy"
+        Assert.True(rs.RestoreForce(server, file, folder, 2))
+        Assert.Contains("second" & version & "copy.Normal", Names(server))
     End Sub
 
     <Theory>

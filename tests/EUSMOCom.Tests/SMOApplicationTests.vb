@@ -13,6 +13,7 @@ Public Class SMOApplicationTests
         Assert.False(app.InitApplication2005(Fixture.Root))
         Assert.True(If(version = "2005", app.InitApplication2005(PluginFolder), app.InitApplication2008(PluginFolder)))
         Assert.Equal("SMO" & version, SMOApplication.getRestore().GetType().Assembly.GetName().Name)
+        app.EnumInstances()
         Dim instances As SMOStringCollection = app.EnumInstances()
         Dim found As New List(Of String)
         For i As Integer = 0 To instances.GetCount() - 1

@@ -45,6 +45,7 @@ Public Class SMOInstanceTests
         Dim db As SMODataBase = server.GetDataBase(name)
         db.RecoverMode = RecoverMode.Simple
         Assert.Equal(RecoverMode.Simple, db.RecoverMode)
+        Assert.Equal(RecoverMode.Simple, Connect(version).GetDataBase(name).RecoverMode)
         db.RecoverMode = RecoverMode.FullRecover
         Assert.Equal(RecoverMode.FullRecover, db.RecoverMode)
         Assert.ThrowsAny(Of Exception)(Function() server.GetDataBase("missing" & version))

@@ -46,6 +46,14 @@ namespace MelraRen.Tests
             return folder;
         }
 
+        /// <summary>The folder's first item as a new login reads it from the store.</summary>
+        static IAlvaNoEmail Stored(CAlvaNoExchange exchange, string folder)
+        {
+            IAlvaNoEmail item = Folder(exchange.OpenMailBox("jsmith"), folder).GetEmail(0);
+            item.Initialize();
+            return item;
+        }
+
         static string Text(byte[] content) { return Encoding.UTF8.GetString(content); }
 
         [Fact]
@@ -176,18 +184,19 @@ namespace MelraRen.Tests
             CAlvaNoExchange exchange = Organisation();
             IAlvaNoMailbox box = exchange.OpenMailBox("jsmith");
             string exported = "Subject:Plan the audit\r\nDueDate:" + new DateTime(2027, 1, 20) + "\r\nPercentComplete:50\r\n" +
-                "Recurrence.StartDate:" + new DateTime(2027, 1, 5) + "\r\nRecurrence.NumberOfOccurrences:4\r\nStatus:1\r\nImportance:2\r\n" +
+                "Recurrence.StartDate:" + new DateTime(2027, 1, 5) + "\r\nRecurrence.NumberOfOccurrences:4\r\nStatus:1\r\nImportance:2\r\nReminderMinutesBeforeStart:30\r\n" +
                 "<MimeContent>\r\nContent-Type: text/html\r\n\r\n<html>\r\n<body>Check <b>all</b> ledgers</body>\r\n</html>\r\n\r\n" +
                 "Content-Disposition: attachment; filename=\"=?utf-8?B?bm90ZXPDqS50eHQ=?=\"; size=5;\r\nContent-Transfer-Encoding: base64\r\n\r\naGVsbG8=\r\n\r\n</MimeContent>";
             IAlvaNoEmail task = Folder(box, @"jsmith\Tasks").CreateEmail("IPM.Task", Encoding.ASCII.GetBytes(exported));
             Assert.Equal("Plan the audit", task.GetAttribute("subject"));
-            string content = Text(task.GetContent());
+            string content = Text(Stored(exchange, @"jsmith\Tasks").GetContent());
             foreach (string line in new[] { "Subject:Plan the audit", "DueDate:" + new DateTime(2027, 1, 20), "PercentComplete:50", "Recurrence.StartDate:" + new DateTime(2027, 1, 5),
-                "Recurrence.NumberOfOccurrences:4", "Status:1", "Importance:2", "<body>Check <b>all</b> ledgers</body>", "aGVsbG8=" })
+                "Recurrence.NumberOfOccurrences:4", "Status:1", "Importance:2", "ReminderMinutesBeforeStart:30", "<body>Check <b>all</b> ledgers</body>", "aGVsbG8=" })
                 Assert.Contains(line + "\r\n", content);
             IAlvaNoFolder target = box.Createfolder("Restored tasks", "IPF.Task");
             target.Initialize();
-            Assert.Equal(content.Split('\n').Where(l => !l.StartsWith("Date:")), Text(target.CreateEmail("", task.GetContent()).GetContent()).Split('\n').Where(l => !l.StartsWith("Date:")));
+            target.CreateEmail("", Encoding.UTF8.GetBytes(content));
+            Assert.Equal(content.Split('\n').Where(l => !l.StartsWith("Date:")), Text(Stored(exchange, @"jsmith\Restored tasks").GetContent()).Split('\n').Where(l => !l.StartsWith("Date:")));
         }
 
         [Fact]

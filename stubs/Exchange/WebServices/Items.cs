@@ -47,7 +47,7 @@ namespace Microsoft.Exchange.WebServices.Data
             MimeContent = new PropertyDefinition("MimeContent"), IsDraft = new PropertyDefinition("IsDraft"),
             DateTimeReceived = new PropertyDefinition("DateTimeReceived"), DateTimeSent = new PropertyDefinition("DateTimeSent"),
             DisplayCc = new PropertyDefinition("DisplayCc"), DisplayTo = new PropertyDefinition("DisplayTo"), Size = new PropertyDefinition("Size"),
-            ReminderDueBy = new PropertyDefinition("ReminderDueBy"), Importance = new PropertyDefinition("Importance"),
+            ReminderDueBy = new PropertyDefinition("ReminderDueBy"), ReminderMinutesBeforeStart = new PropertyDefinition("ReminderMinutesBeforeStart"), Importance = new PropertyDefinition("Importance"),
             Sensitivity = new PropertyDefinition("Sensitivity");
     }
 
@@ -292,7 +292,11 @@ namespace Microsoft.Exchange.WebServices.Data
 
         internal DateTime? GetDate(string name)
         {
-            string v = Get(name);
+            return ParseDate(Get(name));
+        }
+
+        internal static DateTime? ParseDate(string v)
+        {
             return v == null ? (DateTime?)null : DateTime.Parse(v, CultureInfo.InvariantCulture, DateTimeStyles.RoundtripKind);
         }
 
@@ -359,8 +363,8 @@ namespace Microsoft.Exchange.WebServices.Data
                     return null;
                 return new Recurrence.DailyPattern
                 {
-                    StartDate = GetDate("Recurrence.StartDate").Value,
-                    EndDate = GetDate("Recurrence.EndDate"),
+                    StartDate = ParseDate(stored["Recurrence.StartDate"]).Value,
+                    EndDate = ParseDate(stored["Recurrence.EndDate"]),
                     NumberOfOccurrences = stored["Recurrence.NumberOfOccurrences"] == null ? (int?)null : int.Parse(stored["Recurrence.NumberOfOccurrences"])
                 };
             }
