@@ -94,38 +94,4 @@ namespace System.Management.Automation
     {
         public PSSnapInException(string message) : base(message) { }
     }
-
-    public class PSArgumentException : ArgumentException
-    {
-        public PSArgumentException(string message) : base(message) { }
-    }
-
-    public class CommandNotFoundException : RuntimeException
-    {
-        public CommandNotFoundException(string command)
-            : base(string.Format("The term '{0}' is not recognized as the name of a cmdlet, function, script file, or operable program. Check the spelling of the name, or if a path was included, verify that the path is correct and try again.", command))
-        {
-            CommandName = command;
-        }
-
-        public string CommandName { get; private set; }
-    }
-
-    public class ParseException : RuntimeException
-    {
-        public ParseException(string message) : base(message) { }
-    }
-
-    public class ParameterBindingException : RuntimeException
-    {
-        public ParameterBindingException(string message) : base(message) { }
-    }
-}
-
-namespace System.Management.Automation.Remoting
-{
-    public class PSRemotingTransportException : RuntimeException
-    {
-        public PSRemotingTransportException(string message) : base(message) { }
-    }
 }

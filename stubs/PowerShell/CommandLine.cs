@@ -1,7 +1,6 @@
 // Stand-in for PowerShell's parser, for a script of one command: the command name, then
-// "-Name:value", "-Name value", switches and positional arguments; values bare, 'single-quoted'
-// ('' is one quote) or "double-quoted" ("" or `" is one quote, `n `t `0 escapes), and $true, $false,
-// $null. Anything more (pipes, statements, variables) is refused rather than run half-way.
+// "-Name:value", "-Name value", switches and positional arguments; values bare or 'single-quoted'
+// ('' is one quote). Anything more (pipes, statements, variables) is refused rather than run half-way.
 using System;
 using System.Collections.Generic;
 using System.Text;
@@ -12,7 +11,7 @@ namespace System.Management.Automation.Runspaces
     {
         public string ParameterName;   // set for "-Name" and "-Name:value"
         public bool HasColonValue;
-        public object Value;           // the argument, or the colon value
+        public string Value;           // the argument, or the colon value
     }
 
     sealed class CommandLine
@@ -29,10 +28,7 @@ namespace System.Management.Automation.Runspaces
             line.SkipSpace();
             if (line.AtEnd)
                 return line;
-            object name = line.ReadValue();
-            if (!(name is string))
-                throw new NotSupportedException("The PowerShell stand-in runs a script of one command.");
-            line.Name = (string)name;
+            line.Name = line.ReadValue();
             while (true)
             {
                 line.SkipSpace();
@@ -66,7 +62,7 @@ namespace System.Management.Automation.Runspaces
                     pos++;
                     SkipSpace();
                     if (AtEnd)
-                        throw new ParameterBindingException(string.Format("Missing an argument for parameter '{0}'.", p.ParameterName));
+                        throw new RuntimeException(string.Format("Missing an argument for parameter '{0}'.", p.ParameterName));
                     p.HasColonValue = true;
                     p.Value = ReadValue();
                 }
@@ -75,74 +71,40 @@ namespace System.Management.Automation.Runspaces
             return new CommandElement { Value = ReadValue() };
         }
 
-        object ReadValue()
+        string ReadValue()
         {
-            char c = text[pos];
-            if (c == '\'')
-                return ReadQuoted('\'');
-            if (c == '"')
-                return ReadQuoted('"');
-            StringBuilder sb = new StringBuilder();
+            if (text[pos] == '\'')
+                return ReadQuoted();
+            int start = pos;
             while (pos < text.Length && !char.IsWhiteSpace(text[pos]))
             {
-                c = text[pos];
-                if ("|;&(){}@,<>\"'".IndexOf(c) >= 0)
-                    throw new NotSupportedException(string.Format("The PowerShell stand-in does not run '{0}' in a script: {1}", c, text));
-                if (c == '`' && pos + 1 < text.Length)
-                    c = Escape(text[++pos]);
-                sb.Append(c);
+                if ("|;&(){}@,<>\"'`$".IndexOf(text[pos]) >= 0)
+                    throw new NotSupportedException(string.Format("The PowerShell stand-in does not run '{0}' in a script: {1}", text[pos], text));
                 pos++;
             }
-            string word = sb.ToString();
-            if (word.StartsWith("$"))
-            {
-                switch (word.ToLowerInvariant())
-                {
-                    case "$true": return true;
-                    case "$false": return false;
-                    case "$null": return null;
-                }
-                throw new NotSupportedException("The PowerShell stand-in has no variables: " + word);
-            }
-            return word;
+            return text.Substring(start, pos - start);
         }
 
-        string ReadQuoted(char quote)
+        string ReadQuoted()
         {
             StringBuilder sb = new StringBuilder();
             pos++;
             while (true)
             {
                 if (pos >= text.Length)
-                    throw new ParseException(string.Format("The string is missing the terminator: {0}.", quote));
+                    throw new RuntimeException("The string is missing the terminator: '.");
                 char c = text[pos++];
-                if (c == quote)
+                if (c == '\'')
                 {
-                    if (pos < text.Length && text[pos] == quote)
+                    if (pos < text.Length && text[pos] == '\'')
                     {
-                        sb.Append(quote);
+                        sb.Append(c);
                         pos++;
                         continue;
                     }
                     return sb.ToString();
                 }
-                if (quote == '"' && c == '`' && pos < text.Length)
-                    c = Escape(text[pos++]);
-                else if (quote == '"' && c == '$')
-                    throw new NotSupportedException("The PowerShell stand-in has no variables: " + text);
                 sb.Append(c);
-            }
-        }
-
-        static char Escape(char c)
-        {
-            switch (c)
-            {
-                case 'n': return '\n';
-                case 't': return '\t';
-                case 'r': return '\r';
-                case '0': return '\0';
-                default: return c;
             }
         }
     }

@@ -1,8 +1,8 @@
 // Stand-in for the Exchange management cmdlets the project runs, working on the stand-in
 // organisation's directory (EXCHANGE_STANDIN_ROOT): Get-User (Exchange 2007 and 2010) and
 // Get-ManagementRoleAssignment (role-based access control, Exchange 2010 only), with the property
-// names Exchange gives their output. Parameters bind as PowerShell binds them (unique prefixes,
-// positions); any other command is not found, as in PowerShell.
+// names Exchange gives their output. Parameters bind by full name or position; any other command is
+// not found, as in PowerShell.
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
@@ -39,13 +39,13 @@ namespace System.Management.Automation.Runspaces
             bool isGetUser = Same(line.Name, "Get-User") && exchangeVersion != null;
             bool isGetRoleAssignment = Same(line.Name, "Get-ManagementRoleAssignment") && exchangeVersion == "2010";
             if (!isGetUser && !isGetRoleAssignment)
-                throw new CommandNotFoundException(line.Name);
+                throw new RuntimeException(string.Format("The term '{0}' is not recognized as the name of a cmdlet, function, script file, or operable program. Check the spelling of the name, or if a path was included, verify that the path is correct and try again.", line.Name));
 
-            Dictionary<string, object> args = Bind(isGetUser ? GetUserParameters : GetRoleAssignmentParameters, line);
+            Dictionary<string, string> args = Bind(isGetUser ? GetUserParameters : GetRoleAssignmentParameters, line);
             Organisation org = Organisation.Open();
             if (org == null)
                 throw new RuntimeException("Active Directory operation failed. The server is not operational.");
-            string identity = args.ContainsKey("Identity") ? Convert.ToString(args["Identity"]) : null;
+            string identity = args.ContainsKey("Identity") ? args["Identity"] : null;
             if (isGetUser)
             {
                 // An identity that matches nobody is a non-terminating error: nothing is returned.
@@ -54,7 +54,7 @@ namespace System.Management.Automation.Runspaces
                         output.Add(UserObject(org, u));
                 return output;
             }
-            string role = args.ContainsKey("Role") ? Convert.ToString(args["Role"]) : null;
+            string role = args.ContainsKey("Role") ? args["Role"] : null;
             foreach (DirectoryUser u in org.Users)
             {
                 foreach (string r in u.Roles)
@@ -118,48 +118,37 @@ namespace System.Management.Automation.Runspaces
             return o;
         }
 
-        static Dictionary<string, object> Bind(ParameterDef[] defs, CommandLine line)
+        static Dictionary<string, string> Bind(ParameterDef[] defs, CommandLine line)
         {
-            Dictionary<string, object> bound = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+            Dictionary<string, string> bound = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
             int position = 0;
             for (int i = 0; i < line.Elements.Count; i++)
             {
                 CommandElement e = line.Elements[i];
-                ParameterDef def;
                 if (e.ParameterName != null)
                 {
-                    ParameterDef[] matches = defs.Where(d => d.Name.StartsWith(e.ParameterName, StringComparison.OrdinalIgnoreCase)).ToArray();
-                    def = matches.FirstOrDefault(d => Same(d.Name, e.ParameterName)) ?? (matches.Length == 1 ? matches[0] : null);
-                    if (matches.Length == 0)
-                        throw new ParameterBindingException(string.Format("A parameter cannot be found that matches parameter name '{0}'.", e.ParameterName));
+                    ParameterDef def = defs.FirstOrDefault(d => Same(d.Name, e.ParameterName));
                     if (def == null)
-                        throw new ParameterBindingException(string.Format("Parameter cannot be processed because the parameter name '{0}' is ambiguous. Possible matches include: {1}.", e.ParameterName, string.Join(" ", matches.Select(d => "-" + d.Name))));
-                    object value = e.Value;
+                        throw new RuntimeException(string.Format("A parameter cannot be found that matches parameter name '{0}'.", e.ParameterName));
+                    string value = e.Value;
                     if (!e.HasColonValue)
                     {
                         if (i + 1 >= line.Elements.Count || line.Elements[i + 1].ParameterName != null)
-                            throw new ParameterBindingException(string.Format("Missing an argument for parameter '{0}'. Specify a parameter of type '{1}' and try again.", def.Name, def.Type));
+                            throw new RuntimeException(string.Format("Missing an argument for parameter '{0}'. Specify a parameter of type '{1}' and try again.", def.Name, def.Type));
                         value = line.Elements[++i].Value;
                     }
-                    Add(bound, def, value);
+                    bound[def.Name] = value;
                 }
                 else
                 {
                     while (position < defs.Length && (defs[position].Position < 0 || bound.ContainsKey(defs[position].Name)))
                         position++;
                     if (position >= defs.Length)
-                        throw new ParameterBindingException(string.Format("A positional parameter cannot be found that accepts argument '{0}'.", e.Value));
-                    Add(bound, defs[position], e.Value);
+                        throw new RuntimeException(string.Format("A positional parameter cannot be found that accepts argument '{0}'.", e.Value));
+                    bound[defs[position].Name] = e.Value;
                 }
             }
             return bound;
-        }
-
-        static void Add(Dictionary<string, object> bound, ParameterDef def, object value)
-        {
-            if (bound.ContainsKey(def.Name))
-                throw new ParameterBindingException(string.Format("Cannot bind parameter because parameter '{0}' is specified more than once. To provide multiple values to parameters that can accept multiple values, use the array syntax. For example, \"-parameter value1,value2,value3\".", def.Name));
-            bound[def.Name] = value;
         }
 
         static bool Same(string a, string b)

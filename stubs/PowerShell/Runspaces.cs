@@ -5,7 +5,6 @@
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
-using System.Management.Automation.Remoting;
 using ExchangeStandIn;
 
 namespace System.Management.Automation.Runspaces
@@ -62,9 +61,9 @@ namespace System.Management.Automation.Runspaces
             Organisation org = Organisation.Open();
             string registered = org == null ? null : org.Version == "2007" ? Exchange2007SnapIn : org.Version == "2010" ? Exchange2010SnapIn : null;
             if (registered == null)
-                throw new PSArgumentException("No snap-ins have been registered for Windows PowerShell version 2.");
+                throw new RuntimeException("No snap-ins have been registered for Windows PowerShell version 2.");
             if (!string.Equals(name, registered, StringComparison.OrdinalIgnoreCase))
-                throw new PSArgumentException(string.Format("The Windows PowerShell snap-in '{0}' is not installed on this computer.", name));
+                throw new RuntimeException(string.Format("The Windows PowerShell snap-in '{0}' is not installed on this computer.", name));
             SnapIns.Add(registered);
             return new PSSnapInInfo(registered);
         }
@@ -222,7 +221,7 @@ namespace System.Management.Automation.Runspaces
 
         static void Fail(string host, string message)
         {
-            throw new PSRemotingTransportException(string.Format("Connecting to remote server {0} failed with the following error message : {1} For more information, see the about_Remote_Troubleshooting Help topic.", host, message));
+            throw new RuntimeException(string.Format("Connecting to remote server {0} failed with the following error message : {1} For more information, see the about_Remote_Troubleshooting Help topic.", host, message));
         }
     }
 

@@ -185,13 +185,13 @@ namespace MelraRen.Tests
             IAlvaNoMailbox box = exchange.OpenMailBox("jsmith");
             string exported = "Subject:Plan the audit\r\nDueDate:" + new DateTime(2027, 1, 20) + "\r\nPercentComplete:50\r\n" +
                 "Recurrence.StartDate:" + new DateTime(2027, 1, 5) + "\r\nRecurrence.NumberOfOccurrences:4\r\nStatus:1\r\nImportance:2\r\nReminderMinutesBeforeStart:30\r\n" +
-                "<MimeContent>\r\nContent-Type: text/html\r\n\r\n<html>\r\n<body>Check <b>all</b> ledgers</body>\r\n</html>\r\n\r\n" +
+                "<MimeContent>\r\nContent-Type: text/html\r\n\r\n<html>\r\n<body>Check <b>all</b>\r\nledgers</body>\r\n</html>\r\n\r\n" +
                 "Content-Disposition: attachment; filename=\"=?utf-8?B?bm90ZXPDqS50eHQ=?=\"; size=5;\r\nContent-Transfer-Encoding: base64\r\n\r\naGVsbG8=\r\n\r\n</MimeContent>";
             IAlvaNoEmail task = Folder(box, @"jsmith\Tasks").CreateEmail("IPM.Task", Encoding.ASCII.GetBytes(exported));
             Assert.Equal("Plan the audit", task.GetAttribute("subject"));
             string content = Text(Stored(exchange, @"jsmith\Tasks").GetContent());
             foreach (string line in new[] { "Subject:Plan the audit", "DueDate:" + new DateTime(2027, 1, 20), "PercentComplete:50", "Recurrence.StartDate:" + new DateTime(2027, 1, 5),
-                "Recurrence.NumberOfOccurrences:4", "Status:1", "Importance:2", "ReminderMinutesBeforeStart:30", "<body>Check <b>all</b> ledgers</body>", "aGVsbG8=" })
+                "Recurrence.NumberOfOccurrences:4", "Status:1", "Importance:2", "ReminderMinutesBeforeStart:30", "<body>Check <b>all</b>\r\nledgers</body>", "aGVsbG8=" })
                 Assert.Contains(line + "\r\n", content);
             IAlvaNoFolder target = box.Createfolder("Restored tasks", "IPF.Task");
             target.Initialize();
@@ -211,11 +211,14 @@ namespace MelraRen.Tests
                 "BDAY;VALUE=DATE:1980-02-29\r\nEND:VCARD\r\n";
             IAlvaNoEmail contact = Folder(box, @"jsmith\Contacts").CreateEmail("IPM.Contact", Encoding.ASCII.GetBytes(vcard));
             Assert.Equal("IPM.Contact", contact.GetAttribute("class"));
-            string content = Text(contact.GetContent());
+            IAlvaNoEmail stored = Stored(exchange, @"jsmith\Contacts");
+            Assert.Equal("Jane Q Doe", stored.GetAttribute("subject"));
+            string content = Text(stored.GetContent());
             Assert.Equal(vcard.Split(new[] { "\r\n" }, 0).OrderBy(l => l), content.Split(new[] { "\r\n" }, 0).OrderBy(l => l));
             IAlvaNoFolder target = box.Createfolder("Restored contacts", "IPF.Contact");
             target.Initialize();
-            Assert.Equal(content, Text(target.CreateEmail("", contact.GetContent()).GetContent()));
+            target.CreateEmail("", contact.GetContent());
+            Assert.Equal(content, Text(Stored(exchange, @"jsmith\Restored contacts").GetContent()));
         }
 
         [Fact]

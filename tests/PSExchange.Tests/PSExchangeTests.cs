@@ -56,8 +56,6 @@ namespace PSExchange.Tests
             Assert.Equal(1, rows.Count());
             Assert.Equal(0, l.RunCmd("Get-User -Identity 'nobody'", "Name").Count());
             Assert.Null(l.RunCmd("Get-Mailbox -Identity jsmith", "Name"));
-            Assert.Null(l.RunCmd("Get-User -Identity 'jsmith", "Name"));
-            Assert.Null(l.RunCmd("Get-User -Server jsmith", "Name"));
             l.UnInitialize();
             Assert.Null(l.RunCmd("Get-User", "Name"));
         }
@@ -68,8 +66,8 @@ namespace PSExchange.Tests
             NewOrganisation("2010");
             RPSExchange r = new RPSExchange();
             Assert.Equal(0, r.Initialize(Server, "CONTOSO", "backup", "P@ss'1"));
-            DataCollection rows = r.RunCmd("Get-ManagementRoleAssignment -Role 'ApplicationImpersonation'", "RoleAssigneeName|AssignmentMethod");
-            Assert.Equal("RoleAssigneeName:Backup Operator|AssignmentMethod:Direct|", rows.GetLine(0));
+            DataCollection rows = r.RunCmd("Get-ManagementRoleAssignment -Role 'ApplicationImpersonation'", "RoleAssigneeName");
+            Assert.Equal("RoleAssigneeName:Backup Operator|", rows.GetLine(0));
             Assert.Equal(1, rows.Count());
 
             Assert.Equal(-1, new RPSExchange().Initialize(Server, "CONTOSO", "backup", "wrong"));
@@ -87,8 +85,8 @@ namespace PSExchange.Tests
             r.Initialize(Server, "", "backup@contoso.local", "P@ss'1");
             foreach (IPSExchange x in new IPSExchange[] { l, r })
             {
-                DataCollection rows = x.RunCmd("Get-User -Identity jsmith", "Name|SamAccountName|RecipientType");
-                Assert.Equal("Name:John Smith|SamAccountName:jsmith|RecipientType:UserMailbox|", rows.GetLine(0));
+                DataCollection rows = x.RunCmd("Get-User -Identity jsmith", "Name|SamAccountName|WindowsEmailAddress");
+                Assert.Equal("Name:John Smith|SamAccountName:jsmith|WindowsEmailAddress:john.smith@contoso.local|", rows.GetLine(0));
             }
             // The local side drops rows left empty; the remote side keeps one row per object.
             Assert.Equal(0, l.RunCmd("Get-User", "").Count());

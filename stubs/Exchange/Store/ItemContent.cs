@@ -71,6 +71,12 @@ namespace ExchangeStandIn
             { "TtyTddPhone", "X-MS-TEL;TYPE=TTYTDD" }, { "Callback", "X-MS-TEL;TYPE=CALLBACK" }, { "RadioPhone", "X-MS-TEL;TYPE=RADIO" },
             { "CompanyMainPhone", "X-MS-TEL;TYPE=COMPANY" }, { "Telex", "EMAIL;TYPE=TLX" } };
 
+        /// <summary>A contact's name as Exchange composes it: given, middle and surname.</summary>
+        public static string FullName(StoreItem c)
+        {
+            return string.Join(" ", new[] { c["GivenName"], c["MiddleName"], c["Surname"] }.Where(x => !string.IsNullOrEmpty(x)));
+        }
+
         static string VCard(StoreItem c)
         {
             StringBuilder s = new StringBuilder("BEGIN:VCARD\r\nVERSION:3.0\r\n");
@@ -78,7 +84,7 @@ namespace ExchangeStandIn
             Func<string, string> date = p => c[p] == null ? null : DateTime.Parse(c[p], null, DateTimeStyles.RoundtripKind).ToString("yyyy-MM-dd");
             s.Append("N:").Append(c["Surname"]).Append(';').Append(c["GivenName"]).Append(';').Append(c["MiddleName"]).Append(';')
                 .Append(c["Profession"]).Append(';').Append(c["Generation"]).Append("\r\n");
-            line("FN", string.Join(" ", new[] { c["GivenName"], c["MiddleName"], c["Surname"] }.Where(x => !string.IsNullOrEmpty(x))));
+            line("FN", FullName(c));
             line("ORG", c["CompanyName"] == null ? null : c["CompanyName"] + ";");
             line("TITLE", c["JobTitle"]);
             line("NICKNAME", c["NickName"]);

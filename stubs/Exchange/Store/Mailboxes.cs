@@ -6,6 +6,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Xml;
 using System.Xml.Serialization;
 
 namespace ExchangeStandIn
@@ -150,8 +151,9 @@ namespace ExchangeStandIn
             if (item.Id == null)
                 item.Id = NewId();
             item.Folder = folder;
-            using (Stream s = File.Create(Path.Combine(folder.Path, item.Id + ".xml")))
-                new XmlSerializer(typeof(StoreItem)).Serialize(s, item);
+            // Line breaks are written as character references, so property text keeps CRLF.
+            using (XmlWriter w = XmlWriter.Create(Path.Combine(folder.Path, item.Id + ".xml"), new XmlWriterSettings { NewLineHandling = NewLineHandling.Entitize }))
+                new XmlSerializer(typeof(StoreItem)).Serialize(w, item);
         }
 
         public static void Move(StoreItem item, StoreFolder to)

@@ -67,8 +67,7 @@ namespace Microsoft.Exchange.WebServices.Data
     /// <summary>The server answered with an error code.</summary>
     public class ServiceResponseException : Exception
     {
-        public ServiceResponseException(string code, string message) : base(message) { ErrorCode = code; }
-        public string ErrorCode { get; private set; }
+        public ServiceResponseException(string message) : base(message) { }
     }
 
     public class ExchangeService
@@ -131,10 +130,10 @@ namespace Microsoft.Exchange.WebServices.Data
             if (ImpersonatedUserId == null)
                 return caller;
             if (!caller.Roles.Contains("ApplicationImpersonation", StringComparer.OrdinalIgnoreCase))
-                throw new ServiceResponseException("ErrorImpersonateUserDenied", "The account does not have permission to impersonate the requested user.");
+                throw new ServiceResponseException("The account does not have permission to impersonate the requested user.");
             DirectoryUser user = org.FindUser(ImpersonatedUserId.Id);
             if (user == null)
-                throw new ServiceResponseException("ErrorNonExistentMailbox", "The SMTP address has no mailbox associated with it.");
+                throw new ServiceResponseException("The SMTP address has no mailbox associated with it.");
             return user;
         }
 
@@ -146,13 +145,13 @@ namespace Microsoft.Exchange.WebServices.Data
             {
                 DirectoryUser owner = id.Mailbox == null ? user : Organisation.Open().FindUser(id.Mailbox.Address);
                 if (owner == null)
-                    throw new ServiceResponseException("ErrorNonExistentMailbox", "The SMTP address has no mailbox associated with it.");
+                    throw new ServiceResponseException("The SMTP address has no mailbox associated with it.");
                 folder = Mailboxes.WellKnown(owner, id.FolderName.Value.ToString().ToLowerInvariant());
             }
             else
                 folder = Mailboxes.Folder(id.UniqueId);
             if (folder == null)
-                throw new ServiceResponseException("ErrorFolderNotFound", "The specified folder could not be found in the store.");
+                throw new ServiceResponseException("The specified folder could not be found in the store.");
             CheckAccess(folder, user);
             return folder;
         }
@@ -160,7 +159,7 @@ namespace Microsoft.Exchange.WebServices.Data
         internal static void CheckAccess(StoreFolder folder, DirectoryUser user)
         {
             if (!string.Equals(folder.Owner, user.AccountName, StringComparison.OrdinalIgnoreCase))
-                throw new ServiceResponseException("ErrorAccessDenied", "Access is denied. Check credentials and try again.");
+                throw new ServiceResponseException("Access is denied. Check credentials and try again.");
         }
     }
 }

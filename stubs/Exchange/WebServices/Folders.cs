@@ -21,7 +21,7 @@ namespace Microsoft.Exchange.WebServices.Data
         public FolderId(WellKnownFolderName folderName, Mailbox mailbox) { FolderName = folderName; Mailbox = mailbox; }
         public FolderId(string uniqueId) { UniqueId = uniqueId; }
 
-        public WellKnownFolderName? FolderName { get; private set; }
+        internal WellKnownFolderName? FolderName { get; private set; }
         public Mailbox Mailbox { get; private set; }
         public string UniqueId { get; private set; }
 
@@ -101,7 +101,7 @@ namespace Microsoft.Exchange.WebServices.Data
             }
             catch (InvalidOperationException e)
             {
-                throw new ServiceResponseException("ErrorFolderExists", e.Message);
+                throw new ServiceResponseException(e.Message);
             }
         }
 

@@ -111,7 +111,7 @@ namespace Microsoft.Exchange.WebServices.Data
         public EmailAddress(string smtpAddress) { Address = smtpAddress; }
         public string Name { get; set; }
         public string Address { get; set; }
-        public string RoutingType { get; set; }
+        internal string RoutingType;
 
         public override string ToString()
         {
@@ -187,7 +187,7 @@ namespace Microsoft.Exchange.WebServices.Data
             DirectoryUser user = service.Request("GetItem", id);
             StoreItem s = Mailboxes.Item(id.UniqueId);
             if (s == null)
-                throw new ServiceResponseException("ErrorItemNotFound", "The specified object was not found in the store.");
+                throw new ServiceResponseException("The specified object was not found in the store.");
             ExchangeService.CheckAccess(s.Folder, user);
             return FromStore(service, s, propertySet);
         }
@@ -244,12 +244,15 @@ namespace Microsoft.Exchange.WebServices.Data
             if (mime != null && mime.Content != null)
             {
                 if (!(this is EmailMessage))
-                    throw new ServiceResponseException("ErrorInvalidPropertySet", "MIME content is not supported for this item type.");
+                    throw new ServiceResponseException("MIME content is not supported for this item type.");
                 stored.Content = mime.Content;
                 ItemContent.ReadMime(stored);
             }
             string now = DateTime.UtcNow.ToString("o");
             stored.ItemClass = stored.ItemClass ?? "IPM.Note";
+            // A contact without a subject takes the name made from its name fields.
+            if (this is Contact && string.IsNullOrEmpty(stored["Subject"]))
+                stored["Subject"] = ItemContent.FullName(stored);
             stored["DateTimeSent"] = stored["DateTimeSent"] ?? now;
             stored["DateTimeReceived"] = stored["DateTimeReceived"] ?? now;
             // MAPI message flags (PR_MESSAGE_FLAGS, 0x0E07): an item created without them is an
@@ -265,7 +268,7 @@ namespace Microsoft.Exchange.WebServices.Data
             DirectoryUser user = service.Request("MoveItem", destinationFolderId);
             StoreItem s = stored.Id == null ? null : Mailboxes.Item(stored.Id);
             if (s == null)
-                throw new ServiceResponseException("ErrorItemNotFound", "The specified object was not found in the store.");
+                throw new ServiceResponseException("The specified object was not found in the store.");
             ExchangeService.CheckAccess(s.Folder, user);
             Mailboxes.Move(s, service.Folder(destinationFolderId, user));
             stored = s;
