@@ -331,16 +331,18 @@ namespace GalmeTo.Tests
         {
             string db = m_si.NewDb("sql");
             var ins = Login();
-            ins.AddSqlScript("CREATE TABLE t (id int)", true);
-            ins.AddSqlScript("INSERT INTO t (id) VALUES (1)", false);
-            Assert.Equal(0, ins.ExecSqlScript(db, false));
-            // The table was made in db: dropping it works once.
-            ins.AddSqlScript("DROP TABLE t", true);
-            Assert.Equal(0, ins.ExecSqlScript(db, false));
-            Assert.Equal(1, ins.ExecSqlScript(db, false));
             ins.AddSqlScript("ALTER DATABASE [" + db + "] SET RECOVERY SIMPLE", true);
+            Assert.Equal(0, ins.ExecSqlScript(db, false));
+            Assert.Equal(3, m_si.Instance.GetDatabase(db).Options.RecoveryModel);   // Simple
+            // Every queued line runs.
+            ins.AddSqlScript("ALTER DATABASE [" + db + "] SET RECOVERY FULL", true);
+            ins.AddSqlScript("ALTER DATABASE [" + db + "] SET READ_ONLY", false);
             Assert.Equal(0, ins.ExecSqlScript(null, true));
-            Assert.Equal(0x1800000ul, Options(ins, db) & 0x1800000ul);
+            var o = m_si.Instance.GetDatabase(db).Options;
+            Assert.Equal(1, o.RecoveryModel);                                       // Full
+            Assert.True(o.ReadOnly);
+            // A database that does not exist, or a failing statement.
+            Assert.Equal(1, ins.ExecSqlScript("nosuchdb", false));
             ins.AddSqlScript("FROBNICATE THE SERVER", true);
             Assert.Equal(1, ins.ExecSqlScript(db, false));
         }

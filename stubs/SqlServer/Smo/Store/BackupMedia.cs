@@ -256,7 +256,7 @@ namespace SqlServerStandIn
                     set.DifferentialBaseLsn = db.DiffBaseLsn;
                     set.DifferentialBaseGuid = db.DiffBaseGuid;
                 }
-                SyncPrimary(db);
+                WritePrimary(db);
                 foreach (var f in db.Files)
                 {
                     set.Files.Add(new BackupFileImage { FileId = f.Id, Data = File.ReadAllBytes(SqlStore.LocalPath(f.PhysicalName)) });
@@ -290,7 +290,7 @@ namespace SqlServerStandIn
                 db.LastLogBackupLsn = set.LastLsn;
                 TruncateLog(db);
             }
-            SyncPrimary(db);
+            WritePrimary(db);
         }
 
         static void TruncateLog(DatabaseState db)
@@ -440,25 +440,8 @@ namespace SqlServerStandIn
             CheckRestore(st, req, set);
             var existing = st.Databases.FirstOrDefault(d => SameName(d.Name, req.Database));
             var targets = Targets(st, req, set, existing);
-            DatabaseState db;
-            string content;
-            if (set.BackupType == 2)
-            {
-                db = existing;
-                // Replays the log records the database has not seen yet.
-                string log = Encoding.UTF8.GetString(Unpack(set.Files[0].Data, set.Compressed));
-                content = ReadPrimary(db.PrimaryFile().PhysicalName).Content;
-                foreach (string line in log.Split('\n').Skip(1))
-                {
-                    string[] parts = line.Split('\t');
-                    long lsn;
-                    if (parts.Length == 2 && long.TryParse(parts[0], out lsn) && lsn > db.RestoredLsn)
-                    {
-                        content = Encoding.UTF8.GetString(Convert.FromBase64String(parts[1]));
-                    }
-                }
-            }
-            else
+            DatabaseState db = existing;
+            if (set.BackupType != 2)
             {
                 if (existing != null && set.BackupType == 1)
                 {
@@ -476,9 +459,7 @@ namespace SqlServerStandIn
                     File.WriteAllBytes(SqlStore.LocalPath(targets[img.FileId]), Unpack(img.Data, set.Compressed));
                 }
                 var meta = set.Database.PrimaryFile();
-                var primaryImage = ReadPrimary(targets[meta.Id]);
-                content = primaryImage.Content;
-                db = primaryImage.Database;
+                db = ReadPrimary(targets[meta.Id]);
                 db.Name = req.Database;
                 db.IsSystem = existing != null && existing.IsSystem;
                 db.Id = existing != null ? existing.Id : st.NextDatabaseId++;
@@ -506,7 +487,7 @@ namespace SqlServerStandIn
             if (set.BackupType == 2) db.LastLogBackupLsn = set.LastLsn;
             db.Status = req.NoRecovery ? "RESTORING" : "ONLINE";
             foreach (var s in st.Sessions.Where(s => SameName(s.Database, db.Name))) s.Database = "master";
-            WritePrimary(db, content);
+            WritePrimary(db);
             if (!req.NoRecovery) TruncateLog(db);
             return targets;
         }

@@ -95,13 +95,6 @@ namespace SqlServerStandIn
         public Guid UniqueId;
     }
 
-    /// <summary>What a primary data file holds: the database's catalog entry and its content.</summary>
-    public class PrimaryFileImage
-    {
-        public DatabaseState Database;
-        public string Content = "";         // the database's objects, kept by the T-SQL interpreter
-    }
-
     /// <summary>One backup set of a backup file (the stand-in's own media format).</summary>
     public class BackupSetRecord
     {

@@ -15,7 +15,7 @@ namespace SqlServerStandIn
     {
         static readonly object s_processLock = new object();
         static readonly XmlSerializer s_stateXml = new XmlSerializer(typeof(InstanceState));
-        static readonly XmlSerializer s_primaryXml = new XmlSerializer(typeof(PrimaryFileImage));
+        static readonly XmlSerializer s_primaryXml = new XmlSerializer(typeof(DatabaseState));
         const string PrimaryMagic = "SQLSTANDIN-MDF 1";
         const string LogMagic = "SQLSTANDIN-LDF 1";
 
@@ -303,23 +303,23 @@ namespace SqlServerStandIn
             {
                 Directory.CreateDirectory(Path.GetDirectoryName(SqlStore.LocalPath(f.PhysicalName)));
             }
-            WritePrimary(db, "");
+            WritePrimary(db);
             File.WriteAllText(SqlStore.LocalPath(db.LogFile().PhysicalName), LogMagic + " " + db.FamilyGuid + "\n");
         }
 
-        static void WritePrimary(DatabaseState db, string content)
+        /// <summary>Writes the database's catalog entry into its primary file.</summary>
+        static void WritePrimary(DatabaseState db)
         {
             string path = SqlStore.LocalPath(db.PrimaryFile().PhysicalName);
-            var image = new PrimaryFileImage { Database = db, Content = content ?? "" };
             using (var w = new StreamWriter(path, false, new UTF8Encoding(false)))
             {
                 w.Write(PrimaryMagic + "\n");
-                s_primaryXml.Serialize(w, image);
+                s_primaryXml.Serialize(w, db);
             }
         }
 
         /// <summary>Reads a primary data file; error 5120 when it is missing or not a data file.</summary>
-        internal static PrimaryFileImage ReadPrimary(string windowsPath)
+        internal static DatabaseState ReadPrimary(string windowsPath)
         {
             string path = SqlStore.LocalPath(windowsPath);
             if (!File.Exists(path))
@@ -333,16 +333,8 @@ namespace SqlServerStandIn
             }
             using (var r = new StringReader(text.Substring(PrimaryMagic.Length + 1)))
             {
-                return (PrimaryFileImage)s_primaryXml.Deserialize(r);
+                return (DatabaseState)s_primaryXml.Deserialize(r);
             }
-        }
-
-        /// <summary>Rewrites the catalog entry kept in the primary file, keeping the content.</summary>
-        static void SyncPrimary(DatabaseState db)
-        {
-            string content = "";
-            try { content = ReadPrimary(db.PrimaryFile().PhysicalName).Content; } catch (SqlStoreException) { }
-            WritePrimary(db, content);
         }
 
         static void DeleteFiles(DatabaseState db)
@@ -400,7 +392,7 @@ namespace SqlServerStandIn
                     throw new SqlStoreException(7940, string.Format("System databases master, model, msdb, and tempdb cannot be detached."));
                 }
                 CheckNotInUse(st, db, 3703, string.Format("Cannot detach the database '{0}' because it is currently in use.", db.Name));
-                if (db.Status == "ONLINE") SyncPrimary(db);
+                if (db.Status == "ONLINE") WritePrimary(db);
                 st.Databases.Remove(db);
             });
         }
@@ -420,8 +412,7 @@ namespace SqlServerStandIn
                     throw new SqlStoreException(1813, string.Format("Could not open new database '{0}'. CREATE DATABASE is aborted.", name));
                 }
                 string primaryPath = files.FirstOrDefault(f => f.EndsWith(".mdf", StringComparison.OrdinalIgnoreCase)) ?? files[0];
-                var image = ReadPrimary(primaryPath);
-                var db = image.Database;
+                var db = ReadPrimary(primaryPath);
                 db.Name = name;
                 db.Id = st.NextDatabaseId++;
                 db.Owner = string.IsNullOrEmpty(owner) ? db.Owner : owner;
@@ -464,7 +455,7 @@ namespace SqlServerStandIn
                         throw new SqlStoreException(5120, string.Format("Unable to open the physical file \"{0}\". Operating system error 2: \"2(The system cannot find the file specified.)\".", f.PhysicalName));
                     }
                 }
-                WritePrimary(db, image.Content);
+                WritePrimary(db);
                 st.Databases.Add(db);
                 return db;
             });
@@ -486,7 +477,7 @@ namespace SqlServerStandIn
                 }
                 foreach (var s in st.Sessions.Where(s => SameName(s.Database, db.Name))) s.Database = newName;
                 db.Name = newName;
-                if (db.Status == "ONLINE") SyncPrimary(db);
+                if (db.Status == "ONLINE") WritePrimary(db);
             });
         }
 
@@ -527,7 +518,7 @@ namespace SqlServerStandIn
                     throw new SqlStoreException(5052, "ALTER DATABASE is not permitted while a database is in the Restoring state.");
                 }
                 CheckNotInUse(st, db, 5061, "ALTER DATABASE failed because a lock could not be placed on database '" + db.Name + "'. Try again later.");
-                if (db.Status == "ONLINE") SyncPrimary(db);
+                if (db.Status == "ONLINE") WritePrimary(db);
                 db.Status = "OFFLINE";
             });
         }
@@ -556,7 +547,7 @@ namespace SqlServerStandIn
                 o.ServiceBrokerGuid = db.Options.ServiceBrokerGuid;
                 db.Options = o;
                 db.Lsn++;
-                SyncPrimary(db);
+                WritePrimary(db);
             });
         }
 
@@ -573,7 +564,7 @@ namespace SqlServerStandIn
                     throw new SqlStoreException(15048, "Valid values of the database compatibility level are " + string.Join(", ", valid.Take(valid.Length - 1)) + ", or " + valid.Last() + ".");
                 }
                 db.CompatibilityLevel = level;
-                SyncPrimary(db);
+                WritePrimary(db);
             });
         }
 
@@ -593,7 +584,7 @@ namespace SqlServerStandIn
                 }
                 db.FilestreamDirectoryName = directoryName;
                 db.FilestreamNonTransactedAccess = nonTransactedAccess;
-                SyncPrimary(db);
+                WritePrimary(db);
             });
         }
 
@@ -605,33 +596,7 @@ namespace SqlServerStandIn
                 var db = FindOnline(st, name);
                 db.Options.ServiceBrokerGuid = Guid.NewGuid();
                 db.Options.BrokerEnabled = true;
-                SyncPrimary(db);
-            });
-        }
-
-        /// <summary>What the T-SQL interpreter keeps in a database (its objects and rows), from the primary file.</summary>
-        public string GetContent(string name)
-        {
-            var db = GetDatabase(name);
-            if (db == null) Find(new InstanceState(), name);
-            if (db.Status != "ONLINE") Update(st => FindOnline(st, name));
-            return ReadPrimary(db.PrimaryFile().PhysicalName).Content;
-        }
-
-        /// <summary>Replaces a database's content; the change is a log record that log backups carry.</summary>
-        public void SetContent(string name, string content)
-        {
-            Update(st =>
-            {
-                var db = FindOnline(st, name);
-                if (db.Options.ReadOnly)
-                {
-                    throw new SqlStoreException(3906, string.Format("Failed to update database \"{0}\" because the database is read-only.", db.Name));
-                }
-                db.Lsn++;
-                WritePrimary(db, content);
-                File.AppendAllText(SqlStore.LocalPath(db.LogFile().PhysicalName),
-                    db.Lsn + "\t" + Convert.ToBase64String(Encoding.UTF8.GetBytes(content ?? "")) + "\n");
+                WritePrimary(db);
             });
         }
     }

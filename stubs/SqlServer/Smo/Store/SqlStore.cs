@@ -13,7 +13,6 @@
 //     AttachDatabase(name, files, owner, rebuildLog) (1801, 5120, 1813); RenameDatabase (5030, 1801);
 //     SetOnline / SetOffline; SetOptions(name, options); SetCompatibilityLevel (15048); SetFilestream;
 //     NewBroker; KillSessions(database) / KillSession(spid); UseDatabase(session, name) (911, 942);
-//     GetContent / SetContent (what the interpreter keeps in a database, logged for log backups);
 //     Backup(BackupRequest, StoreOperation) (3201, 3013, 3035, 4208, 4214); Restore(RestoreRequest,
 //     StoreOperation) (3201, 3013, 3101, 3117, 3136, 3154, 4305, 4326, 1834); VerifyBackup;
 //     ReadBackupHeader(file) / ReadFileList(file, n) -> DataTable in RESTORE HEADERONLY / FILELISTONLY

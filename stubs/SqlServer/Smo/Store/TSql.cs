@@ -4,8 +4,7 @@
 // SERVERPROPERTY, DB_ID, DB_NAME, @@VERSION, @@SERVERNAME, @@SPID; ALTER DATABASE SET / MODIFY NAME;
 // BACKUP, RESTORE (HEADERONLY, FILELISTONLY, VERIFYONLY), CREATE DATABASE [FOR ATTACH], DROP
 // DATABASE, KILL, the stored procedures sp_renamedb, sp_detach_db, sp_attach_db, sp_dbcmptlevel,
-// sp_spaceused, sp_delete_database_backuphistory) and simple tables (CREATE TABLE, INSERT, SELECT,
-// DELETE, DROP TABLE) kept as the database's content. Anything else fails with SQL Server's error
+// sp_spaceused, sp_delete_database_backuphistory). Anything else fails with SQL Server's error
 // number (102, 156, 207, 208, 2812, ...). Both fronts use it: SMO's ExecuteNonQuery and the TDS
 // listener.
 using System;
@@ -104,9 +103,9 @@ namespace SqlServerStandIn
     {
         static readonly string[] Keywords =
         {
-            "ADD", "ALTER", "AND", "AS", "BACKUP", "BY", "CHECKPOINT", "CREATE", "DATABASE", "DELETE", "DISK", "DROP",
-            "EXEC", "EXECUTE", "FILE", "FOR", "FROM", "INSERT", "INTO", "KILL", "LOG", "NOT", "NULL", "ON", "OR",
-            "RESTORE", "SELECT", "SET", "TABLE", "TO", "USE", "VALUES", "WHERE", "WITH"
+            "ADD", "ALTER", "AND", "AS", "BACKUP", "CHECKPOINT", "CREATE", "DATABASE", "DISK", "DROP",
+            "EXEC", "EXECUTE", "FILE", "FOR", "FROM", "KILL", "LOG", "NOT", "NULL", "ON", "OR",
+            "RESTORE", "SELECT", "SET", "TO", "USE", "WHERE", "WITH"
         };
 
         readonly SqlSession m_session;
@@ -207,8 +206,6 @@ namespace SqlServerStandIn
                 case "CREATE": m_pos++; Create(); break;
                 case "DROP": m_pos++; Drop(); break;
                 case "KILL": m_pos++; Kill(); break;
-                case "INSERT": m_pos++; Insert(); break;
-                case "DELETE": m_pos++; Delete(); break;
                 case "SET": m_pos++; SessionSet(); break;
                 default:
                     if (Keywords.Contains(t.Text.ToUpperInvariant())) throw Syntax();
@@ -305,28 +302,18 @@ namespace SqlServerStandIn
 
         bool IsStatementStart()
         {
-            string[] starts = { "USE", "SELECT", "EXEC", "EXECUTE", "ALTER", "BACKUP", "RESTORE", "CREATE", "DROP", "KILL", "INSERT", "DELETE", "CHECKPOINT", "SET" };
+            string[] starts = { "USE", "SELECT", "EXEC", "EXECUTE", "ALTER", "BACKUP", "RESTORE", "CREATE", "DROP", "KILL", "CHECKPOINT", "SET" };
             return Peek.Kind == 'w' && starts.Contains(Peek.Text.ToUpperInvariant());
         }
 
-        /// <summary>sp_spaceused: the current database's size and unallocated space, then its reserved space.</summary>
+        /// <summary>sp_spaceused: the current database's size (data and log files).</summary>
         void SpaceUsed()
         {
             DatabaseState db = CurrentDatabase();
-            long dataKB = db.Files.Where(f => f.Type == "D").Sum(f => f.SizeKB), logKB = db.Files.Where(f => f.Type == "L").Sum(f => f.SizeKB);
-            long contentKB = (Encoding.UTF8.GetByteCount(m_inst.GetContent(db.Name)) + 8191) / 8192 * 8;
-            long reserved = Math.Min(dataKB, 1024 + contentKB);
-            var t1 = new DataTable();
-            t1.Columns.Add("database_name", typeof(string));
-            t1.Columns.Add("database_size", typeof(string));
-            t1.Columns.Add("unallocated space", typeof(string));
-            t1.Rows.Add(db.Name, ((dataKB + logKB) / 1024.0).ToString("0.00", CultureInfo.InvariantCulture) + " MB",
-                ((dataKB - reserved) / 1024.0).ToString("0.00", CultureInfo.InvariantCulture) + " MB");
-            m_result.Tables.Add(t1);
-            var t2 = new DataTable();
-            foreach (string c in new[] { "reserved", "data", "index_size", "unused" }) t2.Columns.Add(c, typeof(string));
-            t2.Rows.Add(reserved + " KB", (reserved / 2) + " KB", (reserved / 4) + " KB", (reserved - reserved / 2 - reserved / 4) + " KB");
-            m_result.Tables.Add(t2);
+            var t = new DataTable();
+            t.Columns.Add("database_size", typeof(string));
+            t.Rows.Add((db.Files.Sum(f => f.SizeKB) / 1024.0).ToString("0.00", CultureInfo.InvariantCulture) + " MB");
+            m_result.Tables.Add(t);
         }
 
         DatabaseState CurrentDatabase()

@@ -1,5 +1,5 @@
 // Stand-in for SQL Server: SELECT for the T-SQL interpreter: the catalog views with SQL Server's
-// column names and types, the server functions, and the tables kept in a database's content.
+// column names and types, and the server functions.
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -12,8 +12,6 @@ namespace SqlServerStandIn
     {
         class Item
         {
-            public bool Star;
-            public bool Count;          // COUNT(*)
             public string Column;       // a column of the source
             public object Value;        // a constant (literal or function)
             public string Alias;
@@ -31,14 +29,7 @@ namespace SqlServerStandIn
             do
             {
                 var item = new Item();
-                if (Accept("*")) item.Star = true;
-                else if (Peek.Is("COUNT") && m_tok[m_pos + 1].Text == "(" && m_tok[m_pos + 2].Text == "*")
-                {
-                    m_pos += 3;
-                    Expect(")");
-                    item.Count = true;
-                }
-                else if (Peek.Kind == 's' || Peek.Kind == 'n' || Peek.Is("NULL") || (Peek.Kind == 'w' && (Peek.Text.StartsWith("@@") || m_tok[m_pos + 1].Text == "(")))
+                if (Peek.Kind == 's' || Peek.Kind == 'n' || Peek.Is("NULL") || (Peek.Kind == 'w' && (Peek.Text.StartsWith("@@") || m_tok[m_pos + 1].Text == "(")))
                     item.Value = Literal();
                 else item.Column = Name().Last();
                 if (Accept("AS")) item.Alias = Ident();
@@ -59,43 +50,11 @@ namespace SqlServerStandIn
             }
             foreach (Condition c in conditions) { Check(source, c.Left); Check(source, c.Right); }
             IEnumerable<DataRow> rows = source.Rows.Cast<DataRow>().Where(r => conditions.All(c => Holds(r, c)));
-            if (Accept("ORDER"))
-            {
-                Expect("BY");
-                string col = Name().Last();
-                Check(source, new Item { Column = col });
-                bool desc = Accept("DESC");
-                if (!desc) Accept("ASC");
-                rows = desc ? rows.OrderByDescending(r => r[col] as IComparable) : rows.OrderBy(r => r[col] as IComparable);
-            }
 
             var result = new DataTable("Table" + m_result.Tables.Count);
-            if (items.Any(i => i.Count))
-            {
-                Item other = items.FirstOrDefault(i => !i.Count && i.Value == null);
-                if (other != null)
-                {
-                    throw Error(8120, "Column '" + (other.Column ?? "*") + "' is invalid in the select list because it is not contained in either an aggregate function or the GROUP BY clause.");
-                }
-                int n = rows.Count();
-                foreach (Item i in items) result.Columns.Add(Unique(result, i.Alias ?? ""), i.Count ? typeof(int) : (i.Value ?? 0).GetType());
-                result.Rows.Add(items.Select(i => i.Count ? n : i.Value ?? DBNull.Value).ToArray());
-                m_result.Tables.Add(result);
-                return;
-            }
             var getters = new List<Func<DataRow, object>>();
             foreach (Item item in items)
             {
-                if (item.Star)
-                {
-                    foreach (DataColumn dc in source.Columns)
-                    {
-                        var c = result.Columns.Add(dc.ColumnName, dc.DataType);
-                        c.MaxLength = dc.MaxLength;
-                        getters.Add(r => r[dc]);
-                    }
-                    continue;
-                }
                 if (item.Column != null)
                 {
                     Check(source, item);
@@ -290,9 +249,8 @@ namespace SqlServerStandIn
                         if (m_inst.VersionMajor >= 11) return FilestreamOptions(st);
                         break;
                 }
-                throw Error(208, "Invalid object name '" + string.Join(".", parts) + "'.");
             }
-            return UserTable(scope.Name, obj, parts);
+            throw Error(208, "Invalid object name '" + string.Join(".", parts) + "'.");
         }
 
         static DataTable Table(params object[] columns)
