@@ -551,7 +551,7 @@ namespace SqlServerStandIn
             });
         }
 
-        /// <summary>ALTER DATABASE SET COMPATIBILITY_LEVEL (sp_dbcmptlevel): error 15048 outside the version's range.</summary>
+        /// <summary>ALTER DATABASE SET COMPATIBILITY_LEVEL (SMO's Database.Alter): error 15048 outside the version's range.</summary>
         public void SetCompatibilityLevel(string name, int level)
         {
             Update(st =>

@@ -1,11 +1,10 @@
 // Stand-in for SQL Server: the T-SQL interpreter of the store. It runs the statement shapes that the
-// project sends (USE, CHECKPOINT, SELECT from the catalog views sys.databases, sys.master_files,
-// sys.database_files, sys.data_spaces, sys.database_filestream_options and sysprocesses,
-// SERVERPROPERTY, DB_ID, DB_NAME, @@VERSION, @@SERVERNAME, @@SPID; ALTER DATABASE SET / MODIFY NAME;
-// BACKUP, RESTORE (HEADERONLY, FILELISTONLY, VERIFYONLY), CREATE DATABASE [FOR ATTACH], DROP
-// DATABASE, KILL, the stored procedures sp_renamedb, sp_detach_db, sp_attach_db, sp_dbcmptlevel,
-// sp_spaceused, sp_delete_database_backuphistory). Anything else fails with SQL Server's error
-// number (102, 156, 207, 208, 2812, ...). Both fronts use it: SMO's ExecuteNonQuery and the TDS
+// project sends (USE, CHECKPOINT, SELECT from the catalog views sys.databases, sys.database_files,
+// sys.data_spaces, sys.database_filestream_options and sysprocesses with = and != conditions,
+// SERVERPROPERTY('ProductVersion'), DB_ID; ALTER DATABASE SET; BACKUP DATABASE, RESTORE DATABASE,
+// CREATE DATABASE [FOR ATTACH], DROP DATABASE, KILL, the stored procedures sp_renamedb,
+// sp_detach_db, sp_spaceused, sp_delete_database_backuphistory). Anything else fails with SQL
+// Server's error number (102, 156, 207, 208, 2812, ...). Both fronts use it: SMO's ExecuteNonQuery and the TDS
 // listener.
 using System;
 using System.Collections.Generic;
@@ -42,12 +41,6 @@ namespace SqlServerStandIn
                 char c = sql[i];
                 if (char.IsWhiteSpace(c)) { i++; continue; }
                 if (c == '-' && i + 1 < sql.Length && sql[i + 1] == '-') { while (i < sql.Length && sql[i] != '\n') i++; continue; }
-                if (c == '/' && i + 1 < sql.Length && sql[i + 1] == '*')
-                {
-                    int end = sql.IndexOf("*/", i + 2, StringComparison.Ordinal);
-                    i = end < 0 ? sql.Length : end + 2;
-                    continue;
-                }
                 if (c == '\'' || ((c == 'N' || c == 'n') && i + 1 < sql.Length && sql[i + 1] == '\''))
                 {
                     i += c == '\'' ? 1 : 2;
@@ -70,7 +63,7 @@ namespace SqlServerStandIn
                     continue;
                 }
                 string two = i + 1 < sql.Length ? sql.Substring(i, 2) : "";
-                if (two == "!=" || two == "<>" || two == "<=" || two == ">=") { list.Add(new TSqlToken { Kind = 'p', Text = two }); i += 2; continue; }
+                if (two == "!=" || two == "<>") { list.Add(new TSqlToken { Kind = 'p', Text = two }); i += 2; continue; }
                 list.Add(new TSqlToken { Kind = 'p', Text = c.ToString() });
                 i++;
             }
@@ -104,7 +97,7 @@ namespace SqlServerStandIn
         static readonly string[] Keywords =
         {
             "ADD", "ALTER", "AND", "AS", "BACKUP", "CHECKPOINT", "CREATE", "DATABASE", "DISK", "DROP",
-            "EXEC", "EXECUTE", "FILE", "FOR", "FROM", "KILL", "LOG", "NOT", "NULL", "ON", "OR",
+            "EXEC", "EXECUTE", "FILE", "FOR", "FROM", "KILL", "LOG", "NULL", "ON", "OR",
             "RESTORE", "SELECT", "SET", "TO", "USE", "WHERE", "WITH"
         };
 
@@ -170,7 +163,7 @@ namespace SqlServerStandIn
             if (t.Kind == 'n') { m_pos++; return Number(t.Text); }
             if (t.Kind == 'p' && t.Text == "-" && m_tok[m_pos + 1].Kind == 'n') { m_pos += 2; return -(decimal)Convert.ToDecimal(Number(m_tok[m_pos - 1].Text)); }
             if (t.Is("NULL")) { m_pos++; return null; }
-            if (t.Kind == 'w' && (t.Text.StartsWith("@@") || m_tok[m_pos + 1].Text == "(")) return Function();
+            if (t.Kind == 'w' && m_tok[m_pos + 1].Text == "(") return Function();
             throw Syntax();
         }
 
@@ -206,22 +199,12 @@ namespace SqlServerStandIn
                 case "CREATE": m_pos++; Create(); break;
                 case "DROP": m_pos++; Drop(); break;
                 case "KILL": m_pos++; Kill(); break;
-                case "SET": m_pos++; SessionSet(); break;
                 default:
                     if (Keywords.Contains(t.Text.ToUpperInvariant())) throw Syntax();
                     // A bare word at the start of a batch is a procedure call, as in SQL Server.
                     if (m_pos == 0) { Exec(); break; }
                     throw Syntax();
             }
-        }
-
-        /// <summary>SET NOCOUNT / ANSI_* / QUOTED_IDENTIFIER ... ON|OFF: session settings, accepted.</summary>
-        void SessionSet()
-        {
-            string[] known = { "NOCOUNT", "ANSI_NULLS", "ANSI_PADDING", "ANSI_WARNINGS", "ARITHABORT", "CONCAT_NULL_YIELDS_NULL", "QUOTED_IDENTIFIER", "NUMERIC_ROUNDABORT", "XACT_ABORT", "IMPLICIT_TRANSACTIONS" };
-            string name = Ident();
-            if (!known.Contains(name.ToUpperInvariant())) throw Error(195, "'" + name + "' is not a recognized SET option.", 15);
-            if (!Accept("ON") && !Accept("OFF")) throw Syntax();
         }
 
         void Kill()
@@ -246,7 +229,7 @@ namespace SqlServerStandIn
             {
                 do
                 {
-                    if (Peek.Kind == 'w' && Peek.Text.StartsWith("@") && !Peek.Text.StartsWith("@@"))
+                    if (Peek.Kind == 'w' && Peek.Text.StartsWith("@"))
                     {
                         string p = Next().Text;
                         Expect("=");
@@ -271,16 +254,6 @@ namespace SqlServerStandIn
                     RequireArgs(proc, arg(0, "@dbname"));
                     m_inst.DetachDatabase(arg(0, "@dbname"));
                     break;
-                case "sp_attach_db":
-                    RequireArgs(proc, arg(0, "@dbname"), arg(1, "@filename1"));
-                    var files = new List<string>();
-                    for (int i = 1; i <= 16 && arg(i, "@filename" + i) != null; i++) files.Add(arg(i, "@filename" + i));
-                    m_inst.AttachDatabase(arg(0, "@dbname"), files, m_session.Login, false);
-                    break;
-                case "sp_dbcmptlevel":
-                    RequireArgs(proc, arg(0, "@dbname"), arg(1, "@new_cmptlevel"));
-                    m_inst.SetCompatibilityLevel(arg(0, "@dbname"), int.Parse(arg(1, "@new_cmptlevel")));
-                    break;
                 case "sp_delete_database_backuphistory":
                     RequireArgs(proc, arg(0, "@database_name"));
                     break;   // the stand-in keeps no backup history in msdb: nothing to delete
@@ -302,7 +275,7 @@ namespace SqlServerStandIn
 
         bool IsStatementStart()
         {
-            string[] starts = { "USE", "SELECT", "EXEC", "EXECUTE", "ALTER", "BACKUP", "RESTORE", "CREATE", "DROP", "KILL", "CHECKPOINT", "SET" };
+            string[] starts = { "USE", "SELECT", "EXEC", "EXECUTE", "ALTER", "BACKUP", "RESTORE", "CREATE", "DROP", "KILL", "CHECKPOINT" };
             return Peek.Kind == 'w' && starts.Contains(Peek.Text.ToUpperInvariant());
         }
 

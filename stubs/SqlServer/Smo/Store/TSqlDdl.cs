@@ -1,11 +1,8 @@
 // Stand-in for SQL Server: the T-SQL interpreter's statements that change the server: ALTER
-// DATABASE, BACKUP, RESTORE, CREATE / DROP DATABASE.
+// DATABASE SET, BACKUP DATABASE, RESTORE DATABASE, CREATE / DROP DATABASE.
 using System;
 using System.Collections.Generic;
-using System.Data;
-using System.Globalization;
 using System.Linq;
-using System.Text;
 
 namespace SqlServerStandIn
 {
@@ -30,18 +27,12 @@ namespace SqlServerStandIn
             { "CURSOR_CLOSE_ON_COMMIT", "CloseCursorsOnCommitEnabled" }, { "CONCAT_NULL_YIELDS_NULL", "ConcatenateNullYieldsNull" },
             { "DB_CHAINING", "DatabaseOwnershipChaining" }, { "DATE_CORRELATION_OPTIMIZATION", "DateCorrelationOptimization" },
             { "NUMERIC_ROUNDABORT", "NumericRoundAbortEnabled" }, { "QUOTED_IDENTIFIER", "QuotedIdentifiersEnabled" },
-            { "RECURSIVE_TRIGGERS", "RecursiveTriggersEnabled" }, { "TRUSTWORTHY", "Trustworthy" },
+            { "RECURSIVE_TRIGGERS", "RecursiveTriggersEnabled" },
         };
 
         void AlterDatabase()
         {
             string name = Ident();
-            if (Accept("MODIFY"))
-            {
-                Expect("NAME"); Expect("=");
-                m_inst.RenameDatabase(name, Ident());
-                return;
-            }
             Expect("SET");
             var actions = new List<Action>();
             DatabaseState db = m_inst.GetDatabase(name);
@@ -83,11 +74,6 @@ namespace SqlServerStandIn
                         else { Expect("SIMPLE"); o.IsParameterizationForced = false; }
                         options = true;
                         break;
-                    case "CURSOR_DEFAULT":
-                        if (Accept("LOCAL")) o.LocalCursorsDefault = true;
-                        else { Expect("GLOBAL"); o.LocalCursorsDefault = false; }
-                        options = true;
-                        break;
                     case "PAGE_VERIFY":
                         o.PageVerify = Choice("NONE", "TORN_PAGE_DETECTION", "CHECKSUM");
                         options = true;
@@ -95,11 +81,6 @@ namespace SqlServerStandIn
                     case "RECOVERY":
                         o.RecoveryModel = Choice("", "FULL", "BULK_LOGGED", "SIMPLE");
                         options = true;
-                        break;
-                    case "COMPATIBILITY_LEVEL":
-                        Expect("=");
-                        int level = Convert.ToInt32(Literal());
-                        actions.Add(() => m_inst.SetCompatibilityLevel(name, level));
                         break;
                     case "FILESTREAM":
                         Filestream(name, db, actions);
@@ -167,7 +148,7 @@ namespace SqlServerStandIn
             return devices;
         }
 
-        /// <summary>WITH options: name [= value] or MOVE 'a' TO 'b', comma separated.</summary>
+        /// <summary>WITH options: name [= value], comma separated.</summary>
         List<KeyValuePair<string, object>> WithOptions()
         {
             var list = new List<KeyValuePair<string, object>>();
@@ -175,15 +156,7 @@ namespace SqlServerStandIn
             do
             {
                 string opt = Next().Text.ToUpperInvariant();
-                object value = null;
-                if (opt == "MOVE")
-                {
-                    string logical = Convert.ToString(Literal());
-                    Expect("TO");
-                    value = new KeyValuePair<string, string>(logical, Convert.ToString(Literal()));
-                }
-                else if (Accept("=")) value = Literal();
-                list.Add(new KeyValuePair<string, object>(opt, value));
+                list.Add(new KeyValuePair<string, object>(opt, Accept("=") ? Literal() : null));
             } while (Accept(","));
             return list;
         }
@@ -198,34 +171,20 @@ namespace SqlServerStandIn
         void Backup()
         {
             var req = new BackupRequest { UserName = m_session.Login };
-            if (Accept("LOG")) req.Action = 2;
-            else Expect("DATABASE");
+            Expect("DATABASE");
             req.Database = Ident();
             Expect("TO");
             req.Devices = Devices();
             var with = WithOptions();
-            int major = m_inst.VersionMajor;
             foreach (var w in with)
             {
                 switch (w.Key)
                 {
-                    case "INIT": case "FORMAT": req.Initialize = true; break;
-                    case "NOINIT": case "NOFORMAT": case "SKIP": case "NOSKIP": case "REWIND": case "NOREWIND":
-                    case "UNLOAD": case "NOUNLOAD": case "STATS": case "CHECKSUM": case "NO_CHECKSUM": case "COPY_ONLY":
-                    case "CONTINUE_AFTER_ERROR": case "STOP_ON_ERROR": case "NO_TRUNCATE": case "NORECOVERY":
-                    case "MEDIANAME": case "MEDIADESCRIPTION": case "RETAINDAYS":
+                    case "NOINIT": case "NOFORMAT": case "SKIP": case "NOREWIND": case "NOUNLOAD": case "STATS":
                         break;
                     case "NAME": req.Name = Convert.ToString(w.Value); break;
-                    case "DESCRIPTION": req.Description = Convert.ToString(w.Value); break;
-                    case "EXPIREDATE": req.ExpirationDate = DateTime.Parse(Convert.ToString(w.Value), CultureInfo.InvariantCulture); break;
-                    case "DIFFERENTIAL": req.Incremental = true; break;
-                    case "COMPRESSION": case "NO_COMPRESSION":
-                        if (major < 10) throw Error(155, "'" + w.Key + "' is not a recognized BACKUP option.", 15);
-                        req.Compression = w.Key == "COMPRESSION";
-                        break;
-                    case "TRUNCATE_ONLY": case "NO_LOG":
-                        if (major >= 10 || req.Action != 2) throw Error(155, "'" + w.Key + "' is not a recognized BACKUP option.", 15);
-                        req.TruncateOnly = true;
+                    case "NO_COMPRESSION":
+                        if (m_inst.VersionMajor < 10) throw Error(155, "'" + w.Key + "' is not a recognized BACKUP option.", 15);
                         break;
                     default:
                         throw Error(155, "'" + w.Key + "' is not a recognized BACKUP option.", 15);
@@ -236,46 +195,19 @@ namespace SqlServerStandIn
 
         void Restore()
         {
-            if (Accept("HEADERONLY") || Accept("FILELISTONLY") || Accept("VERIFYONLY"))
-            {
-                string kind = m_tok[m_pos - 1].Text.ToUpperInvariant();
-                Expect("FROM");
-                List<string> devices = Devices();
-                var with = WithOptions();
-                int file = with.Where(w => w.Key == "FILE").Select(w => Convert.ToInt32(w.Value)).DefaultIfEmpty(1).First();
-                if (kind == "HEADERONLY") m_result.Tables.Add(m_inst.ReadBackupHeader(devices[0]));
-                else if (kind == "FILELISTONLY") m_result.Tables.Add(m_inst.ReadFileList(devices[0], file));
-                else
-                {
-                    string message;
-                    if (!m_inst.VerifyBackup(devices, file, out message))
-                    {
-                        throw new SqlStoreException(3013, message ?? "VERIFY DATABASE is terminating abnormally.");
-                    }
-                }
-                return;
-            }
             var req = new RestoreRequest { UserName = m_session.Login };
-            if (Accept("LOG")) req.Action = 4;
-            else Expect("DATABASE");
+            Expect("DATABASE");
             req.Database = Ident();
             Expect("FROM");
             req.Devices = Devices();
-            var with2 = WithOptions();
-            foreach (var w in with2)
+            var with = WithOptions();
+            foreach (var w in with)
             {
                 switch (w.Key)
                 {
                     case "FILE": req.FileNumber = Convert.ToInt32(w.Value); break;
                     case "REPLACE": req.Replace = true; break;
-                    case "NORECOVERY": req.NoRecovery = true; break;
-                    case "RECOVERY": req.NoRecovery = false; break;
-                    case "MOVE":
-                        var move = (KeyValuePair<string, string>)w.Value;
-                        req.Relocate[move.Key] = move.Value;
-                        break;
-                    case "STATS": case "NOUNLOAD": case "UNLOAD": case "REWIND": case "NOREWIND": case "CHECKSUM":
-                    case "NO_CHECKSUM": case "KEEP_REPLICATION": case "CONTINUE_AFTER_ERROR": case "STOP_ON_ERROR":
+                    case "STATS": case "NOUNLOAD":
                         break;
                     default:
                         throw Error(155, "'" + w.Key + "' is not a recognized RESTORE option.", 15);
@@ -286,7 +218,7 @@ namespace SqlServerStandIn
                 throw new SqlStoreException(3108, "To restore the master database, the server must be running in single-user mode. For information about starting in single-user mode, see \"How to: Start an Instance of SQL Server (sqlservr.exe)\" in Books Online.")
                     .Then(3013, "RESTORE DATABASE is terminating abnormally.");
             }
-            m_inst.Restore(req, Operation(with2));
+            m_inst.Restore(req, Operation(with));
         }
 
         // ------------------------------------------------------------ CREATE / DROP

@@ -29,7 +29,7 @@ namespace SqlServerStandIn
             do
             {
                 var item = new Item();
-                if (Peek.Kind == 's' || Peek.Kind == 'n' || Peek.Is("NULL") || (Peek.Kind == 'w' && (Peek.Text.StartsWith("@@") || m_tok[m_pos + 1].Text == "(")))
+                if (Peek.Kind == 's' || Peek.Kind == 'n' || Peek.Is("NULL") || (Peek.Kind == 'w' && m_tok[m_pos + 1].Text == "("))
                     item.Value = Literal();
                 else item.Column = Name().Last();
                 if (Accept("AS")) item.Alias = Ident();
@@ -88,15 +88,8 @@ namespace SqlServerStandIn
         Condition ParseCondition()
         {
             var c = new Condition { Left = Operand() };
-            if (Accept("IS"))
-            {
-                c.Op = Accept("NOT") ? "IS NOT" : "IS";
-                Expect("NULL");
-                c.Right = new Item();
-                return c;
-            }
             TSqlToken t = Next();
-            if (t.Kind != 'p' || !new[] { "=", "!=", "<>", "<", ">", "<=", ">=" }.Contains(t.Text)) { m_pos--; throw Syntax(); }
+            if (t.Kind != 'p' || !new[] { "=", "!=", "<>" }.Contains(t.Text)) { m_pos--; throw Syntax(); }
             c.Op = t.Text;
             c.Right = Operand();
             return c;
@@ -104,7 +97,7 @@ namespace SqlServerStandIn
 
         Item Operand()
         {
-            if (Peek.Kind == 'i' || (Peek.Kind == 'w' && !Peek.Text.StartsWith("@@") && m_tok[m_pos + 1].Text != "(" && !Peek.Is("NULL")))
+            if (Peek.Kind == 'i' || (Peek.Kind == 'w' && m_tok[m_pos + 1].Text != "(" && !Peek.Is("NULL")))
                 return new Item { Column = Name().Last() };
             return new Item { Value = Literal() };
         }
@@ -120,22 +113,9 @@ namespace SqlServerStandIn
         static bool Holds(DataRow r, Condition c)
         {
             object a = c.Left.Column != null ? r[c.Left.Column] : c.Left.Value;
-            if (a is DBNull) a = null;
-            if (c.Op == "IS") return a == null;
-            if (c.Op == "IS NOT") return a != null;
             object b = c.Right.Column != null ? r[c.Right.Column] : c.Right.Value;
-            if (b is DBNull) b = null;
-            if (a == null || b == null) return false;
-            int cmp = Compare(a, b);
-            switch (c.Op)
-            {
-                case "=": return cmp == 0;
-                case "<": return cmp < 0;
-                case ">": return cmp > 0;
-                case "<=": return cmp <= 0;
-                case ">=": return cmp >= 0;
-                default: return cmp != 0;
-            }
+            if (a == null || b == null || a is DBNull || b is DBNull) return false;
+            return (Compare(a, b) == 0) == (c.Op == "=");
         }
 
         /// <summary>Numbers as numbers; strings case-insensitively with trailing blanks ignored (the default collation).</summary>
@@ -166,14 +146,6 @@ namespace SqlServerStandIn
         {
             TSqlToken t = Next();
             string name = t.Text.ToUpperInvariant();
-            switch (name)
-            {
-                case "@@VERSION":
-                    return "Microsoft SQL Server " + VersionYear() + " - " + m_inst.Version + " (X64) (stand-in)";
-                case "@@SERVERNAME": return m_inst.ServerName;
-                case "@@SPID": return (short)m_session.Spid;
-            }
-            if (name.StartsWith("@@")) throw Error(137, "Must declare the scalar variable \"" + t.Text + "\".", 15);
             Expect("(");
             var args = new List<object>();
             if (!Accept(")"))
@@ -184,41 +156,16 @@ namespace SqlServerStandIn
             switch (name)
             {
                 case "SERVERPROPERTY":
-                    string prop = args.Count == 1 ? Convert.ToString(args[0]) : "";
-                    switch (prop.ToUpperInvariant())
-                    {
-                        case "PRODUCTVERSION": return m_inst.Version;
-                        case "PRODUCTLEVEL": return "SP" + (m_inst.VersionMajor == 9 ? "4" : "3");
-                        case "EDITION": return "Enterprise Edition (64-bit)";
-                        case "ENGINEEDITION": return 3;
-                        case "SERVERNAME": return m_inst.ServerName;
-                        case "MACHINENAME": return SqlStore.MachineName;
-                        case "INSTANCENAME": return m_inst.Name == SqlStore.DefaultInstance ? null : m_inst.Name;
-                        case "ISSINGLEUSER": return m_inst.Snapshot().SingleUser ? 1 : 0;
-                        case "COLLATION": return "SQL_Latin1_General_CP1_CI_AS";
-                        default: return null;
-                    }
+                    // ProductVersion; any other property name gives NULL, as SQL Server does for unknown ones.
+                    bool version = args.Count == 1 && "ProductVersion".Equals(Convert.ToString(args[0]), StringComparison.OrdinalIgnoreCase);
+                    return version ? m_inst.Version : null;
                 case "DB_ID":
                     if (args.Count == 0) return CurrentDatabase().Id;
                     var db = m_inst.GetDatabase(Convert.ToString(args[0]));
                     return db == null ? null : (object)db.Id;
-                case "DB_NAME":
-                    if (args.Count == 0) return m_session.Database;
-                    int id = Convert.ToInt32(args[0]);
-                    var byId = m_inst.Snapshot().Databases.FirstOrDefault(d => d.Id == id);
-                    return byId == null ? null : byId.Name;
-                case "SUSER_SNAME":
-                case "SUSER_NAME":
-                    return m_session.Login;
                 default:
                     throw Error(195, "'" + t.Text + "' is not a recognized built-in function name.", 15);
             }
-        }
-
-        string VersionYear()
-        {
-            int major = m_inst.VersionMajor;
-            return major == 9 ? "2005" : major == 11 ? "2012" : m_inst.Version.StartsWith("10.50") ? "2008 R2" : "2008";
         }
 
         // ------------------------------------------------------------ sources
@@ -240,10 +187,8 @@ namespace SqlServerStandIn
                 switch (obj)
                 {
                     case "databases": return Databases(st);
-                    case "master_files": return Files(st.Databases, true);
-                    case "database_files": return Files(new List<DatabaseState> { scope }, false);
-                    case "data_spaces":
-                    case "filegroups": return DataSpaces(scope);
+                    case "database_files": return Files(scope);
+                    case "data_spaces": return DataSpaces(scope);
                     case "sysprocesses": return Processes(st);
                     case "database_filestream_options":
                         if (m_inst.VersionMajor >= 11) return FilestreamOptions(st);
@@ -309,27 +254,21 @@ namespace SqlServerStandIn
                 .OrderBy(g => g.Equals("PRIMARY", StringComparison.OrdinalIgnoreCase) ? 0 : 1).ToList();
         }
 
-        /// <summary>sys.master_files (with database_id) or sys.database_files.</summary>
-        static DataTable Files(List<DatabaseState> dbs, bool master)
+        /// <summary>sys.database_files of one database.</summary>
+        static DataTable Files(DatabaseState d)
         {
             Type s = typeof(string), i = typeof(int), y = typeof(byte), b = typeof(bool);
-            DataTable t = Table("database_id", i, "file_id", i, "file_guid", typeof(Guid), "type", y, "type_desc", s,
+            DataTable t = Table("file_id", i, "file_guid", typeof(Guid), "type", y, "type_desc", s,
                 "data_space_id", i, "name", s, "physical_name", s, "state", y, "state_desc", s, "size", i, "max_size", i,
                 "growth", i, "is_media_read_only", b, "is_read_only", b, "is_sparse", b, "is_percent_growth", b);
-            if (!master) t.Columns.Remove("database_id");
-            foreach (DatabaseState d in dbs.OrderBy(x => x.Id))
+            List<string> groups = FileGroups(d);
+            foreach (DatabaseFileState f in d.Files.OrderBy(x => x.Id))
             {
-                List<string> groups = FileGroups(d);
-                foreach (DatabaseFileState f in d.Files.OrderBy(x => x.Id))
-                {
-                    bool log = f.Type == "L";
-                    int space = log ? 0 : groups.FindIndex(g => g.Equals(f.FileGroup ?? "PRIMARY", StringComparison.OrdinalIgnoreCase)) + 1;
-                    var row = new List<object> { f.Id, f.UniqueId, (byte)(log ? 1 : 0), log ? "LOG" : "ROWS", space, f.LogicalName,
-                        f.PhysicalName, (byte)(d.Status == "OFFLINE" ? 6 : 0), d.Status == "OFFLINE" ? "OFFLINE" : "ONLINE",
-                        (int)(f.SizeKB / 8), -1, log ? 10 : 128, false, false, false, log };
-                    if (master) row.Insert(0, d.Id);
-                    t.Rows.Add(row.ToArray());
-                }
+                bool log = f.Type == "L";
+                int space = log ? 0 : groups.FindIndex(g => g.Equals(f.FileGroup ?? "PRIMARY", StringComparison.OrdinalIgnoreCase)) + 1;
+                t.Rows.Add(f.Id, f.UniqueId, (byte)(log ? 1 : 0), log ? "LOG" : "ROWS", space, f.LogicalName,
+                    f.PhysicalName, (byte)(d.Status == "OFFLINE" ? 6 : 0), d.Status == "OFFLINE" ? "OFFLINE" : "ONLINE",
+                    (int)(f.SizeKB / 8), -1, log ? 10 : 128, false, false, false, log);
             }
             return t;
         }
