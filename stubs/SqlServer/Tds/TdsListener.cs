@@ -329,7 +329,6 @@ namespace SqlServerTds
                 case 0x10: Login7(msg); break;
                 case 0x11: Sspi(msg); break;
                 case 0x01: Batch(msg); break;
-                case 0x0E: Transaction(); break;
                 default:
                     var w = new TdsWriter(this, m_conn);
                     w.Error(new SqlStoreError { Number = 40000 + type, Class = 16, State = 1, Message = "The stand-in does not handle TDS packet type " + type + "." }, m_conn.Instance.ServerName);
@@ -489,13 +488,6 @@ namespace SqlServerTds
             w.Info(5703, 10, "Changed language setting to us_english.", m_conn.Instance.ServerName);
             w.LoginAck(ackVersion, "Microsoft SQL Server", v);
             w.EnvChange(4, m_conn.PacketSize.ToString(), "4096");
-            w.Done(0, 0, 0);
-            w.Flush(0x04);
-        }
-
-        void Transaction()
-        {
-            var w = new TdsWriter(this, m_conn);
             w.Done(0, 0, 0);
             w.Flush(0x04);
         }

@@ -12,7 +12,6 @@ namespace SqlServerTds
     {
         // Latin1_General_CI_AS: LCID 0x0409, flags 0xD0, sort id 0x34.
         public static readonly byte[] Collation = { 0x09, 0x04, 0xD0, 0x00, 0x34 };
-        static readonly DateTime Epoch = new DateTime(1900, 1, 1);
 
         readonly TdsSession m_session;
         readonly TdsConnection m_conn;
@@ -102,29 +101,23 @@ namespace SqlServerTds
             B(0xFD); U16(status); U16(curCmd); U64(rowCount);
         }
 
-        enum Kind { NVarChar, Int, SmallInt, TinyInt, BigInt, Bit, DateTime, Decimal, Guid }
+        enum Kind { NVarChar, Int, SmallInt, TinyInt, Bit }
 
         static Kind KindOf(Type t)
         {
             if (t == typeof(int)) return Kind.Int;
             if (t == typeof(short)) return Kind.SmallInt;
             if (t == typeof(byte)) return Kind.TinyInt;
-            if (t == typeof(long)) return Kind.BigInt;
             if (t == typeof(bool)) return Kind.Bit;
-            if (t == typeof(DateTime)) return Kind.DateTime;
-            if (t == typeof(decimal)) return Kind.Decimal;
-            if (t == typeof(Guid)) return Kind.Guid;
             return Kind.NVarChar;
         }
 
         /// <summary>COLMETADATA and ROW tokens: .NET column types map to SQL Server's (string nvarchar,
-        /// int, short smallint, byte tinyint, long bigint, bool bit, DateTime datetime, decimal
-        /// numeric(38, s), Guid uniqueidentifier), every column nullable.</summary>
+        /// int, short smallint, byte tinyint, bool bit), every column nullable.</summary>
         public void ResultSet(DataTable t)
         {
             int n = t.Columns.Count;
             var kinds = new Kind[n];
-            var scales = new byte[n];
             B(0x81);
             U16(n);
             for (int c = 0; c < n; c++)
@@ -140,25 +133,18 @@ namespace SqlServerTds
                     case Kind.Int: B(0x26); B(4); break;
                     case Kind.SmallInt: B(0x26); B(2); break;
                     case Kind.TinyInt: B(0x26); B(1); break;
-                    case Kind.BigInt: B(0x26); B(8); break;
                     case Kind.Bit: B(0x68); B(1); break;
-                    case Kind.DateTime: B(0x6F); B(8); break;
-                    case Kind.Decimal:
-                        foreach (DataRow r in t.Rows)
-                            if (r[c] is decimal) scales[c] = Math.Max(scales[c], (byte)((decimal.GetBits((decimal)r[c])[3] >> 16) & 0xFF));
-                        B(0x6C); B(17); B(38); B(scales[c]); break;
-                    case Kind.Guid: B(0x24); B(16); break;
                 }
                 BVarChar(t.ExtendedProperties.ContainsKey("NoName" + c) ? "" : dc.ColumnName);
             }
             foreach (DataRow row in t.Rows)
             {
                 B(0xD1);
-                for (int c = 0; c < n; c++) Value(kinds[c], scales[c], row[c]);
+                for (int c = 0; c < n; c++) Value(kinds[c], row[c]);
             }
         }
 
-        void Value(Kind kind, byte scale, object v)
+        void Value(Kind kind, object v)
         {
             bool isNull = v == null || v is DBNull;
             switch (kind)
@@ -172,28 +158,7 @@ namespace SqlServerTds
                 case Kind.Int: if (isNull) B(0); else { B(4); U32(Convert.ToInt32(v)); } break;
                 case Kind.SmallInt: if (isNull) B(0); else { B(2); U16(Convert.ToInt16(v)); } break;
                 case Kind.TinyInt: if (isNull) B(0); else { B(1); B(Convert.ToByte(v)); } break;
-                case Kind.BigInt: if (isNull) B(0); else { B(8); U64(Convert.ToInt64(v)); } break;
                 case Kind.Bit: if (isNull) B(0); else { B(1); B(Convert.ToBoolean(v) ? 1 : 0); } break;
-                case Kind.DateTime:
-                    if (isNull) { B(0); break; }
-                    DateTime d = Convert.ToDateTime(v);
-                    B(8);
-                    U32((d.Date - Epoch).Days);
-                    U32((long)Math.Round((d - d.Date).TotalMilliseconds * 0.3));
-                    break;
-                case Kind.Decimal:
-                    if (isNull) { B(0); break; }
-                    decimal m = Convert.ToDecimal(v);
-                    B(17); B(m < 0 ? 0 : 1);
-                    decimal scaled = Math.Abs(m);
-                    for (int k = 0; k < scale; k++) scaled *= 10;
-                    int[] bits = decimal.GetBits(decimal.Truncate(scaled));
-                    U32((uint)bits[0]); U32((uint)bits[1]); U32((uint)bits[2]); U32(0);
-                    break;
-                case Kind.Guid:
-                    if (isNull) { B(0); break; }
-                    B(16); Bytes(((Guid)v).ToByteArray());
-                    break;
             }
         }
 

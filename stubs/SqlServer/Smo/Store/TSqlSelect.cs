@@ -205,45 +205,29 @@ namespace SqlServerStandIn
             return t;
         }
 
-        static readonly string[] States = { "ONLINE", "RESTORING", "RECOVERING", "RECOVERY_PENDING", "SUSPECT", "EMERGENCY", "OFFLINE" };
-
-        /// <summary>sys.databases (documented columns and types, in their order).</summary>
+        /// <summary>sys.databases: the columns 005 selects, in their documented order and types.</summary>
         static DataTable Databases(InstanceState st)
         {
             Type s = typeof(string), i = typeof(int), b = typeof(bool), y = typeof(byte);
-            DataTable t = Table("name", s, "database_id", i, "source_database_id", i, "create_date", typeof(DateTime),
-                "compatibility_level", y, "collation_name", s, "user_access", y, "user_access_desc", s,
-                "is_read_only", b, "is_auto_close_on", b, "is_auto_shrink_on", b, "state", y, "state_desc", s,
-                "is_in_standby", b, "is_cleanly_shutdown", b, "is_supplemental_logging_enabled", b,
-                "snapshot_isolation_state", y, "snapshot_isolation_state_desc", s, "is_read_committed_snapshot_on", b,
-                "recovery_model", y, "recovery_model_desc", s, "page_verify_option", y, "page_verify_option_desc", s,
+            DataTable t = Table("name", s, "database_id", i, "user_access", y, "is_read_only", b, "is_auto_close_on", b,
+                "is_auto_shrink_on", b, "state_desc", s, "recovery_model", y, "page_verify_option", y,
                 "is_auto_create_stats_on", b, "is_auto_update_stats_on", b, "is_auto_update_stats_async_on", b,
                 "is_ansi_null_default_on", b, "is_ansi_nulls_on", b, "is_ansi_padding_on", b, "is_ansi_warnings_on", b,
                 "is_arithabort_on", b, "is_concat_null_yields_null_on", b, "is_numeric_roundabort_on", b,
                 "is_quoted_identifier_on", b, "is_recursive_triggers_on", b, "is_cursor_close_on_commit_on", b,
-                "is_local_cursor_default", b, "is_fulltext_enabled", b, "is_trustworthy_on", b, "is_db_chaining_on", b,
-                "is_parameterization_forced", b, "is_master_key_encrypted_by_server", b, "is_published", b,
-                "is_subscribed", b, "is_merge_published", b, "is_distributor", b, "is_sync_with_backup", b,
-                "service_broker_guid", typeof(Guid), "is_broker_enabled", b, "log_reuse_wait", y, "log_reuse_wait_desc", s,
-                "is_date_correlation_on", b);
-            string[] access = { "MULTI_USER", "SINGLE_USER", "RESTRICTED_USER" };
-            string[] recovery = { null, "FULL", "BULK_LOGGED", "SIMPLE" };
-            string[] verify = { "NONE", "TORN_PAGE_DETECTION", "CHECKSUM" };
+                "is_local_cursor_default", b, "is_db_chaining_on", b, "is_parameterization_forced", b,
+                "is_broker_enabled", b, "is_date_correlation_on", b);
             foreach (DatabaseState d in st.Databases.OrderBy(x => x.Id))
             {
                 DatabaseOptionsState o = d.Options;
-                int state = Array.IndexOf(States, d.Status);
-                t.Rows.Add(d.Name, d.Id, DBNull.Value, d.CreateDate, (byte)d.CompatibilityLevel, "SQL_Latin1_General_CP1_CI_AS",
-                    (byte)o.UserAccess, access[o.UserAccess], o.ReadOnly, o.AutoClose, o.AutoShrink, (byte)state, d.Status,
-                    false, false, false, (byte)0, "OFF", false,
-                    (byte)o.RecoveryModel, recovery[o.RecoveryModel], (byte)o.PageVerify, verify[o.PageVerify],
+                t.Rows.Add(d.Name, d.Id, (byte)o.UserAccess, o.ReadOnly, o.AutoClose, o.AutoShrink, d.Status,
+                    (byte)o.RecoveryModel, (byte)o.PageVerify,
                     o.AutoCreateStatistics, o.AutoUpdateStatistics, o.AutoUpdateStatisticsAsync,
                     o.AnsiNullDefault, o.AnsiNullsEnabled, o.AnsiPaddingEnabled, o.AnsiWarningsEnabled,
                     o.ArithmeticAbortEnabled, o.ConcatenateNullYieldsNull, o.NumericRoundAbortEnabled,
                     o.QuotedIdentifiersEnabled, o.RecursiveTriggersEnabled, o.CloseCursorsOnCommitEnabled,
-                    o.LocalCursorsDefault, true, o.Trustworthy, o.DatabaseOwnershipChaining,
-                    o.IsParameterizationForced, false, false, false, false, false, false,
-                    o.ServiceBrokerGuid, o.BrokerEnabled, (byte)0, "NOTHING", o.DateCorrelationOptimization);
+                    o.LocalCursorsDefault, o.DatabaseOwnershipChaining, o.IsParameterizationForced,
+                    o.BrokerEnabled, o.DateCorrelationOptimization);
             }
             return t;
         }
@@ -254,21 +238,16 @@ namespace SqlServerStandIn
                 .OrderBy(g => g.Equals("PRIMARY", StringComparison.OrdinalIgnoreCase) ? 0 : 1).ToList();
         }
 
-        /// <summary>sys.database_files of one database.</summary>
+        /// <summary>sys.database_files of one database: the columns 005 selects, in their documented order.</summary>
         static DataTable Files(DatabaseState d)
         {
-            Type s = typeof(string), i = typeof(int), y = typeof(byte), b = typeof(bool);
-            DataTable t = Table("file_id", i, "file_guid", typeof(Guid), "type", y, "type_desc", s,
-                "data_space_id", i, "name", s, "physical_name", s, "state", y, "state_desc", s, "size", i, "max_size", i,
-                "growth", i, "is_media_read_only", b, "is_read_only", b, "is_sparse", b, "is_percent_growth", b);
+            Type s = typeof(string), i = typeof(int);
+            DataTable t = Table("file_id", i, "data_space_id", i, "name", s, "physical_name", s, "size", i);
             List<string> groups = FileGroups(d);
             foreach (DatabaseFileState f in d.Files.OrderBy(x => x.Id))
             {
-                bool log = f.Type == "L";
-                int space = log ? 0 : groups.FindIndex(g => g.Equals(f.FileGroup ?? "PRIMARY", StringComparison.OrdinalIgnoreCase)) + 1;
-                t.Rows.Add(f.Id, f.UniqueId, (byte)(log ? 1 : 0), log ? "LOG" : "ROWS", space, f.LogicalName,
-                    f.PhysicalName, (byte)(d.Status == "OFFLINE" ? 6 : 0), d.Status == "OFFLINE" ? "OFFLINE" : "ONLINE",
-                    (int)(f.SizeKB / 8), -1, log ? 10 : 128, false, false, false, log);
+                int space = f.Type == "L" ? 0 : groups.FindIndex(g => g.Equals(f.FileGroup ?? "PRIMARY", StringComparison.OrdinalIgnoreCase)) + 1;
+                t.Rows.Add(f.Id, space, f.LogicalName, f.PhysicalName, (int)(f.SizeKB / 8));
             }
             return t;
         }
@@ -296,17 +275,14 @@ namespace SqlServerStandIn
             return t;
         }
 
-        /// <summary>sysprocesses: one row per session.</summary>
+        /// <summary>sysprocesses: one row per session (spid and dbid, the columns 005 uses).</summary>
         static DataTable Processes(InstanceState st)
         {
-            Type h = typeof(short), s = typeof(string);
-            DataTable t = Table("spid", h, "kpid", h, "blocked", h, "dbid", h, "uid", h, "login_time", typeof(DateTime),
-                "last_batch", typeof(DateTime), "status", s, "hostname", s, "program_name", s, "cmd", s, "loginame", s);
+            DataTable t = Table("spid", typeof(short), "dbid", typeof(short));
             foreach (SessionState p in st.Sessions.OrderBy(x => x.Spid))
             {
                 var db = st.Databases.FirstOrDefault(d => SqlInstance.SameName(d.Name, p.Database));
-                t.Rows.Add((short)p.Spid, (short)0, (short)0, (short)(db == null ? 0 : db.Id), (short)1, p.LoginTime, p.LoginTime,
-                    "sleeping", SqlStore.MachineName, ".Net SqlClient Data Provider", "AWAITING COMMAND", p.Login);
+                t.Rows.Add((short)p.Spid, (short)(db == null ? 0 : db.Id));
             }
             return t;
         }
