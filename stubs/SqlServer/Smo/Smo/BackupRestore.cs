@@ -25,7 +25,6 @@ namespace Microsoft.SqlServer.Management.Smo
 
     public class BackupDeviceItem
     {
-        public BackupDeviceItem() { }
         public BackupDeviceItem(string name, DeviceType deviceType) { Name = name; DeviceType = deviceType; }
         public string Name { get; set; }
         public DeviceType DeviceType { get; set; }
@@ -37,7 +36,6 @@ namespace Microsoft.SqlServer.Management.Smo
 
     public class RelocateFile
     {
-        public RelocateFile() { }
         public RelocateFile(string logicalFileName, string physicalFileName) { LogicalFileName = logicalFileName; PhysicalFileName = physicalFileName; }
         public string LogicalFileName { get; set; }
         public string PhysicalFileName { get; set; }
@@ -192,12 +190,6 @@ namespace Microsoft.SqlServer.Management.Smo
             bool ok = srv.Run(srv.Failed("Verify"), () => srv.Instance.VerifyBackup(DeviceNames(srv), FileNumber, out message));
             errorMessage = ok ? null : message;
             return ok;
-        }
-
-        public bool SqlVerify(Server srv)
-        {
-            string message;
-            return SqlVerify(srv, false, out message);
         }
 
         public DataTable ReadBackupHeader(Server srv)

@@ -47,9 +47,8 @@ namespace Microsoft.SqlServer.Management.Common
 
     public class StatementEventArgs : EventArgs
     {
-        public StatementEventArgs(string sqlStatement, DateTime timeStamp) { SqlStatement = sqlStatement; TimeStamp = timeStamp; }
+        public StatementEventArgs(string sqlStatement) { SqlStatement = sqlStatement; }
         public string SqlStatement { get; private set; }
-        public DateTime TimeStamp { get; private set; }
     }
 
     public delegate void StatementEventHandler(object sender, StatementEventArgs e);
@@ -59,7 +58,6 @@ namespace Microsoft.SqlServer.Management.Common
         SqlInstance m_instance;
         SqlSession m_session;
 
-        public ServerConnection() { ServerInstance = "(local)"; }
         public ServerConnection(string serverInstance) { ServerInstance = serverInstance; }
 
         public string ServerInstance { get; set; }
@@ -103,7 +101,7 @@ namespace Microsoft.SqlServer.Management.Common
         internal void Executed(string statement)
         {
             var handler = StatementExecuted;
-            if (handler != null) handler(this, new StatementEventArgs(statement, DateTime.Now));
+            if (handler != null) handler(this, new StatementEventArgs(statement));
         }
     }
 

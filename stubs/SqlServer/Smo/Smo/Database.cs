@@ -3,7 +3,6 @@
 using System;
 using System.Collections.Generic;
 using System.Collections.Specialized;
-using System.Data;
 using System.Linq;
 using Microsoft.SqlServer.Management.Common;
 using SqlServerStandIn;
@@ -241,13 +240,8 @@ namespace Microsoft.SqlServer.Management.Smo
             });
         }
 
-        public DataSet ExecuteWithResults(string sqlCommand)
-        {
-            return m_server.Run(Failed("ExecuteWithResults"), () => Execute(sqlCommand));
-        }
-
         /// <summary>Runs a batch in this database through the store's T-SQL interpreter.</summary>
-        DataSet Execute(string batch)
+        void Execute(string batch)
         {
             if (SqlStore.Interpreter == null)
             {
@@ -259,7 +253,7 @@ namespace Microsoft.SqlServer.Management.Smo
             try
             {
                 m_server.ConnectionContext.Executed(batch);
-                return SqlStore.Interpreter.Execute(session, batch);
+                SqlStore.Interpreter.Execute(session, batch);
             }
             finally
             {
@@ -297,7 +291,6 @@ namespace Microsoft.SqlServer.Management.Smo
         public bool QuotedIdentifiersEnabled { get { return m_state.QuotedIdentifiersEnabled; } set { m_state.QuotedIdentifiersEnabled = value; } }
         public bool ReadOnly { get { return m_state.ReadOnly; } set { m_state.ReadOnly = value; } }
         public bool RecursiveTriggersEnabled { get { return m_state.RecursiveTriggersEnabled; } set { m_state.RecursiveTriggersEnabled = value; } }
-        public bool Trustworthy { get { return m_state.Trustworthy; } set { m_state.Trustworthy = value; } }
         public PageVerify PageVerify { get { return (PageVerify)m_state.PageVerify; } set { m_state.PageVerify = (int)value; } }
         public RecoveryModel RecoveryModel { get { return (RecoveryModel)m_state.RecoveryModel; } set { m_state.RecoveryModel = (int)value; } }
         public DatabaseUserAccess UserAccess { get { return (DatabaseUserAccess)m_state.UserAccess; } set { m_state.UserAccess = (int)value; } }

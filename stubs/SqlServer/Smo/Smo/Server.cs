@@ -52,8 +52,6 @@ namespace Microsoft.SqlServer.Management.Smo
     {
         DatabaseCollection m_databases;
 
-        public Server() : this(new ServerConnection()) { }
-        public Server(string name) : this(new ServerConnection(name)) { }
         public Server(ServerConnection serverConnection)
         {
             ConnectionContext = serverConnection;

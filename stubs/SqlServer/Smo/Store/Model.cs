@@ -71,7 +71,7 @@ namespace SqlServerStandIn
         public bool AutoClose, AutoCreateStatistics = true, AutoShrink, AutoUpdateStatistics = true, AutoUpdateStatisticsAsync;
         public bool BrokerEnabled, CloseCursorsOnCommitEnabled, ConcatenateNullYieldsNull, DatabaseOwnershipChaining;
         public bool DateCorrelationOptimization, IsParameterizationForced, LocalCursorsDefault, NumericRoundAbortEnabled;
-        public bool QuotedIdentifiersEnabled, ReadOnly, RecursiveTriggersEnabled, Trustworthy;
+        public bool QuotedIdentifiersEnabled, ReadOnly, RecursiveTriggersEnabled;
         public int PageVerify = 2;          // 0 None, 1 TornPageDetection, 2 Checksum
         public int RecoveryModel = 1;       // 1 Full, 2 BulkLogged, 3 Simple
         public int UserAccess;              // 0 Multiple, 1 Single, 2 Restricted
