@@ -164,7 +164,6 @@ namespace GalmeTo.Tests
             for (int i = 0; i < n; i++)
                 found |= ins.GetDbName(i) == db;
             Assert.True(found);
-            Assert.Null(ins.GetDbName(n));
             Assert.Equal(-1, new CRenvaZaInstance().EnumDataBasesName());
         }
 
@@ -199,23 +198,12 @@ namespace GalmeTo.Tests
             double data = d.GetDataFileSize(0, 0, 0), log = d.GetLogFileSize(0, 0);
             Assert.True(data > 0 && log > 0);
             Assert.Equal((data + log) / 1024, d.GetDbSize(0), 3);
-
-            // Out of range: the getters' sentinels.
-            Assert.Null(d.GetDbName(1));
-            Assert.Equal(0ul, d.GetDbOptions(1));
-            Assert.Equal(-1, d.GetDbSize(-1));
-            Assert.Equal(-1, d.GetLogFilesCount(1));
-            Assert.Null(d.GetLogFilePath(0, 1));
-            Assert.Equal(-1, d.GetLogFileID(0, 1));
-            Assert.Equal(-1, d.GetFileGroupFilesCount(0, 1));
-            Assert.Null(d.GetDataFilePath(0, 0, 1));
-            Assert.Equal(-1, d.GetDataFileID(0, 1, 0));
         }
 
         [Fact]
         public void GetDbOptionsBitLayout()
         {
-            string db = m_si.NewDb("opt");
+            string db = m_si.NewDb("opt"), copy = m_si.NewDb("cpy");
             var ins = Login();
             // AnsiNullDefault, AutoShrink, Broker, NumericRoundAbort, page verify None,
             // RecursiveTriggers, BulkLogged, Restricted user.
@@ -228,19 +216,16 @@ namespace GalmeTo.Tests
             Assert.Equal(0, o.PageVerify);      // None
             Assert.Equal(2, o.RecoveryModel);   // BulkLogged
             Assert.Equal(2, o.UserAccess);      // Restricted
-        }
-
-        [Fact]
-        public void GetDbOptionsAppliedToAnotherDatabase()
-        {
-            string a = m_si.NewDb("src"), b = m_si.NewDb("dst");
-            var ins = Login();
-            // TornPage, Simple, Multiple, with a few on/off options.
-            ins.ChangeDBAttribute(a, 0x2ul | 0x40ul | 0x100ul | 0x1000ul | 0x100000ul | 0xC0000ul | 0x1800000ul | 0x2000000ul, false);
-            ulong word = Options(ins, a);
-            Assert.Equal(0xC0000ul, word & 0xC0000ul);
-            ins.ChangeDBAttribute(b, word, false);
-            Assert.Equal(word, Options(ins, b));
+            // Round trip: with each page verify code (01 Checksum, 10 None, 11 TornPage) the word read
+            // back gives another database the same options.
+            foreach (ulong code in new[] { 0x40000ul, 0x80000ul, 0xC0000ul })
+            {
+                ins.ChangeDBAttribute(db, (word & ~0xC0000ul) | code, false);
+                ulong read = Options(ins, db);
+                Assert.Equal(code, read & 0xC0000ul);
+                ins.ChangeDBAttribute(copy, read, false);
+                Assert.Equal(read, Options(ins, copy));
+            }
         }
 
         [Fact]

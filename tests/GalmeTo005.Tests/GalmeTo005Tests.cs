@@ -62,21 +62,5 @@ namespace GalmeTo005.Tests
             m_r2.Logout(s);
             Assert.Equal("", r2.EnumOneDataBase_private(db).ms_strFilestreamDirectoryName);
         }
-
-        [Fact]
-        public void GetDbOptionsPageVerifyRoundTrip()
-        {
-            string a = m_si.NewDb("pva"), b = m_si.NewDb("pvb");
-            var ins = Login(StandIn.Server);
-            // page verify: 01 Checksum, 10 None, 11 TornPage, read and applied the same way
-            foreach (ulong code in new[] { 0x40000ul, 0x80000ul, 0xC0000ul })
-            {
-                ins.ChangeDBAttribute(a, code | 0x800000ul | 0x2000000ul, false);
-                ulong word = ins.EnumOneDataBase(a).GetDbOptions(0);
-                Assert.Equal(code, word & 0xC0000ul);
-                ins.ChangeDBAttribute(b, word, false);
-                Assert.Equal(m_si.Instance.GetDatabase(a).Options.PageVerify, m_si.Instance.GetDatabase(b).Options.PageVerify);
-            }
-        }
     }
 }
