@@ -128,8 +128,7 @@ namespace SqlServerTds
                 U16(0x0001);    // nullable
                 switch (kinds[c])
                 {
-                    case Kind.NVarChar:
-                        B(0xE7); U16(dc.MaxLength > 0 && dc.MaxLength <= 4000 ? dc.MaxLength * 2 : 8000); Bytes(Collation); break;
+                    case Kind.NVarChar: B(0xE7); U16(8000); Bytes(Collation); break;
                     case Kind.Int: B(0x26); B(4); break;
                     case Kind.SmallInt: B(0x26); B(2); break;
                     case Kind.TinyInt: B(0x26); B(1); break;

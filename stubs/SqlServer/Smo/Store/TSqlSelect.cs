@@ -59,8 +59,7 @@ namespace SqlServerStandIn
                 {
                     Check(source, item);
                     DataColumn dc = source.Columns[item.Column];
-                    var c = result.Columns.Add(Unique(result, item.Alias ?? dc.ColumnName), dc.DataType);
-                    c.MaxLength = dc.MaxLength;
+                    result.Columns.Add(Unique(result, item.Alias ?? dc.ColumnName), dc.DataType);
                     getters.Add(r => r[dc]);
                     continue;
                 }
