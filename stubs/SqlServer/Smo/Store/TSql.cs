@@ -4,8 +4,8 @@
 // SERVERPROPERTY('ProductVersion'), DB_ID; ALTER DATABASE SET; BACKUP DATABASE, RESTORE DATABASE,
 // CREATE DATABASE [FOR ATTACH], DROP DATABASE, KILL, the stored procedures sp_renamedb,
 // sp_detach_db, sp_spaceused, sp_delete_database_backuphistory). Anything else fails with SQL
-// Server's error number (102, 156, 207, 208, 2812, ...). Both fronts use it: SMO's ExecuteNonQuery and the TDS
-// listener.
+// Server's error number (102, 155, 156, 207, 208, 2812, ...). Both fronts use it: SMO's
+// ExecuteNonQuery and the TDS listener.
 using System;
 using System.Collections.Generic;
 using System.Data;
