@@ -64,7 +64,7 @@ namespace Microsoft.Exchange.WebServices.Data
         public ServiceRequestException(string message) : base(message) { }
     }
 
-    /// <summary>The server answered with an error code.</summary>
+    /// <summary>The server answered with an error.</summary>
     public class ServiceResponseException : Exception
     {
         public ServiceResponseException(string message) : base(message) { }
