@@ -51,6 +51,7 @@ Public Class SMOApplication
         If (temReg Is Nothing) Then
             Return False
         Else
+            temReg.Close()
             Return True
         End If
     End Function
@@ -61,6 +62,7 @@ Public Class SMOApplication
         If (temReg Is Nothing) Then
             Return False
         Else
+            temReg.Close()
             Return True
         End If
     End Function
@@ -333,7 +335,7 @@ Public Class SMOBackup
             cmdBackup.IsFullBackup = Me.IsFullBackup
             cmdBackup.IsLogTruncation = Me.IsLogTruncation
             CEULogFile.OutPutDebug("[smocom]<<SMO:backup command will be run>>")
-            cmdBackup.BackupDataBase(Server.GetServer, sFileName, SMOApplication.getIRecoverMode(mode))
+            cmdBackup.BackupDataBase(Server.GetServer, sFileName, SMOApplication.getRecoverMode(mode))
         Catch ex As Exception
             CEULogFile.OutPutDebug("[smocom]<<SMO:backup command run error:" & ex.Message & " >>")
             ' When an inner exception exists, callers get it instead of the outer wrapper, so the
@@ -361,7 +363,7 @@ Public Class SMOBackup
             cmdBackup.IsFullBackup = Me.IsFullBackup
             cmdBackup.IsLogTruncation = Me.IsLogTruncation
 
-            cmdBackup.BackupLog(Server.GetServer, sFileName, SMOApplication.getIRecoverMode(mode))
+            cmdBackup.BackupLog(Server.GetServer, sFileName, SMOApplication.getRecoverMode(mode))
 
         Catch ex As Exception
             Throw ex

@@ -31,8 +31,8 @@ Public Class SMODataBase
         m_databaseSMOObject = dbSource
     End Sub
     ''' <summary>
-    ''' Values pass through getIRecoverMode in both directions, converting between this enum and the
-    ''' one used by the attached object.
+    ''' Values are converted by name between this enum and the one used by the attached object:
+    ''' getIRecoverMode on read, getRecoverMode on write.
     ''' </summary>
     Public Property RecoverMode() As RecoverMode
         Get
@@ -47,7 +47,7 @@ Public Class SMODataBase
             If m_databaseSMOObject Is Nothing Then
                 Return
             End If
-            m_databaseSMOObject.RecoverMode = getIRecoverMode(Value)
+            m_databaseSMOObject.RecoverMode = getRecoverMode(Value)
         End Set
     End Property
 End Class

@@ -35,7 +35,7 @@ Public Class SMOInstance
         Catch ex As Exception
             ' Rethrows the inner exception so the COM caller sees the underlying error rather than
             ' the wrapper.
-            Throw ex.InnerException
+            Throw If(ex.InnerException, ex)
         End Try
     End Function
     ''' <summary>
@@ -89,7 +89,7 @@ Public Class SMOInstance
             If Not m_Server.AttachDataBase(databaseName, col, attachOption) Then Return False
         Catch ex As Exception
             EUSMOInterface.CEULogFile.OutPutDebug("[smocom]AttachDatabase() Error:" & ex.Message)
-            Throw ex.InnerException
+            Throw If(ex.InnerException, ex)
         End Try
         Return True
     End Function
@@ -101,7 +101,7 @@ Public Class SMOInstance
             End If
             Throw New Exception("Server is nothing")
         Catch ex As Exception
-            Throw ex.InnerException
+            Throw If(ex.InnerException, ex)
         End Try
     End Function
     ''' <summary>
@@ -112,7 +112,7 @@ Public Class SMOInstance
 
             m_Server.KellProcess((databaseName))
         Catch ex As Exception
-            Throw ex.InnerException
+            Throw If(ex.InnerException, ex)
         End Try
         Return True
     End Function

@@ -7,8 +7,8 @@ using EUSMOInterface;
 namespace SMO2005
 {
      /// <summary>
-     /// Backs up a database or its log to a file; the Backup object is created once and reused, so
-     /// devices added by one call remain on it for the next.
+     /// Backs up a database or its log to a file; the Backup object is created once and reused, and
+     /// each call starts from an empty device list.
      /// </summary>
      class CEUSMO2005Backup : CVirtualEUSMOBackup
     {
@@ -68,7 +68,7 @@ namespace SMO2005
              }
              catch ( Exception ex )
              {
-                 throw ex.InnerException;
+                 throw ex.InnerException ?? ex;
              }
          }
 
@@ -109,7 +109,7 @@ namespace SMO2005
              }
              catch ( Exception ex )
              {
-                 throw ex.InnerException;
+                 throw ex.InnerException ?? ex;
              }
          }
 
@@ -141,6 +141,7 @@ namespace SMO2005
              m_backup.ExpirationDate = new DateTime( 2006, 10, 5 );
              m_backup.ContinueAfterError = this.IsErrorNext;
              m_backup.Database = this.DataBaseName;
+             m_backup.Devices.Clear();
          }
 
          private void BackupInformation( object sender, ServerMessageEventArgs e)

@@ -129,11 +129,13 @@ namespace SMO2005
          /// <summary>
          /// Attaches files under a name: if the name does not exist a placeholder database is
          /// created to get an owner and is then detached; otherwise the existing one is detached
-         /// and replaced by the given files.
+         /// and replaced by the given files, or attached again from its own files when they fail.
          /// </summary>
          private bool AttachDataBase( string databaseName, List<string> files , AttachDBOptions options, CompatibilityLevel compatibilityLevel ) 
          {
              List<string> delLst = null;
+             StringCollection oldFiles = null;
+             string db2owner = null;
              try
              {
                  bool bDelDB = false;
@@ -148,22 +150,31 @@ namespace SMO2005
                      }
                      CEUSMO2005DataBase newdb = new CEUSMO2005DataBase();
                      newdb.Attach(m_server.Databases[databaseName]);
-                     // Paths of the placeholder's files are kept so they can be deleted if the
-                     // attach fails, since detaching leaves them on disk.
+                     // Paths of the placeholder's files are kept so they can be deleted once it is
+                     // detached, since detaching leaves them on disk.
                      delLst = newdb.getDBFiles();
                      newdb = null;
                  }
                  Console.WriteLine("2 detach database:" + databaseName);
                  // The owner is read before detaching because it is passed back to AttachDatabase.
-                 string db2owner = m_server.Databases[databaseName].Owner;
+                 db2owner = m_server.Databases[databaseName].Owner;
                  m_server.Databases[databaseName].CompatibilityLevel = compatibilityLevel;
                  if (bDelDB)
                  {
                      DeAttachDataBase(databaseName, true);
+                     for (int i = 0; i < delLst.Count; ++i)
+                     {
+                         File.Delete(delLst[i]);
+                     }
                  }
                  else
                  {
+                     CEUSMO2005DataBase olddb = new CEUSMO2005DataBase();
+                     olddb.Attach(m_server.Databases[databaseName]);
+                     string[] ownFiles = olddb.getDBFiles().ToArray();
                      m_server.DetachDatabase(databaseName, true);
+                     oldFiles = new StringCollection();
+                     oldFiles.AddRange(ownFiles);
                  }
                  Console.WriteLine("2-1  database ower:" + db2owner);
                  Console.WriteLine("3 get options");
@@ -213,8 +224,12 @@ namespace SMO2005
                         File.Delete(delLst[i]);
                     }
                  }
-                Console.WriteLine("ex:" + ex.InnerException.ToString());
-                Console.WriteLine("ex:" + ex.InnerException.Message);
+                 if ( null != oldFiles )
+                 {
+                     m_server.AttachDatabase( databaseName, oldFiles, db2owner, AttachOptions.None );
+                 }
+                Console.WriteLine("ex:" + (ex.InnerException ?? ex).ToString());
+                Console.WriteLine("ex:" + (ex.InnerException ?? ex).Message);
                 return false ;
              }
              return true;
@@ -247,7 +262,7 @@ namespace SMO2005
              }
              catch ( Exception ex )
              {
-                 throw ex.InnerException;
+                 throw ex.InnerException ?? ex;
              }
              return true;
          }
@@ -264,7 +279,7 @@ namespace SMO2005
              }
              catch ( Exception ex ) 
              {
-                 throw ex.InnerException;
+                 throw ex.InnerException ?? ex;
              }
          }
 
@@ -278,7 +293,7 @@ namespace SMO2005
              }
              catch ( Exception ex ) 
              {
-                 throw ex.InnerException;
+                 throw ex.InnerException ?? ex;
              }
              return true;
          }

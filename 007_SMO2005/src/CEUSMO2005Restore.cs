@@ -77,7 +77,7 @@ namespace SMO2005
              catch ( Exception ex )
              {
                  // On failure the database is forced back online before rethrowing, so a half
-                 // finished restore does not leave it offline.
+                 // finished restore does not leave it offline; a failure there is only logged.
                  try 
                  {
                      Server server = ( Server )instance.GetInstance( );
@@ -85,12 +85,12 @@ namespace SMO2005
                  }
                  catch ( Exception innerEx ) 
                  {
-                    throw innerEx.InnerException;
+                    Console.WriteLine("<<<online error :" + (innerEx.InnerException ?? innerEx).Message + ">>>");
                  }
-                 // Rethrows the inner exception, which holds the server error; if it is null this
-                 // line itself throws a NullReferenceException.
-                 Console.WriteLine("<<<error :" + ex.InnerException.Message + ">>>");
-                 throw ex.InnerException;
+                 // Rethrows the inner exception, which holds the server error, or the exception
+                 // itself when it has none.
+                 Console.WriteLine("<<<error :" + (ex.InnerException ?? ex).Message + ">>>");
+                 throw ex.InnerException ?? ex;
              }
          }
 
@@ -196,9 +196,9 @@ namespace SMO2005
                  }
                  catch ( Exception innerEx )
                  {
-                     throw innerEx.InnerException;
+                     Console.WriteLine("<<<cleanup error :" + (innerEx.InnerException ?? innerEx).Message + ">>>");
                  }
-                 throw ex.InnerException;
+                 throw ex.InnerException ?? ex;
              }
          }
 
@@ -213,8 +213,8 @@ namespace SMO2005
          }
 
          /// <summary>
-         /// Reads the header of a backup file; m_Restore is reused when present, so each call
-         /// appends another device to it.
+         /// Reads the header of a backup file; m_Restore is reused when present, with its devices
+         /// replaced by this file.
          /// </summary>
          protected override DataTable OnGetBackFileHead( IEUSMOInstance instance, string sourceFileName )
          {
@@ -225,6 +225,7 @@ namespace SMO2005
              Server server = ( Server )instance.GetInstance( );
 
              BackupDeviceItem item = new BackupDeviceItem( sourceFileName, DeviceType.File );
+             m_Restore.Devices.Clear( );
              m_Restore.Devices.Add( item );
           
              return m_Restore.ReadBackupHeader( server );

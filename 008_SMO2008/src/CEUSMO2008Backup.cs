@@ -76,8 +76,7 @@ namespace SMO2008
 
                 string fileName = destFileName;
                 BackupDeviceItem deviceItem = new BackupDeviceItem(fileName, DeviceType.File);
-                // The device list is cleared here on no path, so each run adds one more file
-                // device to the reused Backup object.
+                // InitBackup has emptied the device list of the reused Backup object.
                 m_backup.Devices.Add(deviceItem);
 
                 CEULogFile.OutPutDebug("---4-set backup fullbackup");
@@ -163,8 +162,12 @@ namespace SMO2008
                 this.IsFullBackup = true;
                 InitBackup();
                 Server m_serveice = (Server)instance.GetInstance();
-                // Unlike the database backup, a missing database is not checked for here, and the
-                // statement timeout keeps its current value.
+                // As in the database backup, a missing database is reported by name; the statement
+                // timeout keeps its current value.
+                if (!m_serveice.Databases.Contains(DataBaseName))
+                {
+                    throw new Exception("the database no found:" + DataBaseName);
+                }
                 Database database = m_serveice.Databases[DataBaseName];
                 switch (modeRecover)
                 {
@@ -232,6 +235,7 @@ namespace SMO2008
             m_backup.ContinueAfterError = IsErrorNext;
             m_backup.Database = DataBaseName;
             m_backup.CompressionOption = IsCompression ? BackupCompressionOptions.On : BackupCompressionOptions.Off;
+            m_backup.Devices.Clear();
         }
 
         //backup information

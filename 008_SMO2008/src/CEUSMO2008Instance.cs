@@ -166,12 +166,15 @@ namespace SMO2008
         /// <summary>
         /// If the database does not exist, an empty one is created first and detached with its
         /// files deleted. This leaves the name free for attaching the given files under the same
-        /// owner and compatibility level.
+        /// owner and compatibility level. An existing database whose name is taken is attached
+        /// again from its own files when the given files fail.
         /// </summary>
         private bool AttachDataBase(string databaseName, List<string> files, AttachDBOptions options, Microsoft.SqlServer.Management.Smo.CompatibilityLevel compatibilityLevel)
         {
 
             List<string> oldFiles = null;
+            System.Collections.Specialized.StringCollection keptFiles = null;
+            string str = null;
             try
             {
                 bool bCreated = false;
@@ -192,7 +195,7 @@ namespace SMO2008
                 CEULogFile.OutPutDebug("2 detach database:" + databaseName);
                 // The owner is read before the detach, because it cannot be read from the server
                 // once the database is gone. It is passed to AttachDatabase.
-                string str = m_server.Databases[databaseName].Owner;
+                str = m_server.Databases[databaseName].Owner;
                 m_server.Databases[databaseName].CompatibilityLevel = compatibilityLevel;
                 // A placeholder created here is detached through DeAttachDataBase, which also
                 // deletes its new files; an existing database is detached with its files kept.
@@ -202,7 +205,12 @@ namespace SMO2008
                 }
                 else
                 {
+                    CEUSMO2008DataBase kdb = new CEUSMO2008DataBase();
+                    kdb.Attach(m_server.Databases[databaseName]);
+                    string[] ownFiles = kdb.getDBFiles().ToArray();
                     m_server.DetachDatabase(databaseName, true);
+                    keptFiles = new System.Collections.Specialized.StringCollection();
+                    keptFiles.AddRange(ownFiles);
                 }
                 
                 CEULogFile.OutPutDebug("2-1  database ower:" + str);
@@ -234,6 +242,7 @@ namespace SMO2008
                         op = AttachOptions.RebuildLog;
                         break;
                 }
+                m_server.ConnectionContext.StatementExecuted -= new StatementEventHandler(ConnectionContext_StatementExecuted);
                 m_server.ConnectionContext.StatementExecuted += new StatementEventHandler(ConnectionContext_StatementExecuted);
                 CEULogFile.OutPutDebug("6 attach data begin");
                 m_server.AttachDatabase(databaseName, strFiles, str, op);
@@ -251,8 +260,12 @@ namespace SMO2008
                         System.IO.File.Delete(oldFiles[i]);
                     }
                 }
-                CEULogFile.OutPutDebug("ex:" + ex.InnerException.ToString());
-                CEULogFile.OutPutDebug("ex:" + ex.InnerException.Message);
+                if (keptFiles != null)
+                {
+                    m_server.AttachDatabase(databaseName, keptFiles, str, AttachOptions.None);
+                }
+                CEULogFile.OutPutDebug("ex:" + (ex.InnerException ?? ex).ToString());
+                CEULogFile.OutPutDebug("ex:" + (ex.InnerException ?? ex).Message);
                 return false;
             }
             return true;
@@ -319,7 +332,7 @@ namespace SMO2008
             }
             catch (Exception ex)
             {
-                throw ex.InnerException;
+                throw ex.InnerException ?? ex;
             }
 
         }
@@ -332,7 +345,7 @@ namespace SMO2008
             }
             catch (Exception ex)
             {
-                throw ex.InnerException;
+                throw ex.InnerException ?? ex;
             }
         }
 
@@ -345,7 +358,7 @@ namespace SMO2008
             }
             catch (Exception ex)
             {
-                throw ex.InnerException;
+                throw ex.InnerException ?? ex;
             }
             return true;
         }

@@ -63,7 +63,8 @@ namespace SMO2008
             catch (Exception ex)
             {
                 // Tries to bring the database back online before rethrowing, so a failed restore
-                // does not leave it unusable. A failure here replaces the original exception.
+                // does not leave it unusable. A failure here is only logged; the original exception
+                // is rethrown.
                 try
                 {
                     Microsoft.SqlServer.Management.Smo.Server server = (Microsoft.SqlServer.Management.Smo.Server)instance.GetInstance();
@@ -71,7 +72,7 @@ namespace SMO2008
                 }
                 catch (Exception exc)
                 {
-                    throw exc.InnerException;
+                    CEULogFile.OutPutDebug("online error:" + (exc.InnerException ?? exc).Message);
                 }
                 throw ex.InnerException ?? ex;    
             }
@@ -189,7 +190,7 @@ namespace SMO2008
                 }
                 catch (Exception exc)
                 {
-                    throw exc.InnerException;
+                    CEULogFile.OutPutDebug("cleanup error:" + (exc.InnerException ?? exc).Message);
                 }
                 throw ex.InnerException ?? ex;    
 
@@ -205,8 +206,7 @@ namespace SMO2008
         }
 
         /// <summary>
-        /// Reuses m_Restore when it exists. Each call adds another device to the list, so repeated
-        /// calls read the header across every file added so far.
+        /// Reuses m_Restore when it exists, with its devices replaced by this file.
         /// </summary>
         protected override System.Data.DataTable OnGetBackFileHead(IEUSMOInstance instance, string sourceFileName)
         {
@@ -218,6 +218,7 @@ namespace SMO2008
             Microsoft.SqlServer.Management.Smo.Server server = (Microsoft.SqlServer.Management.Smo.Server)instance.GetInstance();
 
             BackupDeviceItem bdi = new BackupDeviceItem(sourceFileName, DeviceType.File);
+            m_Restore.Devices.Clear();
             m_Restore.Devices.Add(bdi);
             return m_Restore.ReadBackupHeader(server);
         }

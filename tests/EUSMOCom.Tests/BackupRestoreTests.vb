@@ -74,6 +74,26 @@ Public Class BackupRestoreTests
     <Theory>
     <InlineData("2005")>
     <InlineData("2008")>
+    Public Sub OnePluginObjectServesOneFileEachCall(version As String)
+        Dim files As String() = {NewFile("one" & version), NewFile("two" & version)}
+        Dim bk As EUSMOInterface.IEUSMOBackup = SMOApplication.getBackup()
+        Dim rs As EUSMOInterface.IEUSMORestroe = SMOApplication.getRestore()
+        For i As Integer = 0 To 1
+            Connect(version).CreateDataBase("file" & i & version)
+            bk.DataBaseName = "file" & i & version
+            bk.IsFullBackup = True
+            bk.BackupDataBase(Plugin(version), files(i), EUSMOInterface.RecoverMode.Full)
+        Next
+        For i As Integer = 0 To 1
+            Dim rows As DataTable = rs.GetBackFileHead(Plugin(version), files(i))
+            Assert.Equal(1, rows.Rows.Count)
+            Assert.Equal("file" & i & version, rows.Rows(0)("DatabaseName"))
+        Next
+    End Sub
+
+    <Theory>
+    <InlineData("2005")>
+    <InlineData("2008")>
     Public Sub RestoresInPlaceAndRelocatedWithEvents(version As String)
         Dim server As SMOInstance = Connect(version)
         Dim name As String = "rs" & version
@@ -135,6 +155,8 @@ Public Class BackupRestoreTests
         Dim rs As New SMORestore()
         rs.DataBaseName = "forced" & version
         Dim missing As String = NewFile("missing")
+        ' In place, a new database's restore error reaches the caller.
+        Assert.StartsWith("Cannot open backup device", Assert.ThrowsAny(Of Exception)(Function() rs.Restore(server, missing)).Message)
         Assert.ThrowsAny(Of Exception)(Function() rs.RestoreForce(server, missing, Fixture.Root))
         Assert.DoesNotContain(Names(server), Function(n) n.StartsWith("forced" & version & "."))
         ' An existing database is kept.

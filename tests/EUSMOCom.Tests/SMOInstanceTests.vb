@@ -65,11 +65,14 @@ Public Class SMOInstanceTests
 
         Assert.True(server.DetachDatabase(name, True))
         Assert.DoesNotContain(name & ".Normal", Names(server))
+        Assert.Equal("Server is nothing", Assert.ThrowsAny(Of Exception)(Function() New SMOInstance().DetachDatabase(name, True)).Message)
         ' The 2008 plug-in deletes the detached files; 2005 keeps them, so they attach under a new name.
         Assert.Equal(version = "2005", File.Exists(files.Item(0)))
         If version = "2005" Then
             Assert.True(server.AttachDatabase(name & "b", files, AttachDBOptions.None))
             Assert.Contains(name & "b.Normal", Names(server))
+            ' The placeholder made to free the name leaves no files behind.
+            Assert.Empty(Directory.GetFiles(Fixture.Root, name & "b*", SearchOption.AllDirectories))
         End If
     End Sub
 
@@ -86,5 +89,9 @@ Public Class SMOInstanceTests
         Assert.DoesNotContain(Names(server), Function(n) n.StartsWith("fb" & version & "."))
         Assert.Empty(Directory.GetFiles(Fixture.Root, "fb" & version & "*", SearchOption.AllDirectories))
         Assert.Contains(source & ".Normal", Names(server))
+        ' A database already under the name is attached again from its own files.
+        Assert.True(server.CreateDataBase("fbkept" & version))
+        Assert.False(server.AttachDatabase("fbkept" & version, FilesOf(version, source), AttachDBOptions.None))
+        Assert.Contains("fbkept" & version & ".Normal", Names(server))
     End Sub
 End Class
