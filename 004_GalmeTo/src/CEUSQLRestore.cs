@@ -92,7 +92,8 @@ namespace GalmeTo
             }
             catch (Exception)
             {
-                // A missing database keeps its 2; any other failure is 3.
+                // A missing database keeps its 2; any other failure is 3. No restore runs any more.
+                m_bRestoring = false;
                 if (iRet != 2)
                     iRet = 3;
             }

@@ -829,7 +829,7 @@ namespace GalmeTo
 
                 CRenvaZaLog.WriteLogFile("---set backup timeout Begin----");
                 // The statement timeout is raised for the length of the backup and put back on
-                // success.
+                // success and on failure.
                 m_server.ConnectionContext.StatementTimeout = 1080000;
                 CRenvaZaLog.WriteLogFile(string.Format("TimeOut:old={0},set={1}", lwStatementTimeout, m_server.ConnectionContext.StatementTimeout));
                 CRenvaZaLog.WriteLogFile("---set backup timeout Over----");
@@ -857,6 +857,8 @@ namespace GalmeTo
                 {
                     CRenvaZaLog.WriteLogFile("****backup error:" + ex.InnerException.Message + "****");
                 }
+                m_server.ConnectionContext.StatementExecuted -= new StatementEventHandler(this.ConnectionContext_StatementExecuted);
+                m_server.ConnectionContext.StatementTimeout = lwStatementTimeout;
                 iRet = 2;
             }
             return iRet;
