@@ -366,8 +366,7 @@ namespace GalmeTo
             {
                 if (m_server != null && m_server.State == ConnectionState.Open)
                 {
-                    // The reader is never closed, so it stays open on this connection. Further
-                    // commands only succeed because of MultipleActiveResultSets.
+                    // The reader is closed once the version is read.
                     SqlCommand command = new SqlCommand("use [master] \n select SERVERPROPERTY('ProductVersion') AS ProductVersion", m_server);
                     SqlDataReader reader = command.ExecuteReader();
                     if (reader.Read())
@@ -382,6 +381,7 @@ namespace GalmeTo
                             bRet = false;
                         }
                     }
+                    reader.Close();
                 }
             }
             catch (Exception ex)
@@ -461,7 +461,8 @@ namespace GalmeTo
                         if (readeSpUsed.Read())
                         {
                             String DbSize = readeSpUsed.GetString(readeSpUsed.GetOrdinal("database_size"));
-                            lDB.m_dwDBSize = Convert.ToDouble(DbSize.Substring(0, DbSize.LastIndexOf("MB")));
+                            // sp_spaceused writes the size with a dot, whatever this process's locale.
+                            lDB.m_dwDBSize = Convert.ToDouble(DbSize.Substring(0, DbSize.LastIndexOf("MB")), System.Globalization.CultureInfo.InvariantCulture);
                         }
                         else
                         {
@@ -573,6 +574,7 @@ namespace GalmeTo
                     }
                     else
                     {
+                        reader1.Close();
                         CRenvaZaLog.WriteLogFile("<<<EnumOneDataBase_private is null *>>>");
                     }
                 }

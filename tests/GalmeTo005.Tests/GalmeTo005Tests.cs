@@ -42,7 +42,12 @@ namespace GalmeTo005.Tests
             string db = m_si.NewDb("prv");
             m_si.Instance.SetFilestream(db, "fs_" + db, 2);
             var ins = Login(StandIn.Server);
-            CEuDatabase d = ins.EnumOneDataBase_private(db);
+            // Read under a locale whose decimal separator is a comma.
+            var culture = System.Globalization.CultureInfo.CurrentCulture;
+            System.Globalization.CultureInfo.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+            CEuDatabase d;
+            try { d = ins.EnumOneDataBase_private(db); }
+            finally { System.Globalization.CultureInfo.CurrentCulture = culture; }
             Assert.Equal(db, d.m_strDbName);
             Assert.False(d.m_IsSystemObject);
             Assert.Equal("fs_" + db, d.ms_strFilestreamDirectoryName);
