@@ -12,6 +12,7 @@ namespace PSExchange
     public class LPSExchange : IPSExchange
     {
         Runspace runspace = null;
+        Runspace defaultRunspace = null;
 
         /// <summary>
         /// Loads the snap-in, opens the runspace, then runs a probe command; true only if the probe
@@ -27,8 +28,9 @@ namespace PSExchange
                 rsConfig.AddPSSnapIn(snapin, out pssException);
                 runspace = RunspaceFactory.CreateRunspace(rsConfig);
                 runspace.Open();
-                // Also sets a separate default runspace for the thread, without the snap-in.
-                Runspace.DefaultRunspace = RunspaceFactory.CreateRunspace();
+                // Also sets a separate default runspace for the thread, without the snap-in; kept to
+                // be closed by UnInitialize.
+                Runspace.DefaultRunspace = defaultRunspace = RunspaceFactory.CreateRunspace();
                 Runspace.DefaultRunspace.Open();
 
                 CEuPSLog.WriteLogFile(string.Format("InitRunSpace({0}), Succed", snapin));
@@ -62,6 +64,12 @@ namespace PSExchange
         }
         public void UnInitialize()
         {
+            // Closes and disposes the runspaces that Initialize opened.
+            if (runspace != null)
+                runspace.Dispose();
+            if (defaultRunspace != null)
+                defaultRunspace.Dispose();
+            defaultRunspace = null;
             runspace = null;
         }
 

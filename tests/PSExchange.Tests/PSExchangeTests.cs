@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Management.Automation.Runspaces;
 using ExchangeStandIn;
 using PSExchange;
 using Xunit;
@@ -42,7 +43,10 @@ namespace PSExchange.Tests
             Assert.Equal("", rows.GetByKeyInLine(1, "SamAccountName"));
             Assert.Equal("", rows.GetByKeyInLine(2, "Name"));
             Assert.Equal("Name:Backup Operator|WindowsEmailAddress:backup@contoso.local|", rows.GetLine(0));
+            Runspace shell = Runspace.DefaultRunspace;
             Assert.Equal(0, ps.UnInitialize());
+            // UnInitialize closes the runspaces that Initialize opened.
+            Assert.Equal(RunspaceState.Closed, shell.RunspaceStateInfo.State);
         }
 
         [Fact]
