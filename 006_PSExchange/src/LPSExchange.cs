@@ -22,6 +22,8 @@ namespace PSExchange
         {
             try
             {
+                // Releases the runspaces of an earlier attempt before this one opens its own.
+                UnInitialize();
                 RunspaceConfiguration rsConfig = RunspaceConfiguration.Create();
                 PSSnapInException pssException = null;
 
