@@ -106,6 +106,7 @@ namespace PSExchange
                 Pipeline pipeline = runspace.CreatePipeline();
                 pipeline.Commands.AddScript(cmd);
                 Collection<PSObject> result = pipeline.Invoke();
+                pipeline.Dispose();
                 foreach (PSObject ele in result)
                 {
 

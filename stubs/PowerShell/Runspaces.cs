@@ -245,10 +245,11 @@ namespace System.Management.Automation.Runspaces
         }
     }
 
-    public class Pipeline
+    public class Pipeline : IDisposable
     {
         readonly Runspace runspace;
         readonly CommandCollection commands = new CommandCollection();
+        bool disposed;
 
         internal Pipeline(Runspace runspace)
         {
@@ -262,12 +263,19 @@ namespace System.Management.Automation.Runspaces
 
         public Collection<PSObject> Invoke()
         {
+            if (disposed)
+                throw new ObjectDisposedException("Pipeline");
             if (runspace.State != RunspaceState.Opened)
                 throw new InvalidRunspaceStateException(string.Format("Cannot perform operation because runspace is not in the 'Opened' state. Current state of runspace is '{0}'.", runspace.State));
             if (commands.Count != 1 || !commands[0].IsScript)
                 throw new NotSupportedException("The PowerShell stand-in runs one script per pipeline.");
             CommandLine line = CommandLine.Parse(commands[0].CommandText);
             return ExchangeCmdlets.Run(runspace.ExchangeVersion, line);
+        }
+
+        public void Dispose()
+        {
+            disposed = true;
         }
     }
 }
