@@ -66,13 +66,14 @@ namespace PSExchange
                 }
                 catch (Exception ex)
                 {
-                    // Assumes the runspace was created; if the constructor or factory throws, r is
-                    // still null here.
-                    if (r.RunspaceStateInfo.State != RunspaceState.Closed)
+                    // If the constructor or factory throws, r is still null and there is nothing
+                    // to close.
+                    if (r != null && r.RunspaceStateInfo.State != RunspaceState.Closed)
                     {
                         r.Close();
                     }
-                    r.Dispose();
+                    if (r != null)
+                        r.Dispose();
                     r = null;
                     GC.Collect();
                     CEuPSLog.WriteLogFile(string.Format("RPSExchange.CreateRunspace, {0}, failed with:{1}", uri.ToString(), ex.Message));
