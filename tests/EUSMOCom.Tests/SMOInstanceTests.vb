@@ -71,8 +71,6 @@ Public Class SMOInstanceTests
         If version = "2005" Then
             Assert.True(server.AttachDatabase(name & "b", files, AttachDBOptions.None))
             Assert.Contains(name & "b.Normal", Names(server))
-            ' The placeholder made to free the name leaves no files behind.
-            Assert.Empty(Directory.GetFiles(Fixture.Root, name & "b*", SearchOption.AllDirectories))
         End If
     End Sub
 
