@@ -567,13 +567,13 @@ namespace MelraRen
                 // Message flags, MAPI tag 0x0E07, are set to 1 before the first save so that the
                 // value is stored when the item is created.
                 ExtendedPropertyDefinition PR_MESSAGE_FLAGS = new ExtendedPropertyDefinition(0X0E07,
-          MapiPropertyType.IntegerArray);
+          MapiPropertyType.Integer);
                 item.SetExtendedProperty(PR_MESSAGE_FLAGS, 0X1);
 
-                // The item is saved first and then moved into the target folder. The id read
-                // afterwards is the one used to re-read attributes.
+                // The item is saved first and then moved into the target folder. The moved item's
+                // id is the one used to re-read attributes.
                 item.Save();
-                item.Move(folder);
+                item = item.Move(folder);
 
                 PR_MESSAGE_FLAGS = null;
 
@@ -875,10 +875,10 @@ namespace MelraRen
 
                     listAttach = null;
 
-                    // The task is saved and then moved, as in the MIME path. Its new id replaces
-                    // itemref so that Initialize reads the restored copy.
+                    // The task is saved and then moved, as in the MIME path. The moved task's id
+                    // replaces itemref so that Initialize reads the restored copy.
                     tasknew.Save();
-                    tasknew.Move(folder);
+                    tasknew = (Task)tasknew.Move(folder);
                     if (tasknew.Id != null)
                     {
                         itemref = tasknew.Id;
@@ -1160,7 +1160,7 @@ namespace MelraRen
                     // The contact is saved and moved like the task, and it is re-read through
                     // Initialize under its new id.
                     contactnew.Save();
-                    contactnew.Move(folder);
+                    contactnew = (Contact)contactnew.Move(folder);
                     if (contactnew.Id != null)
                     {
                         itemref = contactnew.Id;

@@ -156,9 +156,11 @@ namespace ExchangeStandIn
                 new XmlSerializer(typeof(StoreItem)).Serialize(w, item);
         }
 
+        /// <summary>Moves the item into the folder under a new id, as Exchange does.</summary>
         public static void Move(StoreItem item, StoreFolder to)
         {
             string from = Path.Combine(item.Folder.Path, item.Id + ".xml");
+            item.Id = NewId();
             Save(item, to);
             if (from != Path.Combine(to.Path, item.Id + ".xml"))
                 File.Delete(from);

@@ -38,7 +38,8 @@ namespace Microsoft.Exchange.WebServices.Data
 
     public class ExtendedPropertyDefinition : PropertyDefinitionBase
     {
-        public ExtendedPropertyDefinition(int tag, MapiPropertyType mapiType) { name = "Mapi." + tag.ToString("X4"); }
+        internal readonly MapiPropertyType mapiType;
+        public ExtendedPropertyDefinition(int tag, MapiPropertyType mapiType) { name = "Mapi." + tag.ToString("X4"); this.mapiType = mapiType; }
     }
 
     public static class ItemSchema
@@ -232,6 +233,9 @@ namespace Microsoft.Exchange.WebServices.Data
 
         public void SetExtendedProperty(ExtendedPropertyDefinition extendedPropertyDefinition, object value)
         {
+            // As in EWS, a property of an array type takes only an array.
+            if (extendedPropertyDefinition.mapiType == MapiPropertyType.IntegerArray && !(value is Array))
+                throw new ArgumentException(string.Format("Type {0} can't be used as an array of type {1}.", value.GetType(), typeof(int)));
             stored[extendedPropertyDefinition.name] = Convert.ToString(value, CultureInfo.InvariantCulture);
         }
 
@@ -271,8 +275,8 @@ namespace Microsoft.Exchange.WebServices.Data
                 throw new ServiceResponseException("The specified object was not found in the store.");
             ExchangeService.CheckAccess(s.Folder, user);
             Mailboxes.Move(s, service.Folder(destinationFolderId, user));
-            stored = s;
-            return this;
+            // As in EWS, this item keeps its old id; the moved item returned holds only the new one.
+            return FromStore(service, s, new PropertySet(BasePropertySet.IdOnly));
         }
 
         void Check(string name)
