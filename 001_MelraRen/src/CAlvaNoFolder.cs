@@ -52,24 +52,30 @@ namespace MelraRen
         }
 
         /// <summary>
-        /// Requires that both lists were loaded; after this call both are null, so the object must
-        /// not be used for lookups again without reloading.
+        /// A list that was never loaded is skipped; after this call both are null, so the object
+        /// must not be used for lookups again without reloading.
         /// </summary>
         public void UnInitialize()
         {
-            foreach (IAlvaNoFolder folder in folders)
+            if (folders != null)
             {
-                folder.UnInitialize();
+                foreach (IAlvaNoFolder folder in folders)
+                {
+                    folder.UnInitialize();
+                }
+                folders.Clear();
+                folders = null;
             }
-            folders.Clear();
-            folders = null;
 
-            foreach (IAlvaNoEmail message in messages)
+            if (messages != null)
             {
-                message.UnInitialize();
+                foreach (IAlvaNoEmail message in messages)
+                {
+                    message.UnInitialize();
+                }
+                messages.Clear();
+                messages = null;
             }
-            messages.Clear();
-            messages = null;
         }
 
         #region Folder

@@ -39,7 +39,7 @@ namespace MelraRenExample
             }
             for (long i = 0; i < mailbox.FolderCount(); i++)
                 Backup(mailbox.GetFolder(i), args[6], "");
-            // UnInitialize needs every folder initialized, as the walk above did.
+            // UnInitialize releases what the walk above loaded.
             mailbox.UnInitialize();
             return 0;
         }

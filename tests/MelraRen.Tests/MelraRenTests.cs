@@ -110,6 +110,7 @@ namespace MelraRen.Tests
             again.GetEmail(54).Initialize();
             Assert.Equal("Mail 54", again.GetEmail(54).GetAttribute("subject"));
             Assert.Null(again.GetEmail(55));
+            again.UnInitialize();
         }
 
         [Fact]
