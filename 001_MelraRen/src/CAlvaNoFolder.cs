@@ -48,7 +48,8 @@ namespace MelraRen
         {
             LoadFolder();
             LoadMessage();
-            return 0;
+            // A message listing that failed leaves the list null, to be fetched again.
+            return messages == null ? -1 : 0;
         }
 
         /// <summary>
@@ -96,15 +97,17 @@ namespace MelraRen
                         CAlvaNoLog.WriteLogFile(string.Format("LoadFolder {0} {1}", folderref.ToString(), this.GetAttribute("name")));
                         FolderView view = null;
                         bool more = false;
+                        int nOffset = 0;
                         // The loop flag is true when finished: it ends once the server reports no
                         // further pages.
                         while(!more)
                         {
-                            // Offset is the number of folders added so far; a subfolder whose
-                            // wrapper fails to build is not added, which shifts later offsets.
+                            // Offset is the number of folders returned so far, so a subfolder whose
+                            // wrapper fails to build does not shift later pages.
                             // Pages hold 50, e.g. offsets 0, 50, 100.
-                            view = new FolderView(50, folders.Count);
+                            view = new FolderView(50, nOffset);
                             FindFoldersResults subfolders = serviceref.Service().FindFolders(folderref, view);
+                            nOffset += subfolders.Count();
                             foreach (Folder subfolder in subfolders.Folders)
                             {
                                 // One bad subfolder is logged and skipped instead of aborting the
@@ -163,11 +166,13 @@ namespace MelraRen
                     messages = new List<IAlvaNoEmail>();
                     ItemView view = null;
                     bool more = false;
+                    int nOffset = 0;
                     while (!more)
                     {
-                        // Same paging as folders: offset equals messages added, 50 items per page.
-                        view = new ItemView(50, messages.Count);
+                        // Same paging as folders: offset equals messages returned, 50 items per page.
+                        view = new ItemView(50, nOffset);
                         FindItemsResults<Microsoft.Exchange.WebServices.Data.Item> submessages = serviceref.Service().FindItems(folderref, view);
+                        nOffset += submessages.Items.Count;
                         foreach (Microsoft.Exchange.WebServices.Data.Item message in submessages.Items)
                         {
                             try
@@ -190,6 +195,8 @@ namespace MelraRen
             catch (Exception e)
             {
                 CAlvaNoLog.WriteLogFile(string.Format("message list fail, error:{0}", e.Message));
+                // A partial list is dropped, so the next call fetches it again.
+                messages = null;
             }
         }
 
@@ -348,11 +355,12 @@ namespace MelraRen
                 CAlvaNoMessage email = new CAlvaNoMessage(serviceref);
                 email.body = content;
                 // The new item is cached only on success, so the list mirrors what was created on
-                // the server.
+                // the server; a list not loaded yet gets it when it loads.
                 if (0 == email.Create(folderref, attributes["class"], objclass))
                 {
                     message = email;
-                    messages.Add(email);
+                    if (messages != null)
+                        messages.Add(email);
                 }
                 email = null;
             }
@@ -376,7 +384,8 @@ namespace MelraRen
                 if (0 == email.CreateEmailFromPropSTM(folderref, objclass, content))
                 {
                     message = email;
-                    messages.Add(email);
+                    if (messages != null)
+                        messages.Add(email);
                 }
                 email = null;
             }

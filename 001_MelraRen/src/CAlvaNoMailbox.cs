@@ -100,7 +100,7 @@ namespace MelraRen
                     {
                         view = new FolderView(50, nOffset);
                         FindFoldersResults subfolders = serviceimperson.Service().FindFolders(folderref, view);
-                        // Unlike the folder class, the offset follows items returned, not wrappers
+                        // As in the folder class, the offset follows items returned, not wrappers
                         // built, so a failing subfolder does not shift paging.
                         nOffset += subfolders.Count();
                         foreach (Folder subfolder in subfolders.Folders)
@@ -122,6 +122,9 @@ namespace MelraRen
             {
                 CAlvaNoLog.WriteLogFile(string.Format("LoadFolder {0} fail", serviceimperson.StmpAdress()));
                 CAlvaNoLog.WriteLogFile(string.Format("foler list fail, error:{0}", e.Message));
+                // A listing that failed partway is dropped, so the open fails and a later call
+                // lists again.
+                folders.Clear();
             }
         }
 
