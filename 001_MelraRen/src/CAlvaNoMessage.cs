@@ -308,10 +308,9 @@ namespace MelraRen
                             // The MIME block comes last. The restore parser reads the header keys
                             // first and treats what follows as body and attachment lines.
                             strMimeContent.Append("<MimeContent>\r\n");
-                            // ASCIIEncoding turns every byte above 127 into '?'. Non-ASCII
-                            // characters in the MIME or in field values do not survive this round
-                            // trip.
-                            var encoding1 = new ASCIIEncoding();
+                            // UTF-8 keeps non-ASCII characters in the MIME and in field values;
+                            // Create reads the text back as UTF-8.
+                            var encoding1 = new UTF8Encoding();
                             strMimeContent.Append(encoding1.GetString(task.MimeContent.Content));
                             strMimeContent.Append("\r\n");
                             strMimeContent.Append("</MimeContent>");
@@ -595,9 +594,13 @@ namespace MelraRen
             }
 
             //编码 开始
-            var encoding1 = new ASCIIEncoding();
+            var encoding1 = new UTF8Encoding();
             // The fallback works on the whole body split into CRLF lines. It expects the layout
             // written by the body getter for tasks, or vCard-style lines for contacts.
+            if (body == null)
+            {
+                return -1;
+            }
             string strLines = encoding1.GetString(body);
             string[] lineAry = strLines.Split(new string[] { "\r\n" }, StringSplitOptions.None);
             CAlvaNoLog.WriteLogFile(String.Format("msg to string:{0} :{1} :{2}", lineAry[0], objclass, attributes["path"] + "\\" + attributes["name"]));

@@ -184,14 +184,14 @@ namespace MelraRen.Tests
         {
             CAlvaNoExchange exchange = Organisation();
             IAlvaNoMailbox box = exchange.OpenMailBox("jsmith");
-            string exported = "Subject:Plan the audit\r\nDueDate:" + new DateTime(2027, 1, 20) + "\r\nPercentComplete:50\r\n" +
+            string exported = "Subject:Plan the Zürich audit\r\nDueDate:" + new DateTime(2027, 1, 20) + "\r\nPercentComplete:50\r\n" +
                 "Recurrence.StartDate:" + new DateTime(2027, 1, 5) + "\r\nRecurrence.NumberOfOccurrences:4\r\nStatus:1\r\nImportance:2\r\nReminderMinutesBeforeStart:30\r\n" +
                 "<MimeContent>\r\nContent-Type: text/html\r\n\r\n<html>\r\n<body>Check <b>all</b>\r\nledgers</body>\r\n</html>\r\n\r\n" +
                 "Content-Disposition: attachment; filename=\"=?utf-8?B?bm90ZXPDqS50eHQ=?=\"; size=5;\r\nContent-Transfer-Encoding: base64\r\n\r\naGVsbG8=\r\n\r\n</MimeContent>";
-            IAlvaNoEmail task = Folder(box, @"jsmith\Tasks").CreateEmail("IPM.Task", Encoding.ASCII.GetBytes(exported));
-            Assert.Equal("Plan the audit", task.GetAttribute("subject"));
+            IAlvaNoEmail task = Folder(box, @"jsmith\Tasks").CreateEmail("IPM.Task", Encoding.UTF8.GetBytes(exported));
+            Assert.Equal("Plan the Zürich audit", task.GetAttribute("subject"));
             string content = Text(Stored(exchange, @"jsmith\Tasks").GetContent());
-            foreach (string line in new[] { "Subject:Plan the audit", "DueDate:" + new DateTime(2027, 1, 20), "PercentComplete:50", "Recurrence.StartDate:" + new DateTime(2027, 1, 5),
+            foreach (string line in new[] { "Subject:Plan the Zürich audit", "DueDate:" + new DateTime(2027, 1, 20), "PercentComplete:50", "Recurrence.StartDate:" + new DateTime(2027, 1, 5),
                 "Recurrence.NumberOfOccurrences:4", "Status:1", "Importance:2", "ReminderMinutesBeforeStart:30", "<body>Check <b>all</b>\r\nledgers</body>", "aGVsbG8=" })
                 Assert.Contains(line + "\r\n", content);
             IAlvaNoFolder target = box.Createfolder("Restored tasks", "IPF.Task");
