@@ -171,9 +171,16 @@ namespace MelraRen
 							if (state[0] == ParseState.ps_obj)
 							{
 								state.Clear();
+								// A raw value (number, true, false, null) is still in the buffer.
+								if (tailer.Length > 0)
+								{
+									keyvalue[index] = tailer.ToString();
+									tailer.Length = 0;
+								}
 								// Add throws on a duplicate key, so a repeated key aborts the
-								// parse and the constructor logs it.
-								content.Add(keyvalue[0], keyvalue[1]);// the last one!
+								// parse and the constructor logs it. An empty object adds nothing.
+								if (index == 1)
+									content.Add(keyvalue[0], keyvalue[1]);// the last one!
 								index = 0;
 							}
 							else
@@ -221,6 +228,11 @@ namespace MelraRen
 								tailer.Append(ch);
 							else
 							{
+								if (tailer.Length > 0)
+								{
+									keyvalue[index] = tailer.ToString();
+									tailer.Length = 0;
+								}
 								index = 0;
 								// A comma ends a pair. The pair is stored even when the value was
 								// empty, and the key/value slots are not cleared, so a value left
@@ -287,8 +299,9 @@ namespace MelraRen
 						}
 						break;
 					default:
-						// ordinary character
-						tailer.Append(ch);
+						// ordinary character; whitespace outside a string is skipped
+						if ((state.Count > 0 && state.Last() == ParseState.ps_str) || !Char.IsWhiteSpace(ch))
+							tailer.Append(ch);
 						break;
 				}
 			}

@@ -261,6 +261,10 @@ namespace MelraRen.Tests
             Assert.Equal("say \"hi\"\r\n\ttab\u0001", parsed["subject"]);
             Assert.Equal("", parsed["missing"]);
             Assert.Equal("box\\Inbox", EuEWSID.FromAtrributes(dump).name);
+            CJsonSim spaced = new CJsonSim("{ \"name\": \"a b\", \"size\":12,\"read\":true }");
+            Assert.Equal("a b", spaced["name"]);
+            Assert.Equal("12", spaced["size"]);
+            Assert.Equal("true", spaced["read"]);
         }
 
         [Fact]
