@@ -63,9 +63,9 @@ namespace MelraRen
             string psaddrole = string.Format("Add-MailboxPermission -Identity {0} -User {1} -AccessRights Fullaccess -InheritanceType all", QuoteArgument(strName), QuoteArgument(user));
 
             userresult.Clear();
-            if (!exchangeps.RunScript(psscript, ref userresult))
+            if (!exchangeps.RunScript(psaddrole, ref userresult))
                 return false;
-            return false;
+            return true;
         }
         /// <summary>
 		/// can't delet the permission with powershell using the same method
@@ -96,7 +96,7 @@ namespace MelraRen
             string psaddrole = string.Format("Remove-MailboxPermission -Identity {0} -User {1} -AccessRights FullAccess -InheritanceType All", QuoteArgument(strName), QuoteArgument(user));
 
             userresult.Clear();
-            exchangeps.RunScript(psscript, ref userresult);
+            exchangeps.RunScript(psaddrole, ref userresult);
         }
     }
 }
