@@ -68,14 +68,17 @@ namespace MelraRen
                 if (result != null && result.Properties.Contains("mail"))
                 {
                     Mailbox mailbox = new Mailbox(result.Properties["mail"][0].ToString());
+                    // Mailboxes are opened by impersonation, so the account's own address is
+                    // impersonated here as well; like the fallback's, it stays set on the service.
+                    service.ImpersonatedUserId = new ImpersonatedUserId(ConnectingIdType.SmtpAddress, mailbox.Address);
                     // find it's 50 sub folder at most, actually, the findfolder here is oblique,
                     // because we don't have the necessary policy to do this
                     FolderId fid = new FolderId(WellKnownFolderName.MsgFolderRoot);
                     var view = new FolderView(50, 0);
                     FindFoldersResults results = service.FindFolders(fid, view);
 
-                    // The first check passes when the connecting account can list any folder under
-                    // its own message root.
+                    // The first check passes when the connecting account, impersonating its own
+                    // address, can list any folder under that message root.
                     if (results.Count() != 0)
                     {
                         valid = true;
@@ -137,7 +140,7 @@ namespace MelraRen
                 // if the current user has no email address containing '@'.
                 if (domain == null)
                 {
-                    string[] einfo = UserPrincipal.Current.EmailAddress.Split('@');
+                    string[] einfo = (UserPrincipal.Current.EmailAddress ?? "").Split('@');
                     if (einfo.Length > 1)
                         domain = "@" + einfo[1];
                 }

@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Reflection;
 using System.Text;
 using ExchangeStandIn;
 using MelraRen;
@@ -81,13 +82,19 @@ namespace MelraRen.Tests
                 Assert.Equal("Inbox", box.GetFolder(0).GetAttribute("name"));
             }
             Assert.Null(exchange.OpenMailBox("nobody@contoso.local"));
+            // An account name stays bare when the current user has no address to take a domain from.
+            ExchangeStandIn.Organisation org = ExchangeStandIn.Organisation.Open();
+            org.Users.Find(u => u.AccountName == Environment.UserName).SmtpAddress = null;
+            org.Save();
+            typeof(CServiceImperson).GetField("domain", BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, null);
+            Assert.NotNull(exchange.OpenMailBox("jsmith"));
         }
 
         [Fact]
         public void MailboxWithoutImpersonationRightsCannotBeOpened()
         {
             CAlvaNoExchange exchange = Organisation();
-            Assert.Equal(0, exchange.Connect("localhost", "CONTOSO", "jsmith", "pw2", false));
+            Assert.Equal(-1, exchange.Connect("localhost", "CONTOSO", "jsmith", "pw2", false));
             Assert.Null(exchange.OpenMailBox("backup@contoso.local"));
         }
 
