@@ -59,9 +59,10 @@ namespace MelraRen
             req.Headers.Add("return-client-request-id", "true");
             req.Headers.Add("PreAuthenticate", false.ToString());
             // When UseDefaultCredentials is true, the process identity is used and
-            // ServiceCredentials is ignored by the framework.
+            // ServiceCredentials is not set, as setting Credentials would replace it.
             req.UseDefaultCredentials = UseDefaultCredentials;
-            req.Credentials = ServiceCredentials;
+            if (!UseDefaultCredentials)
+                req.Credentials = ServiceCredentials;
             oRequest = req;
             if (CAlvaNoLog.isTrace)
             {
