@@ -229,6 +229,10 @@ namespace MelraRen
             catch (Exception ex)
             {
                 CAlvaNoLog.WriteLogFile(string.Format("UploadNew, error:{0}", ex.Message));
+                // An HTTP error status comes with a response that holds the connection until closed.
+                WebException webex = ex as WebException;
+                if (webex != null && webex.Response != null)
+                    webex.Response.Close();
             }
 
             return Id;
