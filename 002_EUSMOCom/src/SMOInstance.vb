@@ -72,19 +72,19 @@ Public Class SMOInstance
             For i As Integer = 0 To databaseFiles.GetCount - 1
                 col.Add(databaseFiles.Item(i))
             Next
-            Dim attachOption As EUSMOInterface.AttachDBOptions = EUSMOInterface.AttachDBOptions.ATTACH_NONE
-            ' Any option value not listed here keeps ATTACH_NONE.
+            Dim attachOption As EUSMOInterface.AttachDBOptions = EUSMOInterface.AttachDBOptions.None
+            ' Any option value not listed here keeps None.
             Select Case options
                 Case AttachDBOptions.EnableBroker
-                    attachOption = EUSMOInterface.AttachDBOptions.ATTACH_BROKER
+                    attachOption = EUSMOInterface.AttachDBOptions.EnableBroker
                 Case AttachDBOptions.ErrorBrokerConversations
-                    attachOption = EUSMOInterface.AttachDBOptions.ATTACH_IGNORE_BROKER
+                    attachOption = EUSMOInterface.AttachDBOptions.ErrorBrokerConversations
                 Case AttachDBOptions.NewBroker
-                    attachOption = EUSMOInterface.AttachDBOptions.ATTACH_NEWBROKER
+                    attachOption = EUSMOInterface.AttachDBOptions.NewBroker
                 Case AttachDBOptions.None
-                    attachOption = EUSMOInterface.AttachDBOptions.ATTACH_NONE
+                    attachOption = EUSMOInterface.AttachDBOptions.None
                 Case AttachDBOptions.RebuildLog
-                    attachOption = EUSMOInterface.AttachDBOptions.ATTACH_REBUILD_LOG
+                    attachOption = EUSMOInterface.AttachDBOptions.RebuildLog
             End Select
             If Not m_Server.AttachDataBase(databaseName, col, attachOption) Then Return False
         Catch ex As Exception

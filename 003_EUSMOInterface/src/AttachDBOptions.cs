@@ -5,9 +5,6 @@ namespace EUSMOInterface
     /// </summary>
     public enum AttachDBOptions
     {
-        EnableBroker, NewBroker, ErrorBrokerConversations, None, RebuildLog,
-        ATTACH_BROKER = EnableBroker, ATTACH_NEWBROKER = NewBroker,
-        ATTACH_IGNORE_BROKER = ErrorBrokerConversations, ATTACH_NONE = None,
-        ATTACH_REBUILD_LOG = RebuildLog, BuildCLR = ErrorBrokerConversations
+        EnableBroker, NewBroker, ErrorBrokerConversations, None, RebuildLog
     };
 }

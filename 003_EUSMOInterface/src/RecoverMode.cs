@@ -14,10 +14,6 @@ namespace EUSMOInterface
         //快速日志恢复
         Simple,
         //不可恢复
-        NONERecover,
-        Full = FullRecover,
-        BulkLogged = LogRecover,
-        None = NONERecover,
-        Unknow = NONERecover
+        NONERecover
     };
 }

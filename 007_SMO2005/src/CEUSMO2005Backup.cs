@@ -37,10 +37,10 @@ namespace SMO2005
                     case RecoverMode.Simple:
                         db.DatabaseOptions.RecoveryModel = RecoveryModel.Simple;
                         break;
-                    case RecoverMode.Full:
+                    case RecoverMode.FullRecover:
                         db.DatabaseOptions.RecoveryModel = RecoveryModel.Full;
                         break;
-                    case RecoverMode.BulkLogged:
+                    case RecoverMode.LogRecover:
                         db.DatabaseOptions.RecoveryModel = RecoveryModel.BulkLogged;
                         break;
                     default:
@@ -87,10 +87,10 @@ namespace SMO2005
                     case RecoverMode.Simple:
                         db.DatabaseOptions.RecoveryModel = RecoveryModel.Simple;
                         break;
-                    case RecoverMode.Full:
+                    case RecoverMode.FullRecover:
                         db.DatabaseOptions.RecoveryModel = RecoveryModel.Full;
                         break;
-                    case RecoverMode.BulkLogged:
+                    case RecoverMode.LogRecover:
                         db.DatabaseOptions.RecoveryModel = RecoveryModel.BulkLogged;
                         break;
                     default:

@@ -23,8 +23,8 @@ namespace SMO2005
              }
          }
          /// <summary>
-         /// Any SMO recovery model outside the three known ones reads as Full; None is returned
-         /// only when no database is attached.
+         /// Any SMO recovery model outside the three known ones reads as FullRecover; NONERecover is
+         /// returned only when no database is attached.
          /// </summary>
          public RecoverMode RecoverMode 
          {
@@ -35,16 +35,16 @@ namespace SMO2005
                      switch ( m_smoDataBase.DatabaseOptions.RecoveryModel )
                      {
                          case RecoveryModel.Full:
-                             return RecoverMode.Full;
+                             return RecoverMode.FullRecover;
                          case RecoveryModel.Simple:
                              return RecoverMode.Simple;
                          case RecoveryModel.BulkLogged:
-                             return RecoverMode.BulkLogged;
+                             return RecoverMode.LogRecover;
                          default:
-                             return RecoverMode.Full;
+                             return RecoverMode.FullRecover;
                      }
                  }
-                 return RecoverMode.None; 
+                 return RecoverMode.NONERecover; 
              }
              // Other values, including None, are ignored and leave the model unchanged; the change
              // is saved to the server by Alter.
@@ -57,10 +57,10 @@ namespace SMO2005
                          case RecoverMode.Simple:
                              m_smoDataBase.DatabaseOptions.RecoveryModel = RecoveryModel.Simple;
                              break;
-                         case RecoverMode.Full:
+                         case RecoverMode.FullRecover:
                              m_smoDataBase.DatabaseOptions.RecoveryModel = RecoveryModel.Full;
                              break;
-                         case RecoverMode.BulkLogged:
+                         case RecoverMode.LogRecover:
                              m_smoDataBase.DatabaseOptions.RecoveryModel = RecoveryModel.BulkLogged;
                              break;
                      }

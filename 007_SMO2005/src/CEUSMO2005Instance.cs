@@ -191,9 +191,8 @@ namespace SMO2005
                  AttachOptions smoOptions = AttachOptions.None;
                  switch ( options ) 
                  {
-                     // BuildCLR maps to ErrorBrokerConversations; other options map by name, and
-                     // unknown values stay None.
-                     case AttachDBOptions.BuildCLR:
+                     // Options map by name, and unknown values stay None.
+                     case AttachDBOptions.ErrorBrokerConversations:
                          smoOptions = AttachOptions.ErrorBrokerConversations;
                          break;
                      case AttachDBOptions.EnableBroker:

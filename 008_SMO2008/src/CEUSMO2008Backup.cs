@@ -56,10 +56,10 @@ namespace SMO2008
                         // backup, and the change stays after the backup finishes.
                         database.DatabaseOptions.RecoveryModel = Microsoft.SqlServer.Management.Smo.RecoveryModel.Simple;
                         break;
-                    case RecoverMode.Full:
+                    case RecoverMode.FullRecover:
                         database.DatabaseOptions.RecoveryModel = Microsoft.SqlServer.Management.Smo.RecoveryModel.Full;
                         break;
-                    case RecoverMode.BulkLogged:
+                    case RecoverMode.LogRecover:
                         database.DatabaseOptions.RecoveryModel = Microsoft.SqlServer.Management.Smo.RecoveryModel.BulkLogged;
                         break;
                     // Any unlisted mode falls back to the full recovery model.
@@ -174,10 +174,10 @@ namespace SMO2008
                     case RecoverMode.Simple:
                         database.DatabaseOptions.RecoveryModel = Microsoft.SqlServer.Management.Smo.RecoveryModel.Simple;
                         break;
-                    case RecoverMode.Full:
+                    case RecoverMode.FullRecover:
                         database.DatabaseOptions.RecoveryModel = Microsoft.SqlServer.Management.Smo.RecoveryModel.Full;
                         break;
-                    case RecoverMode.BulkLogged:
+                    case RecoverMode.LogRecover:
                         database.DatabaseOptions.RecoveryModel = Microsoft.SqlServer.Management.Smo.RecoveryModel.BulkLogged;
                         break;
                     default:

@@ -23,8 +23,8 @@ namespace SMO2008
         }
 
         /// <summary>
-        /// Any SMO recovery model not listed is reported as Full; Unknow is returned only when no
-        /// database is attached.
+        /// Any SMO recovery model not listed is reported as FullRecover; NONERecover is returned only
+        /// when no database is attached.
         /// </summary>
         public RecoverMode RecoverMode
         {
@@ -36,16 +36,16 @@ namespace SMO2008
                     switch (m_smoDataBase.DatabaseOptions.RecoveryModel)
                     {
                         case RecoveryModel.Full:
-                            return RecoverMode.Full;
+                            return RecoverMode.FullRecover;
                         case RecoveryModel.Simple:
                             return RecoverMode.Simple;
                         case RecoveryModel.BulkLogged:
-                            return RecoverMode.BulkLogged;
+                            return RecoverMode.LogRecover;
                         default:
-                            return RecoverMode.Full;
+                            return RecoverMode.FullRecover;
                     }
                 }
-                return RecoverMode.Unknow;
+                return RecoverMode.NONERecover;
             }
             // Values outside Simple, Full and BulkLogged are ignored. Alter saves the model to the
             // server.
@@ -58,10 +58,10 @@ namespace SMO2008
                         case RecoverMode.Simple:
                             m_smoDataBase.DatabaseOptions.RecoveryModel = RecoveryModel.Simple; 
                             break;
-                        case RecoverMode.Full:
+                        case RecoverMode.FullRecover:
                             m_smoDataBase.DatabaseOptions.RecoveryModel = RecoveryModel.Full; 
                             break;
-                        case RecoverMode.BulkLogged:
+                        case RecoverMode.LogRecover:
                             m_smoDataBase.DatabaseOptions.RecoveryModel = RecoveryModel.BulkLogged; 
                             break;
                     }

@@ -82,7 +82,7 @@ Public Class BackupRestoreTests
             Connect(version).CreateDataBase("file" & i & version)
             bk.DataBaseName = "file" & i & version
             bk.IsFullBackup = True
-            bk.BackupDataBase(Plugin(version), files(i), EUSMOInterface.RecoverMode.Full)
+            bk.BackupDataBase(Plugin(version), files(i), EUSMOInterface.RecoverMode.FullRecover)
         Next
         For i As Integer = 0 To 1
             Dim rows As DataTable = rs.GetBackFileHead(Plugin(version), files(i))
@@ -137,7 +137,7 @@ Public Class BackupRestoreTests
             bk.DataBaseName = name
             bk.IsFullBackup = True
             bk.IsAppendMode = True
-            bk.BackupDataBase(Plugin(version), file, EUSMOInterface.RecoverMode.Full)
+            bk.BackupDataBase(Plugin(version), file, EUSMOInterface.RecoverMode.FullRecover)
         Next
         Dim folder As String = Path.Combine(Fixture.Root, "set2-" & version)
         Directory.CreateDirectory(folder)
