@@ -44,16 +44,16 @@ namespace EUSMOInterface
         private void Parse()
         {
             //get ext name
-            string[] log = m_Path.Split(".".ToCharArray());
+            string[] dotParts = m_Path.Split(".".ToCharArray());
             // With no dot the whole path becomes the extension; "C:\a.b\x" gives ExtName "b\x".
-            m_ExtName = log[log.Length - 1];
+            m_ExtName = dotParts[dotParts.Length - 1];
             //get file name
-            string[] rl = m_Path.Split("\\".ToCharArray());
-            m_FileName = rl[rl.Length - 1];
+            string[] pathParts = m_Path.Split("\\".ToCharArray());
+            m_FileName = pathParts[pathParts.Length - 1];
             //get pre name
-            string[] fo = m_FileName.Split(".".ToCharArray());
+            string[] nameParts = m_FileName.Split(".".ToCharArray());
             // PreName stops at the first dot, so "db.2020.bak" gives "db".
-            m_PreName = fo[0];
+            m_PreName = nameParts[0];
 
         }
     }
