@@ -27,17 +27,17 @@ namespace PSExchange
 
                 if (!f.Exists)
                 {
-                    FileStream ddd = File.Create(logFile);
-                    if (ddd != null)
-                        ddd.Close();
+                    FileStream created = File.Create(logFile);
+                    if (created != null)
+                        created.Close();
 
                     f = new FileInfo(logFile);
                 }
                 else if (f.Length > 1024 * 1024 * 5)
                 {
-                    FileStream ddd = new FileStream(logFile, FileMode.Truncate, FileAccess.ReadWrite);
-                    if (ddd != null)
-                        ddd.Close();
+                    FileStream truncated = new FileStream(logFile, FileMode.Truncate, FileAccess.ReadWrite);
+                    if (truncated != null)
+                        truncated.Close();
                 }
 
                 using (FileStream fs = f.OpenWrite())
@@ -54,9 +54,8 @@ namespace PSExchange
                     w.Close();
                 }
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                string message = ex.Message;
             }
         }
 
