@@ -37,10 +37,10 @@ namespace PSExchange
 
                 CEuPSLog.WriteLogFile(string.Format("InitRunSpace({0}), Succed", snapin));
 
-                DataCollection x = RunCmd("Get-ManagementRoleAssignment -Role:ApplicationImpersonation", "");
-                if (x == null)
+                DataCollection probe = RunCmd("Get-ManagementRoleAssignment -Role:ApplicationImpersonation", "");
+                if (probe == null)
                     return false;
-                x = null;
+                probe = null;
                 return true;
             }
             catch (Exception ex)
@@ -55,9 +55,8 @@ namespace PSExchange
         }
         public long Initialize(string server, string domain, string username, string password)
         {
-            bool bInit = false;
             // Tries the first snap-in name, and only if that fails falls back to the second.
-            bInit = InitRunSpace("Microsoft.Exchange.Management.PowerShell.Admin");
+            bool bInit = InitRunSpace("Microsoft.Exchange.Management.PowerShell.Admin");
             if (!bInit)
             {
                 bInit =InitRunSpace("Microsoft.Exchange.Management.PowerShell.E2010");
@@ -81,23 +80,23 @@ namespace PSExchange
         /// </summary>
         public DataCollection RunCmd(string cmd, string filter)
         {
-            DataCollection r = null;
+            DataCollection rows = null;
             if (runspace == null)
-                return r;
+                return rows;
             CEuPSLog.WriteLogFile(string.Format("RunCmd({0}),{1}", cmd, filter));
 
-            Dictionary<string, string> fff = null;
+            Dictionary<string, string> wantedNames = null;
             // A null filter throws here, before the try block, so the exception reaches the
             // caller.
             if (filter.Length > 0)
             {
-                fff = new Dictionary<string, string>();
+                wantedNames = new Dictionary<string, string>();
                 // Every '|'-separated token is a wanted property name; duplicates collapse and an
                 // empty token keeps nothing.
-                string[] xx = filter.Split('|');
-                for (int i = 0; i < xx.Length; i++)
+                string[] names = filter.Split('|');
+                for (int i = 0; i < names.Length; i++)
                 {
-                    fff[xx[i]] = xx[i];
+                    wantedNames[names[i]] = names[i];
                 }
             }
             try
@@ -118,13 +117,13 @@ namespace PSExchange
                         {
                             if (member.Value != null)
                             {
-                                if (fff != null && fff.ContainsKey(member.Name))
+                                if (wantedNames != null && wantedNames.ContainsKey(member.Name))
                                 {
-                                    string xm = Convert.ToString(member.Value);
+                                    string text = Convert.ToString(member.Value);
                                     // Empty strings are left out, so a row holds only the wanted
                                     // properties that had text.
-                                    if (xm.Length > 0)
-                                        data[member.Name] = xm;
+                                    if (text.Length > 0)
+                                        data[member.Name] = text;
                                 }
                             }
                         }
@@ -134,14 +133,14 @@ namespace PSExchange
                             datalist.Add(data);
                     }
                 }
-                r = new DataCollection(ref datalist);
+                rows = new DataCollection(ref datalist);
             }
             catch (Exception ex)
             {
                 CEuPSLog.WriteLogFile(string.Format("RunCmd failed with:{0}", ex.Message));
                 return null;
             }
-            return r;
+            return rows;
         }
     }
 }
