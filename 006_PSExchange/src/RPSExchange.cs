@@ -26,19 +26,19 @@ namespace PSExchange
         /// </summary>
         private Runspace CreateRunspace()
         {
-            Runspace r = null;
+            Runspace remoteRunspace = null;
             // A null domain is allowed, but a null server, username or password gives no runspace.
             if (server != null && username != null && password != null)//password could be empty
             {
                 // Create a credential for the given user 
-                SecureString ss = new SecureString();
-                foreach (var c in password) ss.AppendChar(c);
+                SecureString securePassword = new SecureString();
+                foreach (var c in password) securePassword.AppendChar(c);
 
-                string dn = username;
+                string accountName = username;
                 if (domain != null && domain.Length > 0)
-                    dn = string.Format("{0}\\{1}", domain, username);
+                    accountName = string.Format("{0}\\{1}", domain, username);
 
-                PSCredential creds = new PSCredential(dn, ss);
+                PSCredential creds = new PSCredential(accountName, securePassword);
 
                 // Set up a remote powershell connection to the exchange server 
                 Uri uri = new UriBuilder
@@ -61,25 +61,25 @@ namespace PSExchange
                     connInfo.SkipCACheck = false;
                     connInfo.SkipCNCheck = false;
                     connInfo.MaximumConnectionRedirectionCount = 4;
-                    r = RunspaceFactory.CreateRunspace(connInfo);
-                    r.Open();
+                    remoteRunspace = RunspaceFactory.CreateRunspace(connInfo);
+                    remoteRunspace.Open();
                 }
                 catch (Exception ex)
                 {
-                    // If the constructor or factory throws, r is still null and there is nothing
+                    // If the constructor or factory throws, remoteRunspace is still null and there is nothing
                     // to close.
-                    if (r != null && r.RunspaceStateInfo.State != RunspaceState.Closed)
+                    if (remoteRunspace != null && remoteRunspace.RunspaceStateInfo.State != RunspaceState.Closed)
                     {
-                        r.Close();
+                        remoteRunspace.Close();
                     }
-                    if (r != null)
-                        r.Dispose();
-                    r = null;
+                    if (remoteRunspace != null)
+                        remoteRunspace.Dispose();
+                    remoteRunspace = null;
                     GC.Collect();
                     CEuPSLog.WriteLogFile(string.Format("RPSExchange.CreateRunspace, {0}, failed with:{1}", uri.ToString(), ex.Message));
                 }
             }
-            return r;
+            return remoteRunspace;
 
         }
 
@@ -94,23 +94,23 @@ namespace PSExchange
             domain = _domain;
             username = _username;
             password = _password;
-            Runspace t = CreateRunspace();
-            if (t == null)
+            Runspace testRunspace = CreateRunspace();
+            if (testRunspace == null)
                 lRet = -1;
             else
             {
-                if (t.RunspaceStateInfo.State != RunspaceState.Closed)
+                if (testRunspace.RunspaceStateInfo.State != RunspaceState.Closed)
                 {
-                    t.Close();
+                    testRunspace.Close();
                 }
-                t.Dispose();
+                testRunspace.Dispose();
 
                 // The probe opens its own new connection through RunCmd; the test runspace above
                 // is already closed.
-                DataCollection x = RunCmd("Get-ManagementRoleAssignment -Role:ApplicationImpersonation", "");
-                if (x == null)
+                DataCollection probe = RunCmd("Get-ManagementRoleAssignment -Role:ApplicationImpersonation", "");
+                if (probe == null)
                     lRet = -1;
-                x = null;
+                probe = null;
                 GC.Collect();
             }
             return lRet;
@@ -128,21 +128,21 @@ namespace PSExchange
         /// </summary>
         public DataCollection RunCmd(string cmd, string filter)
         {
-            DataCollection r = null;
+            DataCollection rows = null;
             runspace = CreateRunspace();
             if (runspace != null)
             {
-                Dictionary<string, string> fff = null;
+                Dictionary<string, string> wantedNames = null;
                 // A null filter throws here; exceptions from Invoke are not caught either, and the
                 // runspace is then left open.
                 if (filter.Length > 0)
                 {
-                    fff = new Dictionary<string,string>();
-                    string[] xx = filter.Split('|');
+                    wantedNames = new Dictionary<string,string>();
+                    string[] names = filter.Split('|');
                     // Every '|'-separated token is a wanted property name, as in LPSExchange.
-                    for (int i = 0; i < xx.Length; i++)
+                    for (int i = 0; i < names.Length; i++)
                     {
-                        fff[xx[i]] = xx[i];
+                        wantedNames[names[i]] = names[i];
                     }
                 }
 
@@ -162,11 +162,11 @@ namespace PSExchange
                         {
                             if (member.Value != null)
                             {
-                                if (fff != null && fff.ContainsKey(member.Name))
+                                if (wantedNames != null && wantedNames.ContainsKey(member.Name))
                                 {
-                                    string xm = Convert.ToString(member.Value);
-                                    if (xm.Length > 0)
-                                        data[member.Name] = xm;
+                                    string text = Convert.ToString(member.Value);
+                                    if (text.Length > 0)
+                                        data[member.Name] = text;
                                 }
                             }
                         }
@@ -175,7 +175,7 @@ namespace PSExchange
                         datalist.Add(data);
                     }
                 }
-                r = new DataCollection(ref datalist);
+                rows = new DataCollection(ref datalist);
                 if (runspace.RunspaceStateInfo.State != RunspaceState.Closed)
                 {
                     runspace.Close();
@@ -183,7 +183,7 @@ namespace PSExchange
                 runspace.Dispose();
                 GC.Collect();
             }
-            return r;
+            return rows;
         }
     }
 }
