@@ -66,8 +66,8 @@ namespace PSExchange
                 }
                 catch (Exception ex)
                 {
-                    // If the constructor or factory throws, remoteRunspace is still null and there is nothing
-                    // to close.
+                    // If the constructor or factory throws, remoteRunspace is still null and there
+                    // is nothing to close.
                     if (remoteRunspace != null && remoteRunspace.RunspaceStateInfo.State != RunspaceState.Closed)
                     {
                         remoteRunspace.Close();
