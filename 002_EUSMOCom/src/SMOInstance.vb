@@ -54,7 +54,7 @@ Public Class SMOInstance
             Next
         Catch ex As Exception
             EUSMOInterface.CEULogFile.OutPutDebug("[smocom]EnumDBNames() Error:" & ex.Message)
-            Throw (ex)
+            Throw ex
         End Try
         Return dCol
     End Function
@@ -110,7 +110,7 @@ Public Class SMOInstance
     Public Function KillProcess(ByVal databaseName As String) As Boolean
         Try
 
-            m_Server.KellProcess((databaseName))
+            m_Server.KellProcess(databaseName)
         Catch ex As Exception
             Throw If(ex.InnerException, ex)
         End Try
@@ -144,7 +144,7 @@ Public Class SMOInstance
     ''' </summary>
     Public Function CreateDataBase(ByVal szDBName As String) As Boolean
         Try
-            Dim sourceDB As SMODataBase = Me.GetDataBase(szDBName)
+            Me.GetDataBase(szDBName)
             Return False
         Catch ex As Exception
             Return m_Server.CreateDataBase(szDBName)
