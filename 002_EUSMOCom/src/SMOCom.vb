@@ -44,25 +44,25 @@ Public Class SMOApplication
     End Function
 
     Private Function IsSMO2008() As Boolean
-        Dim temReg As Microsoft.Win32.RegistryKey
+        Dim versionKey As Microsoft.Win32.RegistryKey
         ' The key under "100" counts as a SQL Server 2008 install; opening read-only is enough,
         ' since only its presence is tested.
-        temReg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Microsoft SQL Server\100", False)
-        If (temReg Is Nothing) Then
+        versionKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Microsoft SQL Server\100", False)
+        If (versionKey Is Nothing) Then
             Return False
         Else
-            temReg.Close()
+            versionKey.Close()
             Return True
         End If
     End Function
 
     Private Shared Function IsSMO2005() As Boolean
-        Dim temReg As Microsoft.Win32.RegistryKey
-        temReg = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Microsoft SQL Server\90", False)
-        If (temReg Is Nothing) Then
+        Dim versionKey As Microsoft.Win32.RegistryKey
+        versionKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Microsoft SQL Server\90", False)
+        If (versionKey Is Nothing) Then
             Return False
         Else
-            temReg.Close()
+            versionKey.Close()
             Return True
         End If
     End Function
