@@ -17,7 +17,7 @@ Public Class SMOApplication
     ''' </summary>
     Friend Shared asmSMOType As System.Reflection.Assembly
     ''' <summary>
-    ''' Stays Nothing until a LoadLibary call succeeds. The Shared get methods below then fail with
+    ''' Stays Nothing until a LoadLibrary call succeeds. The Shared get methods below then fail with
     ''' a NullReferenceException, which they log and rethrow.
     ''' </summary>
     Friend Shared smoApplication As IEUSMOApplication
@@ -72,10 +72,9 @@ Public Class SMOApplication
         GC.Collect()
     End Sub
 
-    Private Function LoadLibary(ByVal sLibary As String, ByVal strAppName As String) As Boolean
+    Private Function LoadLibrary(ByVal fullName As String, ByVal strAppName As String) As Boolean
         Try
-            CEULogFile.OutPutDebug("[smocom]smo libary :" & sLibary)
-            Dim fullName As String = sLibary
+            CEULogFile.OutPutDebug("[smocom]smo libary :" & fullName)
             ' A missing file returns False instead of letting LoadFile throw, so callers get the
             ' same result for "not found" and "failed to load".
             If (Not System.IO.File.Exists(fullName)) Then
@@ -195,9 +194,9 @@ Public Class SMOApplication
             Case SQLServerSMO.NONE
                 Return False
             Case SQLServerSMO.SMO2005
-                Return LoadLibary(currentPath & "\SMO2005.dll", "SMO2005.CEUSMO2005Application")
+                Return LoadLibrary(currentPath & "\SMO2005.dll", "SMO2005.CEUSMO2005Application")
             Case SQLServerSMO.SMO2008
-                Return LoadLibary(currentPath & "\SMO2008.dll", "SMO2008.CEUSMO2008Application")
+                Return LoadLibrary(currentPath & "\SMO2008.dll", "SMO2008.CEUSMO2008Application")
             Case Else
                 Return False
         End Select
@@ -205,11 +204,11 @@ Public Class SMOApplication
 
     ''' <summary>
     ''' Loads the 2005 plug-in whatever the registry says. The Catch is only a last guard, since
-    ''' LoadLibary catches its own errors.
+    ''' LoadLibrary catches its own errors.
     ''' </summary>
     Public Function InitApplication2005(ByVal currentPath As String) As Boolean
         Try
-            Return LoadLibary(currentPath & "\SMO2005.dll", "SMO2005.CEUSMO2005Application")
+            Return LoadLibrary(currentPath & "\SMO2005.dll", "SMO2005.CEUSMO2005Application")
         Catch ex As Exception
             Console.WriteLine("SMO LoadLibary Error:" & ex.Message)
         End Try
@@ -222,7 +221,7 @@ Public Class SMOApplication
     Public Function InitApplication2008(ByVal currentPath As String) As Boolean
         Dim result As Boolean
         Try
-            result = LoadLibary(currentPath & "\SMO2008.dll", "SMO2008.CEUSMO2008Application")
+            result = LoadLibrary(currentPath & "\SMO2008.dll", "SMO2008.CEUSMO2008Application")
         Catch ex As Exception
             Console.WriteLine("SMO LoadLibary Error:" & ex.Message)
         End Try
