@@ -108,7 +108,7 @@ Public Class SMOApplication
 
     End Sub
     Private instanceCols As SMOStringCollection = New SMOStringCollection()
-    Private logWirter As System.IO.TextWriter = Nothing
+    Private logWriter As System.IO.TextWriter = Nothing
     Private stream As System.IO.StreamWriter = Nothing
 
     Public Function EnumInstances() As SMOStringCollection
@@ -434,9 +434,9 @@ Public Class SMOBackupFileHead
         Dim dt As DataTable = dataRest.GetBackFileHead(Server.GetServer, sFileName)
 
         ' One item per header row; an empty table gives an empty collection.
-        For Each rd As DataRow In dt.Rows
+        For Each row As DataRow In dt.Rows
             fileHead = New SMOBackupFileHeadItem
-            fileHead.Attach(rd)
+            fileHead.Attach(row)
             col.Add(fileHead)
         Next
         Return col
