@@ -18,17 +18,17 @@ Public Class SMORestore
     ''' <summary>
     ''' Both flags default to True and are copied onto each new restore command.
     ''' </summary>
-    Private m_IsRelpace As Boolean = True
+    Private m_IsReplace As Boolean = True
     Private m_IsActionDB As Boolean = True
     Private m_sDataBaseName As String
 
     Public Property Replace() As Boolean
         Get
-            Return m_IsRelpace
+            Return m_IsReplace
         End Get
 
         Set(ByVal value As Boolean)
-            m_IsRelpace = value
+            m_IsReplace = value
         End Set
     End Property
 
