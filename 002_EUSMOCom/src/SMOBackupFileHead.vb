@@ -17,7 +17,7 @@ Public Class SMOBackupFileHeadItem
     Private Const DEF_SERVERNAME = 8
     Private Const DEF_DATABASENAME = 9
     Private Const DEF_DATABASEVERSION = 10
-    Private Const DEF_DATABACREATEDATE = 11
+    Private Const DEF_DATABASECREATEDATE = 11
     Private Const DEF_BACKUPSTARTDATE = 17
     Private Const DEF_BACKUPFINISHDATE = 18
     Private Const DEF_MACHINENAME = 28
@@ -127,7 +127,7 @@ Public Class SMOBackupFileHeadItem
     End Property
     Public Property Compressed() As Integer
         Get
-            Return m_compressed
+            Return m_Compressed
         End Get
         Set(ByVal Value As Integer)
             m_Compressed = Value
