@@ -26,9 +26,9 @@ namespace SMO2005
                 if (null == m_server)
                 {
                     this.m_instance = instance;
-                    ServerConnection coonection = new ServerConnection(m_instance);
-                    coonection.LoginSecure = true;
-                    m_server = new Server(coonection);                    
+                    ServerConnection connection = new ServerConnection(m_instance);
+                    connection.LoginSecure = true;
+                    m_server = new Server(connection);                    
                 }
             }
             catch (Exception ex)
@@ -47,11 +47,11 @@ namespace SMO2005
                  if (null == m_server)
                  {
                      this.m_instance = instance;
-                     ServerConnection coonection = new ServerConnection(m_instance);
-                     coonection.LoginSecure = false;
-                     coonection.Login = strUser;
-                     coonection.Password = Password;
-                     m_server = new Server(coonection);
+                     ServerConnection connection = new ServerConnection(m_instance);
+                     connection.LoginSecure = false;
+                     connection.Login = strUser;
+                     connection.Password = Password;
+                     m_server = new Server(connection);
                      
                  }
              }
@@ -135,7 +135,7 @@ namespace SMO2005
          {
              List<string> delLst = null;
              StringCollection oldFiles = null;
-             string db2owner = null;
+             string owner = null;
              try
              {
                  bool bDelDB = false;
@@ -157,7 +157,7 @@ namespace SMO2005
                  }
                  Console.WriteLine("2 detach database:" + databaseName);
                  // The owner is read before detaching because it is passed back to AttachDatabase.
-                 db2owner = m_server.Databases[databaseName].Owner;
+                 owner = m_server.Databases[databaseName].Owner;
                  m_server.Databases[databaseName].CompatibilityLevel = compatibilityLevel;
                  if (bDelDB)
                  {
@@ -176,7 +176,7 @@ namespace SMO2005
                      oldFiles = new StringCollection();
                      oldFiles.AddRange(ownFiles);
                  }
-                 Console.WriteLine("2-1  database ower:" + db2owner);
+                 Console.WriteLine("2-1  database ower:" + owner);
                  Console.WriteLine("3 get options");
 
 
@@ -210,7 +210,7 @@ namespace SMO2005
                  }
 
                 Console.WriteLine("6 attach data begin");
-                 m_server.AttachDatabase( databaseName, objFiles, db2owner, smoOptions );
+                 m_server.AttachDatabase( databaseName, objFiles, owner, smoOptions );
                 Console.WriteLine("7 attach data end");
 
              }
@@ -225,7 +225,7 @@ namespace SMO2005
                  }
                  if ( null != oldFiles )
                  {
-                     m_server.AttachDatabase( databaseName, oldFiles, db2owner, AttachOptions.None );
+                     m_server.AttachDatabase( databaseName, oldFiles, owner, AttachOptions.None );
                  }
                 Console.WriteLine("ex:" + (ex.InnerException ?? ex).ToString());
                 Console.WriteLine("ex:" + (ex.InnerException ?? ex).Message);
