@@ -137,7 +137,6 @@ namespace SMO2005
                      instance.CreateDataBase( this.DataBasename );
                      bCreate = true;
                  }
-                 Database db = server.Databases[this.DataBasename];
                  m_Restore = new Microsoft.SqlServer.Management.Smo.Restore( );
                  m_Restore.PercentComplete += new PercentCompleteEventHandler( RestorePercentComplete );
                  m_Restore.Information += new Microsoft.SqlServer.Management.Common.ServerMessageEventHandler( RestoreInformation );
@@ -154,11 +153,11 @@ namespace SMO2005
                  DataTable tableFiles = m_Restore.ReadFileList( server );
                  foreach ( DataRow dr in tableFiles.Rows ) 
                  {
-                     string strFileType = dr[0].ToString();
-                     CDBFileName dbNmae = new CDBFileName( );
-                     dbNmae.Path = dr[1].ToString( );
-                     string strNewFileName = string.Format( @"{0}\{1}", destFolder, dbNmae.FileName );
-                     RelocateFile relocatefile = new RelocateFile( strFileType, strNewFileName );
+                     string strLogicalName = dr[0].ToString();
+                     CDBFileName dbFileName = new CDBFileName( );
+                     dbFileName.Path = dr[1].ToString( );
+                     string strNewFileName = string.Format( @"{0}\{1}", destFolder, dbFileName.FileName );
+                     RelocateFile relocatefile = new RelocateFile( strLogicalName, strNewFileName );
                      m_Restore.RelocateFiles.Add( relocatefile );
                  }
 
