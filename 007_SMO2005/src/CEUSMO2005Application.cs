@@ -35,8 +35,7 @@ namespace SMO2005
             DataTable smoServerNames = SmoApplication.EnumAvailableSqlServers( true );
             foreach ( DataRow rowInstance in smoServerNames.Rows )
             {
-                string strInstance = rowInstance[ "Name" ].ToString( );
-                lstRet.Add( strInstance );
+                lstRet.Add( rowInstance[ "Name" ].ToString( ) );
             }
             return lstRet;
          }
