@@ -26,9 +26,9 @@ namespace SMO2008
                 if (m_server == null)
                 {
                     m_instance = instance;
-                    ServerConnection sc = new ServerConnection(m_instance);
-                    sc.LoginSecure = true;
-                    m_server = new Server(sc);
+                    ServerConnection connection = new ServerConnection(m_instance);
+                    connection.LoginSecure = true;
+                    m_server = new Server(connection);
 
                     m_server.ConnectionContext.Connect();
                 }
@@ -53,11 +53,11 @@ namespace SMO2008
                 if (m_server == null)
                 {
                     m_instance = instance;
-                    ServerConnection sc = new ServerConnection(m_instance);
-                    sc.LoginSecure = false;
-                    sc.Login = strUser;
-                    sc.Password = Password;
-                    m_server = new Server(sc);
+                    ServerConnection connection = new ServerConnection(m_instance);
+                    connection.LoginSecure = false;
+                    connection.Login = strUser;
+                    connection.Password = Password;
+                    m_server = new Server(connection);
 
                     m_server.ConnectionContext.Connect();
                 }
@@ -172,9 +172,9 @@ namespace SMO2008
         private bool AttachDataBase(string databaseName, List<string> files, AttachDBOptions options, Microsoft.SqlServer.Management.Smo.CompatibilityLevel compatibilityLevel)
         {
 
-            List<string> oldFiles = null;
+            List<string> createdFiles = null;
             System.Collections.Specialized.StringCollection keptFiles = null;
-            string str = null;
+            string owner = null;
             try
             {
                 bool bCreated = false;
@@ -187,15 +187,15 @@ namespace SMO2008
                     {
                         return false;
                     }
-                    CEUSMO2008DataBase cdb = new CEUSMO2008DataBase();
-                    cdb.Attach(m_server.Databases[databaseName]);
-                    oldFiles = cdb.getDBFiles();
-                    cdb = null;
+                    CEUSMO2008DataBase createdDb = new CEUSMO2008DataBase();
+                    createdDb.Attach(m_server.Databases[databaseName]);
+                    createdFiles = createdDb.getDBFiles();
+                    createdDb = null;
                 }
                 CEULogFile.OutPutDebug("2 detach database:" + databaseName);
                 // The owner is read before the detach, because it cannot be read from the server
                 // once the database is gone. It is passed to AttachDatabase.
-                str = m_server.Databases[databaseName].Owner;
+                owner = m_server.Databases[databaseName].Owner;
                 m_server.Databases[databaseName].CompatibilityLevel = compatibilityLevel;
                 // A placeholder created here is detached through DeAttachDataBase, which also
                 // deletes its new files; an existing database is detached with its files kept.
@@ -205,15 +205,15 @@ namespace SMO2008
                 }
                 else
                 {
-                    CEUSMO2008DataBase kdb = new CEUSMO2008DataBase();
-                    kdb.Attach(m_server.Databases[databaseName]);
-                    string[] ownFiles = kdb.getDBFiles().ToArray();
+                    CEUSMO2008DataBase keptDb = new CEUSMO2008DataBase();
+                    keptDb.Attach(m_server.Databases[databaseName]);
+                    string[] ownFiles = keptDb.getDBFiles().ToArray();
                     m_server.DetachDatabase(databaseName, true);
                     keptFiles = new System.Collections.Specialized.StringCollection();
                     keptFiles.AddRange(ownFiles);
                 }
                 
-                CEULogFile.OutPutDebug("2-1  database ower:" + str);
+                CEULogFile.OutPutDebug("2-1  database ower:" + owner);
 
                 CEULogFile.OutPutDebug("3 get options");
                 System.Collections.Specialized.StringCollection strFiles = new System.Collections.Specialized.StringCollection();
@@ -223,29 +223,29 @@ namespace SMO2008
                     strFiles.Add(files[i]);
                 }
                 CEULogFile.OutPutDebug("5 get options");
-                AttachOptions op = AttachOptions.None;
+                AttachOptions smoOptions = AttachOptions.None;
                 switch (options)
                 {
                     case AttachDBOptions.EnableBroker:
-                        op = AttachOptions.EnableBroker;
+                        smoOptions = AttachOptions.EnableBroker;
                         break;
                     case AttachDBOptions.NewBroker:
-                        op = AttachOptions.NewBroker;
+                        smoOptions = AttachOptions.NewBroker;
                         break;
                     case AttachDBOptions.ErrorBrokerConversations:
-                        op = AttachOptions.ErrorBrokerConversations;
+                        smoOptions = AttachOptions.ErrorBrokerConversations;
                         break;
                     case AttachDBOptions.None:
-                        op = AttachOptions.None;
+                        smoOptions = AttachOptions.None;
                         break;
                     case AttachDBOptions.RebuildLog:
-                        op = AttachOptions.RebuildLog;
+                        smoOptions = AttachOptions.RebuildLog;
                         break;
                 }
                 m_server.ConnectionContext.StatementExecuted -= new StatementEventHandler(ConnectionContext_StatementExecuted);
                 m_server.ConnectionContext.StatementExecuted += new StatementEventHandler(ConnectionContext_StatementExecuted);
                 CEULogFile.OutPutDebug("6 attach data begin");
-                m_server.AttachDatabase(databaseName, strFiles, str, op);
+                m_server.AttachDatabase(databaseName, strFiles, owner, smoOptions);
                 CEULogFile.OutPutDebug("7 attach data end");
 
             }
@@ -253,16 +253,16 @@ namespace SMO2008
             {
                 // Deletes the placeholder's files on failure. Those were already removed by the
                 // detach path, so a delete error here escapes the catch.
-                if (oldFiles != null)
+                if (createdFiles != null)
                 {
-                    for (int i = 0; i < oldFiles.Count; i++)
+                    for (int i = 0; i < createdFiles.Count; i++)
                     {
-                        System.IO.File.Delete(oldFiles[i]);
+                        System.IO.File.Delete(createdFiles[i]);
                     }
                 }
                 if (keptFiles != null)
                 {
-                    m_server.AttachDatabase(databaseName, keptFiles, str, AttachOptions.None);
+                    m_server.AttachDatabase(databaseName, keptFiles, owner, AttachOptions.None);
                 }
                 CEULogFile.OutPutDebug("ex:" + (ex.InnerException ?? ex).ToString());
                 CEULogFile.OutPutDebug("ex:" + (ex.InnerException ?? ex).Message);
