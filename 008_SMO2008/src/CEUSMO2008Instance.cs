@@ -317,11 +317,9 @@ namespace SMO2008
         {
             try
             {
-                List<string> listFile = new List<string>();
-
                 CEUSMO2008DataBase db = new CEUSMO2008DataBase();
                 db.Attach(m_server.Databases[databaseName]);
-                listFile = db.getDBFiles();
+                List<string> listFile = db.getDBFiles();
                 db = null;
 
                 m_server.DetachDatabase(databaseName, updateStatistics, true);
