@@ -29,12 +29,12 @@ namespace SMO2008
         protected override void OnBackupDataBase(IEUSMOInstance instance, string destFileName,RecoverMode modeRecover)
         {
             bool isConnection = false;
-            Server m_serveice = (Server)instance.GetInstance();
-            if (m_serveice == null)
+            Server server = (Server)instance.GetInstance();
+            if (server == null)
             {
                 throw new Exception("the server is null!");
             }
-            int oldTimeOut = m_serveice.ConnectionContext.StatementTimeout;
+            int oldTimeOut = server.ConnectionContext.StatementTimeout;
             try{
                 // Cleared before InitBackup reads it, so a database or differential backup here
                 // always uses NoTruncate.
@@ -43,11 +43,11 @@ namespace SMO2008
 
                 InitBackup();
 
-                if (!m_serveice.Databases.Contains(DataBaseName))
+                if (!server.Databases.Contains(DataBaseName))
                 {
                     throw new Exception("the database no found:" + DataBaseName);
                 }
-                Database database = m_serveice.Databases[DataBaseName];
+                Database database = server.Databases[DataBaseName];
 
                 switch (modeRecover)
                 {
@@ -105,20 +105,20 @@ namespace SMO2008
                 // StatementTimeout is in seconds, so 1080000 allows a backup to run about 12.5
                 // days (1080000 / 86400) before the client gives up; the old value is restored on
                 // both the success and the error path.
-                m_serveice.ConnectionContext.StatementTimeout = 1080000;
-                CEULogFile.OutPutDebug(string.Format("TimeOut:old={0},set={1}", oldTimeOut, m_serveice.ConnectionContext.StatementTimeout));
+                server.ConnectionContext.StatementTimeout = 1080000;
+                CEULogFile.OutPutDebug(string.Format("TimeOut:old={0},set={1}", oldTimeOut, server.ConnectionContext.StatementTimeout));
     
                 CEULogFile.OutPutDebug("---set backup timeout Over----");
 
-                m_serveice.ConnectionContext.StatementExecuted += new StatementEventHandler(ConnectionContext_StatementExecuted);
+                server.ConnectionContext.StatementExecuted += new StatementEventHandler(ConnectionContext_StatementExecuted);
 
                 CEULogFile.OutPutDebug("---4-set backup run");
-                m_backup.SqlBackup(m_serveice);
+                m_backup.SqlBackup(server);
 
                 CEULogFile.OutPutDebug("---5-set backup end");
 
-                m_serveice.ConnectionContext.StatementExecuted -= new StatementEventHandler(ConnectionContext_StatementExecuted);
-                m_serveice.ConnectionContext.StatementTimeout = oldTimeOut;
+                server.ConnectionContext.StatementExecuted -= new StatementEventHandler(ConnectionContext_StatementExecuted);
+                server.ConnectionContext.StatementTimeout = oldTimeOut;
                 
             }
             catch (System.Exception ex)
@@ -131,10 +131,10 @@ namespace SMO2008
 
                 if (isConnection)
                 {
-                    m_serveice.ConnectionContext.StatementExecuted -= new StatementEventHandler(ConnectionContext_StatementExecuted);
+                    server.ConnectionContext.StatementExecuted -= new StatementEventHandler(ConnectionContext_StatementExecuted);
                 }
 
-                m_serveice.ConnectionContext.StatementTimeout = oldTimeOut;
+                server.ConnectionContext.StatementTimeout = oldTimeOut;
 
                 if (ex.InnerException == null)
                 {
@@ -161,14 +161,14 @@ namespace SMO2008
                 // Forced true so InitBackup sets Incremental to false, which a log backup needs.
                 this.IsFullBackup = true;
                 InitBackup();
-                Server m_serveice = (Server)instance.GetInstance();
+                Server server = (Server)instance.GetInstance();
                 // As in the database backup, a missing database is reported by name; the statement
                 // timeout keeps its current value.
-                if (!m_serveice.Databases.Contains(DataBaseName))
+                if (!server.Databases.Contains(DataBaseName))
                 {
                     throw new Exception("the database no found:" + DataBaseName);
                 }
-                Database database = m_serveice.Databases[DataBaseName];
+                Database database = server.Databases[DataBaseName];
                 switch (modeRecover)
                 {
                     case RecoverMode.Simple:
@@ -193,7 +193,7 @@ namespace SMO2008
                 m_backup.BackupSetDescription = text;
                 m_backup.BackupSetName = text;
                 m_backup.PercentCompleteNotification = 1;
-                m_backup.SqlBackup(m_serveice);
+                m_backup.SqlBackup(server);
 
             }
             catch (System.Exception ex)
