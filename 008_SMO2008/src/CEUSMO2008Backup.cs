@@ -74,8 +74,7 @@ namespace SMO2008
 
                 CEULogFile.OutPutDebug("---3-set backup devices");
 
-                string fileName = destFileName;
-                BackupDeviceItem deviceItem = new BackupDeviceItem(fileName, DeviceType.File);
+                BackupDeviceItem deviceItem = new BackupDeviceItem(destFileName, DeviceType.File);
                 // InitBackup has emptied the device list of the reused Backup object.
                 m_backup.Devices.Add(deviceItem);
 
@@ -245,8 +244,7 @@ namespace SMO2008
             {
                 // SQL Server messages reach the listener through e.Error even when they only carry
                 // information.
-                string infor = e.Error.Message;
-                m_event.NotifyEvent(infor);
+                m_event.NotifyEvent(e.Error.Message);
             }
         }
 
@@ -259,8 +257,7 @@ namespace SMO2008
                 // Console output happens only when a listener is set.
                 System.Console.WriteLine(string.Format(" backup percent :{0}", e.Percent));
 
-                int percent = e.Percent;
-                m_event.PercentEvent(percent);
+                m_event.PercentEvent(e.Percent);
             }
         }
 
@@ -271,8 +268,7 @@ namespace SMO2008
             {
                 // Complete is raised by SMO once the server reports that the backup has finished.
                 CEULogFile.OutPutDebug("bakcup complete!");
-                string infor = e.Error.Message;
-                m_event.CommpleteEvent(infor);
+                m_event.CommpleteEvent(e.Error.Message);
             }
         }
     }
