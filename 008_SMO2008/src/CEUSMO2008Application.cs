@@ -33,14 +33,12 @@ namespace SMO2008
 
         public IEUSMORestroe GetRestroe()
         {
-            CEUSMO2008Restore rs = new CEUSMO2008Restore();
-            return rs;
+            return new CEUSMO2008Restore();
         }
 
         public IEUSMOInstance GetInstance()
         {
-            CEUSMO2008Instance instance = new CEUSMO2008Instance();
-            return instance;
+            return new CEUSMO2008Instance();
         }
 
         public List<string> EnumDataBases()
