@@ -24,8 +24,8 @@ namespace SMO2008
                 m_Restore.PercentComplete += new PercentCompleteEventHandler(RestorePercentComplete);
                 m_Restore.Information += new ServerMessageEventHandler(RestoreInformation);
                 m_Restore.Complete += new ServerMessageEventHandler(RestoreComplete);
-                BackupDeviceItem bdi = new BackupDeviceItem(sourceFileName, DeviceType.File);
-                m_Restore.Devices.Add(bdi);
+                BackupDeviceItem deviceItem = new BackupDeviceItem(sourceFileName, DeviceType.File);
+                m_Restore.Devices.Add(deviceItem);
 
                 m_Restore.FileNumber = nFileNumber;
                 m_Restore.Database = DataBasename;
@@ -124,33 +124,32 @@ namespace SMO2008
                     instance.CreateDataBase(DataBasename);
                     bCreateDB = true;
                 }
-                Database db = server.Databases[DataBasename];
                 m_Restore = new Restore();
                 m_Restore.PercentComplete += new PercentCompleteEventHandler(RestorePercentComplete);
                 m_Restore.Information += new ServerMessageEventHandler(RestoreInformation);
                 m_Restore.Complete += new ServerMessageEventHandler(RestoreComplete);
-                BackupDeviceItem bdi = new BackupDeviceItem(sourceFileName, DeviceType.File);
-                m_Restore.Devices.Add(bdi);
+                BackupDeviceItem deviceItem = new BackupDeviceItem(sourceFileName, DeviceType.File);
+                m_Restore.Devices.Add(deviceItem);
                 CEULogFile.OutPutDebug("<<<smo restore create RelocateFile bengin>>>");
                 // Each logical file in the backup is moved into destFolder and given a name built
                 // from the database name and a running index. For example, with database "Sales",
                 // the first file becomes destFolder\Sales0 plus its extension and the second
                 // Sales1.
                 m_Restore.FileNumber = nFileNumber;
-                DataTable dFile = m_Restore.ReadFileList(server);
-                foreach (DataRow row in dFile.Rows)
+                DataTable tableFiles = m_Restore.ReadFileList(server);
+                foreach (DataRow row in tableFiles.Rows)
                 {
-                    string oldFile = row[0].ToString();
-                    CDBFileName dNmae = new CDBFileName();
-                    dNmae.Path = row[1].ToString();
+                    string logicalName = row[0].ToString();
+                    CDBFileName dbFileName = new CDBFileName();
+                    dbFileName.Path = row[1].ToString();
 
                     // The count is read before the Add below, so the index starts at 0 and rises
                     // by one for each file.
                     string newFile = string.Format("{0}{1}", DataBasename, m_Restore.RelocateFiles.Count);
 
-                    string str = string.Format(@"{0}\{1}.{2}", destFolder, newFile, dNmae.ExtName);
+                    string newPath = string.Format(@"{0}\{1}.{2}", destFolder, newFile, dbFileName.ExtName);
 
-                    RelocateFile relocate = new RelocateFile(oldFile, str);
+                    RelocateFile relocate = new RelocateFile(logicalName, newPath);
 
                     m_Restore.RelocateFiles.Add(relocate);
                 }
@@ -217,9 +216,9 @@ namespace SMO2008
 
             Microsoft.SqlServer.Management.Smo.Server server = (Microsoft.SqlServer.Management.Smo.Server)instance.GetInstance();
 
-            BackupDeviceItem bdi = new BackupDeviceItem(sourceFileName, DeviceType.File);
+            BackupDeviceItem deviceItem = new BackupDeviceItem(sourceFileName, DeviceType.File);
             m_Restore.Devices.Clear();
-            m_Restore.Devices.Add(bdi);
+            m_Restore.Devices.Add(deviceItem);
             return m_Restore.ReadBackupHeader(server);
         }
     }
