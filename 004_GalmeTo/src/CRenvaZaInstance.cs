@@ -27,17 +27,17 @@ namespace GalmeTo
         public bool IsSingleModeError(Exception ex)
         {
             bool bSinMode = false;
-            ConnectionFailureException cFe = ex as ConnectionFailureException;
-            if (cFe != null)
+            ConnectionFailureException connEx = ex as ConnectionFailureException;
+            if (connEx != null)
             {
-                if (cFe.InnerException != null)
+                if (connEx.InnerException != null)
                 {
                     // The inner exception is read through ex, which here is the same object as
-                    // cFe.
-                    SqlException sqE = ex.InnerException as SqlException;
-                    if (sqE != null)
+                    // connEx.
+                    SqlException sqlEx = ex.InnerException as SqlException;
+                    if (sqlEx != null)
                     {
-                        foreach (SqlError er in sqE.Errors)
+                        foreach (SqlError er in sqlEx.Errors)
                         {
                             if (er.Number == 18461)//needs Multiple User OR Single User
                             {
@@ -266,14 +266,14 @@ namespace GalmeTo
         // enum every databases name
         public CRenvaZaDatabase EnumDataBases(bool bIncTempDB)
         {
-            CRenvaZaDatabase rCEuSqlServerDB = null;
+            CRenvaZaDatabase dbs = null;
             try
             {
                 if ((m_server != null) && (m_server.Databases != null))
                 {
                     m_server.Databases.Refresh();
 
-                    CRenvaZaDatabase tmpCEuSqlServerDB = new CRenvaZaDatabase();
+                    CRenvaZaDatabase newDbs = new CRenvaZaDatabase();
                     for (int i = 0; i < m_server.Databases.Count; i++)
                     {
                         if (!bIncTempDB && ("tempdb" == m_server.Databases[i].Name))            
@@ -283,10 +283,10 @@ namespace GalmeTo
                         // alongside other states.
                         if (Microsoft.SqlServer.Management.Smo.DatabaseStatus.Offline != (Microsoft.SqlServer.Management.Smo.DatabaseStatus.Offline & m_server.Databases[i].Status))
                         {
-                            tmpCEuSqlServerDB.AddDBtoList(m_server.Databases[i]);
+                            newDbs.AddDBtoList(m_server.Databases[i]);
                         }
                     }
-                    rCEuSqlServerDB = tmpCEuSqlServerDB;
+                    dbs = newDbs;
                 }
                 else
                 {
@@ -296,13 +296,13 @@ namespace GalmeTo
             catch (Exception ex)
             {
                 CRenvaZaLog.WriteLogFile("EnumDataBases: " + ex.Message);
-                return rCEuSqlServerDB;
+                return dbs;
             }
-            if (rCEuSqlServerDB == null)
+            if (dbs == null)
             {
                 CRenvaZaLog.WriteLogFile("Enum 0 Data");
             }
-            return rCEuSqlServerDB;
+            return dbs;
         }
 
         // enum every databases name
@@ -352,7 +352,7 @@ namespace GalmeTo
         // enum one database
         public CRenvaZaDatabase EnumOneDataBase(String DbName)
         {
-            CRenvaZaDatabase rCEuSqlServerDB = null;
+            CRenvaZaDatabase dbs = null;
             try
             {
                 if ((m_server != null) && (m_server.Databases != null))
@@ -361,9 +361,9 @@ namespace GalmeTo
 
                     if (m_server.Databases.Contains(DbName))
                     {
-                        CRenvaZaDatabase tmpCEuSqlServerDB = new CRenvaZaDatabase();
-                        tmpCEuSqlServerDB.AddDBtoList(m_server.Databases[DbName]);
-                        rCEuSqlServerDB = tmpCEuSqlServerDB;
+                        CRenvaZaDatabase newDbs = new CRenvaZaDatabase();
+                        newDbs.AddDBtoList(m_server.Databases[DbName]);
+                        dbs = newDbs;
                     }
                     else
                     {
@@ -378,13 +378,13 @@ namespace GalmeTo
             catch (Exception ex)
             {
                 CRenvaZaLog.WriteLogFile("EnumOneDataBase: " + ex.Message);
-                return rCEuSqlServerDB;
+                return dbs;
             }
-            if (rCEuSqlServerDB == null)
+            if (dbs == null)
             {
                 CRenvaZaLog.WriteLogFile("Enum 0 Data");
             }
-            return rCEuSqlServerDB;
+            return dbs;
         }
 
         /// <summary>
@@ -708,7 +708,7 @@ namespace GalmeTo
             int iRet = 1;
             try
             {
-                if (((m_server != null)) && (m_server.Databases != null))
+                if ((m_server != null) && (m_server.Databases != null))
                 {
                     m_server.Databases.Refresh();
                     if (m_server.Databases.Contains(strDbName))
