@@ -766,8 +766,7 @@ namespace GalmeTo
         private Backup InitBackup(String strDbName, Boolean bCompression)
         {
             m_bBackuping = false;
-            Backup bk = null;
-            bk = new Backup();
+            Backup bk = new Backup();
             bk.Complete += new ServerMessageEventHandler(BackupComplete);
             bk.PercentComplete += new PercentCompleteEventHandler(BackupPercentComplete);
             bk.Information += new ServerMessageEventHandler(BackupInformation);
@@ -795,7 +794,7 @@ namespace GalmeTo
             }
 
             Backup bkbackup = null;
-            int lwStatementTimeout = m_server.ConnectionContext.StatementTimeout;
+            int oldStatementTimeout = m_server.ConnectionContext.StatementTimeout;
 
             try
             {
@@ -816,10 +815,8 @@ namespace GalmeTo
                 //2.backup DataBase
                 bkbackup.Action = BackupActionType.Database;
                 //3register to bkFile
-                String strBkFile1 = strBkFile;
-
-                BackupDeviceItem bkItme = new BackupDeviceItem(strBkFile1, DeviceType.File);
-                bkbackup.Devices.Add(bkItme);
+                BackupDeviceItem bkItem = new BackupDeviceItem(strBkFile, DeviceType.File);
+                bkbackup.Devices.Add(bkItem);
                 //4to bk
                 CRenvaZaLog.WriteLogFile("---4-set backup fullbackup");
                 String strDescription = "tb full backup";
@@ -831,7 +828,7 @@ namespace GalmeTo
                 // The statement timeout is raised for the length of the backup and put back on
                 // success and on failure.
                 m_server.ConnectionContext.StatementTimeout = 1080000;
-                CRenvaZaLog.WriteLogFile(string.Format("TimeOut:old={0},set={1}", lwStatementTimeout, m_server.ConnectionContext.StatementTimeout));
+                CRenvaZaLog.WriteLogFile(string.Format("TimeOut:old={0},set={1}", oldStatementTimeout, m_server.ConnectionContext.StatementTimeout));
                 CRenvaZaLog.WriteLogFile("---set backup timeout Over----");
                 m_server.ConnectionContext.StatementExecuted += new StatementEventHandler(this.ConnectionContext_StatementExecuted);
                 CRenvaZaLog.WriteLogFile("---4-set backup run");
@@ -847,7 +844,7 @@ namespace GalmeTo
                 }
                 CRenvaZaLog.WriteLogFile("---5-set backup end");
                 m_server.ConnectionContext.StatementExecuted -= new StatementEventHandler(this.ConnectionContext_StatementExecuted);
-                m_server.ConnectionContext.StatementTimeout = lwStatementTimeout;
+                m_server.ConnectionContext.StatementTimeout = oldStatementTimeout;
                 iRet = 0;
             }
             catch (System.Exception ex)
@@ -858,7 +855,7 @@ namespace GalmeTo
                     CRenvaZaLog.WriteLogFile("****backup error:" + ex.InnerException.Message + "****");
                 }
                 m_server.ConnectionContext.StatementExecuted -= new StatementEventHandler(this.ConnectionContext_StatementExecuted);
-                m_server.ConnectionContext.StatementTimeout = lwStatementTimeout;
+                m_server.ConnectionContext.StatementTimeout = oldStatementTimeout;
                 iRet = 2;
             }
             return iRet;
