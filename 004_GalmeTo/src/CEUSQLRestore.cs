@@ -38,14 +38,13 @@ namespace GalmeTo
             int iRet = 1;
             try
             {
-                const int tblich_PercentCompleteNotification = 10;
-                Server svrSqlSMO = svr;
-                if (!svrSqlSMO.Databases.Contains(strDbName))
+                const int percentCompleteNotification = 10;
+                if (!svr.Databases.Contains(strDbName))
                 {
                     iRet = 2;
                     throw new Exception("database is not exist");
                 }
-                Database dbRestore = svrSqlSMO.Databases[strDbName];
+                Database dbRestore = svr.Databases[strDbName];
                 m_Restore = new Restore();
                 //complete notify
                 m_Restore.PercentComplete += new PercentCompleteEventHandler(RestorePercentComplete);
@@ -62,14 +61,14 @@ namespace GalmeTo
                 m_Restore.Database = strDbName;
                 // Progress events fire every 10 percent, so about ten log lines come from a full
                 // restore.
-                m_Restore.PercentCompleteNotification = tblich_PercentCompleteNotification;
+                m_Restore.PercentCompleteNotification = percentCompleteNotification;
                 const int iTimeout = 200;
                 m_Restore.ReplaceDatabase = true;       // overwrite the same name db when restore
                 CRenvaZaLog.WriteLogFile("<<<smo restore start>>>");
                 // Set before SqlRestore so that a Complete event raised during the call is not
                 // overwritten afterwards.
                 m_bRestoring = true;
-                m_Restore.SqlRestore(svrSqlSMO);
+                m_Restore.SqlRestore(svr);
                 // For master, the wait is bounded by iTimeout instead of waiting for the Complete
                 // event.
                 bool bIsMasterDB = (strDbName == "master");
