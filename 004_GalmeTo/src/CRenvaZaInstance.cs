@@ -414,25 +414,25 @@ namespace GalmeTo
                 // bit turns it on. Example: 5 (bits 1 and 4) sets AnsiNullDefault and
                 // AnsiPaddingEnabled to false and every other listed option to true.
                 // ChangeDBAttribute reads the same bits the normal way.
-                m_server.Databases[strDbName].DatabaseOptions.AnsiNullDefault = ((u64DBOptions & 1ul) != 1ul);
-                m_server.Databases[strDbName].DatabaseOptions.AnsiNullsEnabled = ((u64DBOptions & 2ul) != 2ul);
-                m_server.Databases[strDbName].DatabaseOptions.AnsiPaddingEnabled = ((u64DBOptions & 4ul) != 4ul);
-                m_server.Databases[strDbName].DatabaseOptions.AnsiWarningsEnabled = ((u64DBOptions & 8ul) != 8ul);
-                m_server.Databases[strDbName].DatabaseOptions.ArithmeticAbortEnabled = ((u64DBOptions & 16ul) != 16ul);
-                m_server.Databases[strDbName].DatabaseOptions.AutoClose = ((u64DBOptions & 32ul) != 32ul);
-                m_server.Databases[strDbName].DatabaseOptions.AutoCreateStatistics = ((u64DBOptions & 64ul) != 64ul);
-                m_server.Databases[strDbName].DatabaseOptions.AutoShrink = ((u64DBOptions & 128ul) != 128ul);
-                m_server.Databases[strDbName].DatabaseOptions.AutoUpdateStatistics = ((u64DBOptions & 256ul) != 256ul);
-                m_server.Databases[strDbName].DatabaseOptions.AutoUpdateStatisticsAsync = ((u64DBOptions & 512ul) != 512ul);
-                m_server.Databases[strDbName].DatabaseOptions.BrokerEnabled = ((u64DBOptions & 1024ul) != 1024ul);
-                m_server.Databases[strDbName].DatabaseOptions.CloseCursorsOnCommitEnabled = ((u64DBOptions & 2048ul) != 2048ul);
-                m_server.Databases[strDbName].DatabaseOptions.ConcatenateNullYieldsNull = ((u64DBOptions & 4096ul) != 4096ul);
-                m_server.Databases[strDbName].DatabaseOptions.DatabaseOwnershipChaining = ((u64DBOptions & 8192ul) != 8192ul);
-                m_server.Databases[strDbName].DatabaseOptions.DateCorrelationOptimization = ((u64DBOptions & 16384ul) != 16384ul);
-                m_server.Databases[strDbName].DatabaseOptions.IsParameterizationForced = ((u64DBOptions & 32768ul) != 32768ul);
-                m_server.Databases[strDbName].DatabaseOptions.NumericRoundAbortEnabled = ((u64DBOptions & 131072ul) != 131072ul);
-                m_server.Databases[strDbName].DatabaseOptions.QuotedIdentifiersEnabled = ((u64DBOptions & 1048576ul) != 1048576ul);
-                m_server.Databases[strDbName].DatabaseOptions.RecursiveTriggersEnabled = ((u64DBOptions & 4194304ul) != 4194304ul);
+                m_server.Databases[strDbName].DatabaseOptions.AnsiNullDefault = ((u64DBOptions & (ulong)dbOptEnums.eAnsiNullDefaultOn) != (ulong)dbOptEnums.eAnsiNullDefaultOn);
+                m_server.Databases[strDbName].DatabaseOptions.AnsiNullsEnabled = ((u64DBOptions & (ulong)dbOptEnums.eAnsiNullEnabled) != (ulong)dbOptEnums.eAnsiNullEnabled);
+                m_server.Databases[strDbName].DatabaseOptions.AnsiPaddingEnabled = ((u64DBOptions & (ulong)dbOptEnums.eAnsiPadEnabled) != (ulong)dbOptEnums.eAnsiPadEnabled);
+                m_server.Databases[strDbName].DatabaseOptions.AnsiWarningsEnabled = ((u64DBOptions & (ulong)dbOptEnums.eAnsiWarnEnabled) != (ulong)dbOptEnums.eAnsiWarnEnabled);
+                m_server.Databases[strDbName].DatabaseOptions.ArithmeticAbortEnabled = ((u64DBOptions & (ulong)dbOptEnums.eArithAbortEnabled) != (ulong)dbOptEnums.eArithAbortEnabled);
+                m_server.Databases[strDbName].DatabaseOptions.AutoClose = ((u64DBOptions & (ulong)dbOptEnums.eAutoCloseOn) != (ulong)dbOptEnums.eAutoCloseOn);
+                m_server.Databases[strDbName].DatabaseOptions.AutoCreateStatistics = ((u64DBOptions & (ulong)dbOptEnums.eAutoCreateStatsOn) != (ulong)dbOptEnums.eAutoCreateStatsOn);
+                m_server.Databases[strDbName].DatabaseOptions.AutoShrink = ((u64DBOptions & (ulong)dbOptEnums.eAutoShrinkOn) != (ulong)dbOptEnums.eAutoShrinkOn);
+                m_server.Databases[strDbName].DatabaseOptions.AutoUpdateStatistics = ((u64DBOptions & (ulong)dbOptEnums.eAutoUpdateStatsOn) != (ulong)dbOptEnums.eAutoUpdateStatsOn);
+                m_server.Databases[strDbName].DatabaseOptions.AutoUpdateStatisticsAsync = ((u64DBOptions & (ulong)dbOptEnums.eAutoUpdateAsyncOn) != (ulong)dbOptEnums.eAutoUpdateAsyncOn);
+                m_server.Databases[strDbName].DatabaseOptions.BrokerEnabled = ((u64DBOptions & (ulong)dbOptEnums.eBrokerEnabled) != (ulong)dbOptEnums.eBrokerEnabled);
+                m_server.Databases[strDbName].DatabaseOptions.CloseCursorsOnCommitEnabled = ((u64DBOptions & (ulong)dbOptEnums.eCloseCsrCommitOn) != (ulong)dbOptEnums.eCloseCsrCommitOn);
+                m_server.Databases[strDbName].DatabaseOptions.ConcatenateNullYieldsNull = ((u64DBOptions & (ulong)dbOptEnums.eConcatNullOn) != (ulong)dbOptEnums.eConcatNullOn);
+                m_server.Databases[strDbName].DatabaseOptions.DatabaseOwnershipChaining = ((u64DBOptions & (ulong)dbOptEnums.eDbOwnChainOn) != (ulong)dbOptEnums.eDbOwnChainOn);
+                m_server.Databases[strDbName].DatabaseOptions.DateCorrelationOptimization = ((u64DBOptions & (ulong)dbOptEnums.eDateCorrelOptOn) != (ulong)dbOptEnums.eDateCorrelOptOn);
+                m_server.Databases[strDbName].DatabaseOptions.IsParameterizationForced = ((u64DBOptions & (ulong)dbOptEnums.eParamForced) != (ulong)dbOptEnums.eParamForced);
+                m_server.Databases[strDbName].DatabaseOptions.NumericRoundAbortEnabled = ((u64DBOptions & (ulong)dbOptEnums.eNumRoundAbortOn) != (ulong)dbOptEnums.eNumRoundAbortOn);
+                m_server.Databases[strDbName].DatabaseOptions.QuotedIdentifiersEnabled = ((u64DBOptions & (ulong)dbOptEnums.eQuotedIdentifierOn) != (ulong)dbOptEnums.eQuotedIdentifierOn);
+                m_server.Databases[strDbName].DatabaseOptions.RecursiveTriggersEnabled = ((u64DBOptions & (ulong)dbOptEnums.eRecursiveTrigOn) != (ulong)dbOptEnums.eRecursiveTrigOn);
                 m_server.Databases[strDbName].DatabaseOptions.Alter();
                 m_server.Databases[strDbName].Refresh();
                 m_server.Databases.Refresh();
@@ -472,69 +472,69 @@ namespace GalmeTo
                     m_server.Databases[strDbName].Refresh();
                 }
 
-                m_server.Databases[strDbName].DatabaseOptions.AnsiNullDefault = ((u64DBOptions & 1ul) == 1ul);
-                m_server.Databases[strDbName].DatabaseOptions.AnsiNullsEnabled = ((u64DBOptions & 2ul) == 2ul);
-                m_server.Databases[strDbName].DatabaseOptions.AnsiPaddingEnabled = ((u64DBOptions & 4ul) == 4ul);
-                m_server.Databases[strDbName].DatabaseOptions.AnsiWarningsEnabled = ((u64DBOptions & 8ul) == 8ul);
-                m_server.Databases[strDbName].DatabaseOptions.ArithmeticAbortEnabled = ((u64DBOptions & 16ul) == 16ul);
-                m_server.Databases[strDbName].DatabaseOptions.AutoClose = ((u64DBOptions & 32ul) == 32ul);
-                m_server.Databases[strDbName].DatabaseOptions.AutoCreateStatistics = ((u64DBOptions & 64ul) == 64ul);
-                m_server.Databases[strDbName].DatabaseOptions.AutoShrink = ((u64DBOptions & 128ul) == 128ul);
-                m_server.Databases[strDbName].DatabaseOptions.AutoUpdateStatistics = ((u64DBOptions & 256ul) == 256ul);
-                m_server.Databases[strDbName].DatabaseOptions.AutoUpdateStatisticsAsync = ((u64DBOptions & 512ul) == 512ul);
-                m_server.Databases[strDbName].DatabaseOptions.BrokerEnabled = ((u64DBOptions & 1024ul) == 1024ul);
-                m_server.Databases[strDbName].DatabaseOptions.CloseCursorsOnCommitEnabled = ((u64DBOptions & 2048ul) == 2048ul);
-                m_server.Databases[strDbName].DatabaseOptions.ConcatenateNullYieldsNull = ((u64DBOptions & 4096ul) == 4096ul);
-                m_server.Databases[strDbName].DatabaseOptions.DatabaseOwnershipChaining = ((u64DBOptions & 8192ul) == 8192ul);
-                m_server.Databases[strDbName].DatabaseOptions.DateCorrelationOptimization = ((u64DBOptions & 16384ul) == 16384ul);
-                m_server.Databases[strDbName].DatabaseOptions.IsParameterizationForced = ((u64DBOptions & 32768ul) == 32768ul);
-                m_server.Databases[strDbName].DatabaseOptions.NumericRoundAbortEnabled = ((u64DBOptions & 131072ul) == 131072ul);
+                m_server.Databases[strDbName].DatabaseOptions.AnsiNullDefault = ((u64DBOptions & (ulong)dbOptEnums.eAnsiNullDefaultOn) == (ulong)dbOptEnums.eAnsiNullDefaultOn);
+                m_server.Databases[strDbName].DatabaseOptions.AnsiNullsEnabled = ((u64DBOptions & (ulong)dbOptEnums.eAnsiNullEnabled) == (ulong)dbOptEnums.eAnsiNullEnabled);
+                m_server.Databases[strDbName].DatabaseOptions.AnsiPaddingEnabled = ((u64DBOptions & (ulong)dbOptEnums.eAnsiPadEnabled) == (ulong)dbOptEnums.eAnsiPadEnabled);
+                m_server.Databases[strDbName].DatabaseOptions.AnsiWarningsEnabled = ((u64DBOptions & (ulong)dbOptEnums.eAnsiWarnEnabled) == (ulong)dbOptEnums.eAnsiWarnEnabled);
+                m_server.Databases[strDbName].DatabaseOptions.ArithmeticAbortEnabled = ((u64DBOptions & (ulong)dbOptEnums.eArithAbortEnabled) == (ulong)dbOptEnums.eArithAbortEnabled);
+                m_server.Databases[strDbName].DatabaseOptions.AutoClose = ((u64DBOptions & (ulong)dbOptEnums.eAutoCloseOn) == (ulong)dbOptEnums.eAutoCloseOn);
+                m_server.Databases[strDbName].DatabaseOptions.AutoCreateStatistics = ((u64DBOptions & (ulong)dbOptEnums.eAutoCreateStatsOn) == (ulong)dbOptEnums.eAutoCreateStatsOn);
+                m_server.Databases[strDbName].DatabaseOptions.AutoShrink = ((u64DBOptions & (ulong)dbOptEnums.eAutoShrinkOn) == (ulong)dbOptEnums.eAutoShrinkOn);
+                m_server.Databases[strDbName].DatabaseOptions.AutoUpdateStatistics = ((u64DBOptions & (ulong)dbOptEnums.eAutoUpdateStatsOn) == (ulong)dbOptEnums.eAutoUpdateStatsOn);
+                m_server.Databases[strDbName].DatabaseOptions.AutoUpdateStatisticsAsync = ((u64DBOptions & (ulong)dbOptEnums.eAutoUpdateAsyncOn) == (ulong)dbOptEnums.eAutoUpdateAsyncOn);
+                m_server.Databases[strDbName].DatabaseOptions.BrokerEnabled = ((u64DBOptions & (ulong)dbOptEnums.eBrokerEnabled) == (ulong)dbOptEnums.eBrokerEnabled);
+                m_server.Databases[strDbName].DatabaseOptions.CloseCursorsOnCommitEnabled = ((u64DBOptions & (ulong)dbOptEnums.eCloseCsrCommitOn) == (ulong)dbOptEnums.eCloseCsrCommitOn);
+                m_server.Databases[strDbName].DatabaseOptions.ConcatenateNullYieldsNull = ((u64DBOptions & (ulong)dbOptEnums.eConcatNullOn) == (ulong)dbOptEnums.eConcatNullOn);
+                m_server.Databases[strDbName].DatabaseOptions.DatabaseOwnershipChaining = ((u64DBOptions & (ulong)dbOptEnums.eDbOwnChainOn) == (ulong)dbOptEnums.eDbOwnChainOn);
+                m_server.Databases[strDbName].DatabaseOptions.DateCorrelationOptimization = ((u64DBOptions & (ulong)dbOptEnums.eDateCorrelOptOn) == (ulong)dbOptEnums.eDateCorrelOptOn);
+                m_server.Databases[strDbName].DatabaseOptions.IsParameterizationForced = ((u64DBOptions & (ulong)dbOptEnums.eParamForced) == (ulong)dbOptEnums.eParamForced);
+                m_server.Databases[strDbName].DatabaseOptions.NumericRoundAbortEnabled = ((u64DBOptions & (ulong)dbOptEnums.eNumRoundAbortOn) == (ulong)dbOptEnums.eNumRoundAbortOn);
 
                 // Mask 786432 is bits 18 and 19. 01 (262144) selects Checksum, 10 (524288) None,
                 // and 11 (786432) TornPageDetection.
-                if ((u64DBOptions & 786432ul) == 262144ul)
+                if ((u64DBOptions & 786432ul) == (ulong)dbOptEnums.ePageVerifyChecksum)
                 {
                     m_server.Databases[strDbName].DatabaseOptions.PageVerify = PageVerify.Checksum;
                 }
-                else if ((u64DBOptions & 786432ul) == 524288ul)
+                else if ((u64DBOptions & 786432ul) == (ulong)dbOptEnums.ePageVerifyNone)
                 {
                     m_server.Databases[strDbName].DatabaseOptions.PageVerify = PageVerify.None;
                 }
-                else if ((u64DBOptions & 786432ul) == 786432ul)
+                else if ((u64DBOptions & 786432ul) == (ulong)dbOptEnums.ePageVerifyTornpage)
                 {
                     m_server.Databases[strDbName].DatabaseOptions.PageVerify = PageVerify.TornPageDetection;
                 }
 
-                m_server.Databases[strDbName].DatabaseOptions.QuotedIdentifiersEnabled = ((u64DBOptions & 1048576ul) == 1048576ul);
-                m_server.Databases[strDbName].DatabaseOptions.ReadOnly = ((u64DBOptions & 2097152ul) == 2097152ul);
-                m_server.Databases[strDbName].DatabaseOptions.RecursiveTriggersEnabled = ((u64DBOptions & 4194304ul) == 4194304ul);
+                m_server.Databases[strDbName].DatabaseOptions.QuotedIdentifiersEnabled = ((u64DBOptions & (ulong)dbOptEnums.eQuotedIdentifierOn) == (ulong)dbOptEnums.eQuotedIdentifierOn);
+                m_server.Databases[strDbName].DatabaseOptions.ReadOnly = ((u64DBOptions & (ulong)dbOptEnums.eReadOnlyOn) == (ulong)dbOptEnums.eReadOnlyOn);
+                m_server.Databases[strDbName].DatabaseOptions.RecursiveTriggersEnabled = ((u64DBOptions & (ulong)dbOptEnums.eRecursiveTrigOn) == (ulong)dbOptEnums.eRecursiveTrigOn);
 
                 // Mask 25165824 is bits 23 and 24. 01 (8388608) selects Full, 10 (16777216)
                 // BulkLogged, and 11 Simple.
-                if ((u64DBOptions & 25165824ul) == 8388608ul)
+                if ((u64DBOptions & 25165824ul) == (ulong)dbOptEnums.eRecoveryModeFull)
                 {
                     m_server.Databases[strDbName].DatabaseOptions.RecoveryModel = RecoveryModel.Full;
                 }
-                else if ((u64DBOptions & 25165824ul) == 16777216ul)
+                else if ((u64DBOptions & 25165824ul) == (ulong)dbOptEnums.eRecoveryModeBulkLogged)
                 {
                     m_server.Databases[strDbName].DatabaseOptions.RecoveryModel = RecoveryModel.BulkLogged;
                 }
-                else if ((u64DBOptions & 25165824ul) == 25165824ul)
+                else if ((u64DBOptions & 25165824ul) == (ulong)dbOptEnums.eRecoveryModeSimple)
                 {
                     m_server.Databases[strDbName].DatabaseOptions.RecoveryModel = RecoveryModel.Simple;
                 }
 
                 // Mask 100663296 is bits 25 and 26. 01 (33554432) selects Multiple, 10 (67108864)
                 // Restricted, and 11 Single.
-                if ((u64DBOptions & 100663296ul) == 33554432ul)
+                if ((u64DBOptions & 100663296ul) == (ulong)dbOptEnums.ePageVerifyMultiUser)
                 {
                     m_server.Databases[strDbName].DatabaseOptions.UserAccess = DatabaseUserAccess.Multiple;
                 }
-                else if ((u64DBOptions & 100663296ul) == 67108864ul)
+                else if ((u64DBOptions & 100663296ul) == (ulong)dbOptEnums.ePageVerifyRestrictUser)
                 {
                     m_server.Databases[strDbName].DatabaseOptions.UserAccess = DatabaseUserAccess.Restricted;
                 }
-                else if ((u64DBOptions & 100663296ul) == 100663296ul)
+                else if ((u64DBOptions & 100663296ul) == (ulong)dbOptEnums.ePageVerifySingleUser)
                 {
                     m_server.Databases[strDbName].DatabaseOptions.UserAccess = DatabaseUserAccess.Single;
                 }
