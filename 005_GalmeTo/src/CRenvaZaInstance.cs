@@ -44,12 +44,12 @@ namespace GalmeTo
             //:: Check if细节信息exists
             if (ex is SqlException || ex.InnerException is SqlException)
             {
-                SqlException InnerEx =
+                SqlException sqlEx =
                 ex as SqlException ?? ex.InnerException as SqlException;
 
                 //::Iterate thru细节信息
                 foreach (SqlError Err
-                in InnerEx.Errors)
+                in sqlEx.Errors)
                 {
                     // Only this one error number counts. Every other SqlError in the collection is
                     // ignored.
@@ -107,7 +107,7 @@ namespace GalmeTo
                 CRenvaZaLog.WriteLogFile("LoginWithWindows: " + ex.Message + " >>> " + ex.ToString());
 
                 // The return code is 1 for error 18461 and -1 for any other failure.
-                return IsSingleModeError(ex) ? 1 : -1; ;
+                return IsSingleModeError(ex) ? 1 : -1;
             }
             return 0;
         }
@@ -149,7 +149,7 @@ namespace GalmeTo
                 m_instanceName = null;
                 m_server = null;
                 CRenvaZaLog.WriteLogFile("LoginWithDBUser: " + ex.Message + " >>> " + ex.ToString());
-                return IsSingleModeError(ex) ? 1 : -1; ;
+                return IsSingleModeError(ex) ? 1 : -1;
 
             }
             return 0;
