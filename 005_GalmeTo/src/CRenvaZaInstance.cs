@@ -403,28 +403,28 @@ namespace GalmeTo
             {
                 if (m_server != null && m_server.State == ConnectionState.Open)
                 {
-                    CEuDatabase lDB = new CEuDatabase();
+                    CEuDatabase newDb = new CEuDatabase();
                     //1
-                    SqlCommand command1 = new SqlCommand("SELECT name, database_id,is_ansi_null_default_on,is_ansi_nulls_on,is_ansi_padding_on,is_ansi_warnings_on,is_arithabort_on,is_auto_close_on,is_auto_create_stats_on,is_auto_shrink_on,is_auto_update_stats_on,is_auto_update_stats_async_on,is_broker_enabled,is_cursor_close_on_commit_on,is_concat_null_yields_null_on,is_db_chaining_on,is_date_correlation_on,is_parameterization_forced,is_local_cursor_default,is_numeric_roundabort_on,is_quoted_identifier_on,is_read_only,is_recursive_triggers_on,page_verify_option,recovery_model,user_access,state_desc"
+                    SqlCommand commandDb = new SqlCommand("SELECT name, database_id,is_ansi_null_default_on,is_ansi_nulls_on,is_ansi_padding_on,is_ansi_warnings_on,is_arithabort_on,is_auto_close_on,is_auto_create_stats_on,is_auto_shrink_on,is_auto_update_stats_on,is_auto_update_stats_async_on,is_broker_enabled,is_cursor_close_on_commit_on,is_concat_null_yields_null_on,is_db_chaining_on,is_date_correlation_on,is_parameterization_forced,is_local_cursor_default,is_numeric_roundabort_on,is_quoted_identifier_on,is_read_only,is_recursive_triggers_on,page_verify_option,recovery_model,user_access,state_desc"
                     + String.Format(" FROM sys.databases where name = '{0}'", strDBName.Replace("'", "''")),
                         m_server);
 
-                    // reader1 is still needed for column 26 in the log-file loop and for the
+                    // readerDb is still needed for column 26 in the log-file loop and for the
                     // option columns at the end. So it stays open while the other commands run,
                     // which relies on MultipleActiveResultSets.
-                    SqlDataReader reader1 = command1.ExecuteReader();
-                    if (reader1.Read())
+                    SqlDataReader readerDb = commandDb.ExecuteReader();
+                    if (readerDb.Read())
                     {
-                        lDB.m_strDbName = reader1.GetString(0);
-                        lDB.m_IsSystemObject = ("master" == lDB.m_strDbName || "msdb" == lDB.m_strDbName
-                            || "model" == lDB.m_strDbName || "tempdb" == lDB.m_strDbName);
+                        newDb.m_strDbName = readerDb.GetString(0);
+                        newDb.m_IsSystemObject = ("master" == newDb.m_strDbName || "msdb" == newDb.m_strDbName
+                            || "model" == newDb.m_strDbName || "tempdb" == newDb.m_strDbName);
 
                         // The FILESTREAM options are only queried when IsSqlVerHigher2008R2 is
                         // true. Otherwise they are set to empty and zero.
                         if (IsSqlVerHigher2008R2())
                         {
                             //FS
-                            SqlCommand commandFs = new SqlCommand(String.Format( "SELECT directory_name,non_transacted_access FROM sys.database_filestream_options where database_id = {0}",reader1.GetInt32(1))
+                            SqlCommand commandFs = new SqlCommand(String.Format( "SELECT directory_name,non_transacted_access FROM sys.database_filestream_options where database_id = {0}",readerDb.GetInt32(1))
                             , m_server);
                             SqlDataReader readerFs = commandFs.ExecuteReader();
 
@@ -432,149 +432,146 @@ namespace GalmeTo
                             // directory is set.
                             if (readerFs.Read() && readerFs.IsDBNull(0) == false)
                             {
-                                lDB.ms_strFilestreamDirectoryName = readerFs.GetString(0);
+                                newDb.ms_strFilestreamDirectoryName = readerFs.GetString(0);
                                 // non_transacted_access is a tinyint column, so it is read as a byte.
-                                lDB.m_i32FsNonTransAccess = readerFs.GetByte(1);
+                                newDb.m_i32FsNonTransAccess = readerFs.GetByte(1);
                             }
                             else
                             {
-                                lDB.ms_strFilestreamDirectoryName = "";
-                                lDB.m_i32FsNonTransAccess = 0;
+                                newDb.ms_strFilestreamDirectoryName = "";
+                                newDb.m_i32FsNonTransAccess = 0;
                             }
                             readerFs.Close();
                         }
                         else
                         {
-                            lDB.ms_strFilestreamDirectoryName = "";
-                            lDB.m_i32FsNonTransAccess = 0;
+                            newDb.ms_strFilestreamDirectoryName = "";
+                            newDb.m_i32FsNonTransAccess = 0;
                         }
 
                         // A second connection is opened directly into the target database, because
                         // sp_spaceused and sys.database_files report on the current database. It
                         // is not closed if an exception occurs before serverDb.Close.
                         SqlConnection serverDb = new SqlConnection();
-                        serverDb.ConnectionString = m_connString + "; database = " + lDB.m_strDbName;
+                        serverDb.ConnectionString = m_connString + "; database = " + newDb.m_strDbName;
                         serverDb.Open();
 
                         SqlCommand commandSpUsed = new SqlCommand("exec sp_spaceused", serverDb);
-                        SqlDataReader readeSpUsed = commandSpUsed.ExecuteReader();
-                        if (readeSpUsed.Read())
+                        SqlDataReader readerSpUsed = commandSpUsed.ExecuteReader();
+                        if (readerSpUsed.Read())
                         {
-                            String DbSize = readeSpUsed.GetString(readeSpUsed.GetOrdinal("database_size"));
+                            String DbSize = readerSpUsed.GetString(readerSpUsed.GetOrdinal("database_size"));
                             // sp_spaceused writes the size with a dot, whatever this process's locale.
-                            lDB.m_dwDBSize = Convert.ToDouble(DbSize.Substring(0, DbSize.LastIndexOf("MB")), System.Globalization.CultureInfo.InvariantCulture);
+                            newDb.m_dwDBSize = Convert.ToDouble(DbSize.Substring(0, DbSize.LastIndexOf("MB")), System.Globalization.CultureInfo.InvariantCulture);
                         }
                         else
                         {
-                            lDB.m_dwDBSize = 0.0;
+                            newDb.m_dwDBSize = 0.0;
                         }
-                        readeSpUsed.Close();
+                        readerSpUsed.Close();
                         
                         // data_space_id 0 selects the log files.
-                        SqlCommand command2 = new SqlCommand("SELECT file_id,name,physical_name,size from sys.database_files where data_space_id = 0", serverDb);
-                        SqlDataReader reader2 = command2.ExecuteReader();
+                        SqlCommand commandLog = new SqlCommand("SELECT file_id,name,physical_name,size from sys.database_files where data_space_id = 0", serverDb);
+                        SqlDataReader readerLog = commandLog.ExecuteReader();
                         Dictionary<int, CEuDBLogFile> DbLogFiles = new Dictionary<int, CEuDBLogFile>();
-                        int cCount = 0;
-                        while (reader2.Read())
+                        int logCount = 0;
+                        while (readerLog.Read())
                         {
                             CEuDBLogFile LogFile = new CEuDBLogFile();
-                            LogFile.m_ID = reader2.GetInt32(0);
-                            LogFile.m_FileLogicName = reader2.GetString(1);
-                            LogFile.m_FilePath = reader2.GetString(2);
+                            LogFile.m_ID = readerLog.GetInt32(0);
+                            LogFile.m_FileLogicName = readerLog.GetString(1);
+                            LogFile.m_FilePath = readerLog.GetString(2);
                             // size is counted in 8 KB pages, so this value is in KB. For example,
                             // 128 pages gives 1024.
-                            LogFile.m_dwFileSize = reader2.GetInt32(3) * 8;
+                            LogFile.m_dwFileSize = readerLog.GetInt32(3) * 8;
 
                             // Column 26 is state_desc. A zero-size log file in an EMERGENCY
                             // database is reported as 8192 instead.
                             if (0.0 == LogFile.m_dwFileSize
-                                && String.Compare("EMERGENCY",reader1.GetString(26)) == 0)
+                                && String.Compare("EMERGENCY",readerDb.GetString(26)) == 0)
                             {
                                 LogFile.m_dwFileSize = 8192;
-                                CRenvaZaLog.WriteLogFile(lDB.m_strDbName + "Is EMERGENCY");
+                                CRenvaZaLog.WriteLogFile(newDb.m_strDbName + "Is EMERGENCY");
                             }
 
                             // Dictionary keys are 0-based positions in read order, not file ids.
-                            DbLogFiles.Add(cCount, LogFile);
-                            cCount++;
+                            DbLogFiles.Add(logCount, LogFile);
+                            logCount++;
                         }
-                        lDB.m_LogFiles = DbLogFiles;
-                        reader2.Close();
+                        newDb.m_LogFiles = DbLogFiles;
+                        readerLog.Close();
                         
-                        SqlCommand command3 = new SqlCommand("SELECT data_space_id,type from sys.data_spaces", serverDb);
-                        SqlDataReader reader3 = command3.ExecuteReader();
+                        SqlCommand commandSpaces = new SqlCommand("SELECT data_space_id,type from sys.data_spaces", serverDb);
+                        SqlDataReader readerSpaces = commandSpaces.ExecuteReader();
 
                         int FgCount = 0;
                         Dictionary<int, CEuDBFileGroup> DbFileGroups = new Dictionary<int, CEuDBFileGroup>();
-                        while (reader3.Read())
+                        while (readerSpaces.Read())
                         {
                             CEuDBFileGroup fGroup = new CEuDBFileGroup();
                             // Type "FD" marks a FILESTREAM data space.
-                            fGroup.m_IsFileStream = (0==String.Compare(reader3.GetString(1),"FD"));
-                            int tempDataId = reader3.GetInt32(0);
-                            // This runs one query per data space while reader3 is still open.
-                            SqlCommand command4 = new SqlCommand(String.Format("SELECT file_id,name,physical_name,size from sys.database_files where data_space_id = {0}", tempDataId), serverDb);
-                            SqlDataReader reader4 = command4.ExecuteReader();
-                            int count2 = 0;
+                            fGroup.m_IsFileStream = (0==String.Compare(readerSpaces.GetString(1),"FD"));
+                            // This runs one query per data space while readerSpaces is still open.
+                            SqlCommand commandFiles = new SqlCommand(String.Format("SELECT file_id,name,physical_name,size from sys.database_files where data_space_id = {0}", readerSpaces.GetInt32(0)), serverDb);
+                            SqlDataReader readerFiles = commandFiles.ExecuteReader();
+                            int fileCount = 0;
                             Dictionary<int, CEuDBFile> Files = new Dictionary<int, CEuDBFile>();
-                            while (reader4.Read())
+                            while (readerFiles.Read())
                             {
                                 CEuDBFile f = new CEuDBFile();
-                                f.m_ID = reader4.GetInt32(0);
-                                f.m_FileLogicName = reader4.GetString(1);
-                                f.m_strFilePath = reader4.GetString(2);
-                                f.m_dwFileSize = reader4.GetInt32(3) * 8;
-                                Files.Add(count2, f);
-                                count2++;
+                                f.m_ID = readerFiles.GetInt32(0);
+                                f.m_FileLogicName = readerFiles.GetString(1);
+                                f.m_strFilePath = readerFiles.GetString(2);
+                                f.m_dwFileSize = readerFiles.GetInt32(3) * 8;
+                                Files.Add(fileCount, f);
+                                fileCount++;
                             }
                             fGroup.m_Files = Files;
-                            reader4.Close();
+                            readerFiles.Close();
                             // Data spaces with no files still get an entry, with an empty file
                             // dictionary.
                             DbFileGroups.Add(FgCount, fGroup);
                             FgCount++;
                         }
-                        reader3.Close();
-                        lDB.m_FileGroups = DbFileGroups;
+                        readerSpaces.Close();
+                        newDb.m_FileGroups = DbFileGroups;
 
                         serverDb.Close();
-                        CEuDatabaseOptions lDBOptions = new CEuDatabaseOptions();
-                        lDBOptions.m_AnsiNullDefault                     = reader1.GetBoolean(2);              
-                        lDBOptions.m_AnsiNullsEnabled                    = reader1.GetBoolean(3);              
-                        lDBOptions.m_AnsiPaddingEnabled                  = reader1.GetBoolean(4);              
-                        lDBOptions.m_AnsiWarningsEnabled                 = reader1.GetBoolean(5);            
-                        lDBOptions.m_ArithmeticAbortEnabled              = reader1.GetBoolean(6);              
-                        lDBOptions.m_AutoClose                           = reader1.GetBoolean(7);            
-                        lDBOptions.m_AutoCreateStatistics                = reader1.GetBoolean(8);              
-                        lDBOptions.m_AutoShrink                          = reader1.GetBoolean(9);            
-                        lDBOptions.m_AutoUpdateStatistics                = reader1.GetBoolean(10);              
-                        lDBOptions.m_AutoUpdateStatisticsAsync           = reader1.GetBoolean(11);              
-                        lDBOptions.m_BrokerEnabled                       = reader1.GetBoolean(12);              
-                        lDBOptions.m_CloseCursorsOnCommitEnabled         = reader1.GetBoolean(13);              
-                        lDBOptions.m_ConcatenateNullYieldsNull           = reader1.GetBoolean(14);              
-                        lDBOptions.m_DatabaseOwnershipChaining           = reader1.GetBoolean(15);              
-                        lDBOptions.m_DateCorrelationOptimization         = reader1.GetBoolean(16);              
-                        lDBOptions.m_IsParameterizationForced            = reader1.GetBoolean(17);              
-                        lDBOptions.m_LocalCursorsDefault                 = reader1.GetBoolean(18);              
-                        lDBOptions.m_NumericRoundAbortEnabled            = reader1.GetBoolean(19);              
-                        lDBOptions.m_QuotedIdentifiersEnabled            = reader1.GetBoolean(20);              
-                        lDBOptions.m_ReadOnly                            = reader1.GetBoolean(21);              
-                        lDBOptions.m_RecursiveTriggersEnabled            = reader1.GetBoolean(22);              
+                        CEuDatabaseOptions newOptions = new CEuDatabaseOptions();
+                        newOptions.m_AnsiNullDefault                     = readerDb.GetBoolean(2);              
+                        newOptions.m_AnsiNullsEnabled                    = readerDb.GetBoolean(3);              
+                        newOptions.m_AnsiPaddingEnabled                  = readerDb.GetBoolean(4);              
+                        newOptions.m_AnsiWarningsEnabled                 = readerDb.GetBoolean(5);            
+                        newOptions.m_ArithmeticAbortEnabled              = readerDb.GetBoolean(6);              
+                        newOptions.m_AutoClose                           = readerDb.GetBoolean(7);            
+                        newOptions.m_AutoCreateStatistics                = readerDb.GetBoolean(8);              
+                        newOptions.m_AutoShrink                          = readerDb.GetBoolean(9);            
+                        newOptions.m_AutoUpdateStatistics                = readerDb.GetBoolean(10);              
+                        newOptions.m_AutoUpdateStatisticsAsync           = readerDb.GetBoolean(11);              
+                        newOptions.m_BrokerEnabled                       = readerDb.GetBoolean(12);              
+                        newOptions.m_CloseCursorsOnCommitEnabled         = readerDb.GetBoolean(13);              
+                        newOptions.m_ConcatenateNullYieldsNull           = readerDb.GetBoolean(14);              
+                        newOptions.m_DatabaseOwnershipChaining           = readerDb.GetBoolean(15);              
+                        newOptions.m_DateCorrelationOptimization         = readerDb.GetBoolean(16);              
+                        newOptions.m_IsParameterizationForced            = readerDb.GetBoolean(17);              
+                        newOptions.m_LocalCursorsDefault                 = readerDb.GetBoolean(18);              
+                        newOptions.m_NumericRoundAbortEnabled            = readerDb.GetBoolean(19);              
+                        newOptions.m_QuotedIdentifiersEnabled            = readerDb.GetBoolean(20);              
+                        newOptions.m_ReadOnly                            = readerDb.GetBoolean(21);              
+                        newOptions.m_RecursiveTriggersEnabled            = readerDb.GetBoolean(22);              
                         // page_verify_option, recovery_model and user_access are tinyint columns,
                         // read as their raw numeric codes.
-                        lDBOptions.m_PageVerify                          = reader1.GetByte(23);
-                        lDBOptions.m_RecoveryModel                       = reader1.GetByte(24);
-                        lDBOptions.m_UserAccess                          = reader1.GetByte(25);
-                        lDB.m_DBOptions = lDBOptions;
-                        reader1.Close();
+                        newOptions.m_PageVerify                          = readerDb.GetByte(23);
+                        newOptions.m_RecoveryModel                       = readerDb.GetByte(24);
+                        newOptions.m_UserAccess                          = readerDb.GetByte(25);
+                        newDb.m_DBOptions = newOptions;
+                        readerDb.Close();
 
-                        // The fresh object is immediately replaced by lDB. Only lDB is returned.
-                        db = new CEuDatabase();
-                        db = lDB;
+                        db = newDb;
                     }
                     else
                     {
-                        reader1.Close();
+                        readerDb.Close();
                         CRenvaZaLog.WriteLogFile("<<<EnumOneDataBase_private is null *>>>");
                     }
                 }
