@@ -278,14 +278,14 @@ namespace GalmeTo
                     String strSql = String.Format("SELECT physical_name FROM sys.database_files");
                     SqlCommand command = new SqlCommand(strSql, m_server);
                     SqlDataReader reader = command.ExecuteReader();
-                    List<String> lDirName = new List<string>();
+                    List<String> lFilePath = new List<string>();
                     while (reader.Read())
                     {
-                        lDirName.Add(reader.GetString(0));
+                        lFilePath.Add(reader.GetString(0));
                     }
                     reader.Close();
 
-                    foreach (String str in lDirName)
+                    foreach (String str in lFilePath)
                     {
                         if (str.Any())
                         {
@@ -596,8 +596,8 @@ namespace GalmeTo
             {
                 if (m_server != null && m_server.State == ConnectionState.Open)
                 {
-                    CRenvaZaDatabase lDbs = new CRenvaZaDatabase();
-                    lDbs.Init();
+                    CRenvaZaDatabase newDbs = new CRenvaZaDatabase();
+                    newDbs.Init();
 
                     SqlCommand command = new SqlCommand("SELECT name FROM sys.databases where state_desc != 'OFFLINE'", m_server);
                     int count = 0;
@@ -611,17 +611,17 @@ namespace GalmeTo
                         {
                             // Each call opens its own connection and runs several queries while
                             // this reader stays open.
-                            CEuDatabase lDb = EnumOneDataBase_private(strDbName);
-                            if (lDb != null)
+                            CEuDatabase db = EnumOneDataBase_private(strDbName);
+                            if (db != null)
                             {
-                                lDbs.AddDBtoList(count, lDb);
+                                newDbs.AddDBtoList(count, db);
                                 count++;
                             }
                         }
                     }
                     reader.Close();
 
-                    dbs = lDbs;
+                    dbs = newDbs;
                 }
                 else
                 {
@@ -702,10 +702,10 @@ namespace GalmeTo
                 {
                     if (1 == InsHaveDBforName(DbName))
                     {
-                        CEuDatabase lDb = EnumOneDataBase_private(DbName);
-                        if (null != lDb)
+                        CEuDatabase db = EnumOneDataBase_private(DbName);
+                        if (null != db)
                         {
-                            dbs.AddDBtoList(0, lDb);
+                            dbs.AddDBtoList(0, db);
                         }
                     }
                     else
@@ -921,9 +921,9 @@ namespace GalmeTo
                       
                         // spid is read as a 16-bit value. Each KILL runs on the same connection
                         // while the spid reader stays open.
-                        SqlCommand command2 = new SqlCommand(String.Format("kill {0}", reader.GetInt16(0)), m_server);
-                        SqlDataReader reade2 = command2.ExecuteReader();
-                        reade2.Close();
+                        SqlCommand commandKill = new SqlCommand(String.Format("kill {0}", reader.GetInt16(0)), m_server);
+                        SqlDataReader readerKill = commandKill.ExecuteReader();
+                        readerKill.Close();
                     }
                     reader.Close();
                 }
@@ -1176,8 +1176,7 @@ namespace GalmeTo
                 {
                     throw new Exception("no init server");
                 }
-                int ddd = m_lStrAttachFilePath.Count;
-                if (ddd < 2)
+                if (m_lStrAttachFilePath.Count < 2)
                 {
                     throw new Exception("Attach Files number < 2");
                 }
