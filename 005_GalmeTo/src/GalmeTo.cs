@@ -137,12 +137,12 @@ namespace GalmeTo
         /// </summary>
         public bool IsSystemDB(int index)
         {
-            bool IsSystemDB = false;
+            bool isSystemDB = false;
             if (index >= 0 && index < m_listDBs.Count)
             {
-                IsSystemDB = m_listDBs[index].m_IsSystemObject;
+                isSystemDB = m_listDBs[index].m_IsSystemObject;
             }
-            return IsSystemDB;
+            return isSystemDB;
         }
 
         public string GetDBFsDirName(int index)
@@ -362,12 +362,12 @@ namespace GalmeTo
         /// </summary>
         public string GetLogFilePath(int indexDB, int indexLogFile)
         {
-            string strLogicFilePath = null;
+            string strLogFilePath = null;
             if (indexDB >= 0 && indexDB < m_listDBs.Count && indexLogFile >= 0 && indexLogFile < m_listDBs[indexDB].m_LogFiles.Count)
             {
-                strLogicFilePath = m_listDBs[indexDB].m_LogFiles[indexLogFile].m_FilePath;
+                strLogFilePath = m_listDBs[indexDB].m_LogFiles[indexLogFile].m_FilePath;
             }
-            return strLogicFilePath;
+            return strLogFilePath;
         }
 
         public string GetLogFileLogicName(int indexDB, int indexLogFile)
@@ -514,17 +514,17 @@ namespace GalmeTo
         /// </summary>
         public int HaveDBinServer(string wStrInsName, string wStrDBName)
         {
-            int bFound = -1;
+            int foundIndex = -1;
             int dbsCount = GetDBsCount();
             for (int i = 0; i < dbsCount; i++)
             {
                 if (wStrDBName == m_listDBs[i].m_strDbName)
                 {
-                    bFound = i;
+                    foundIndex = i;
                     break;
                 }
             }
-            return bFound;
+            return foundIndex;
         }
 
         public CRenvaZaDatabase() { }
