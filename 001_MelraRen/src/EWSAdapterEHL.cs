@@ -88,14 +88,12 @@ namespace MelraRen
         /// </summary>
         public static EuEWSID FromAtrributes(string attributes)
         {
-            Dictionary<EuEWSID, string> ids = new Dictionary<EuEWSID, string>();
             CJsonSim jsonsim = new CJsonSim(attributes);
             return FromAtrributes(jsonsim);
         }
         public static EuEWSID FromAtrributes(CJsonSim jsonsim)
         {
             EuEWSID id = new EuEWSID();
-            id.name = "";
             id.name = jsonsim["name"];
             return id;
         }
