@@ -173,8 +173,7 @@ namespace MelraRen
             else if (objclass == "IPF.Contact")
                 return new ContactsFolder(service);
 
-            Folder folder = new Folder(service);
-            return folder;
+            return new Folder(service);
         }
     }
 }
