@@ -67,9 +67,8 @@ namespace MelraRen
                     writer.Close();
                 }
             }
-            catch (System.Exception e)
+            catch (System.Exception)
             {
-                string info = e.Message;
             }
         }
     }
