@@ -99,7 +99,6 @@ namespace MelraRen
                     // the shared service. Later calls rely on CServiceImperson.Service to replace
                     // it.
                     service.ImpersonatedUserId = new ImpersonatedUserId(ConnectingIdType.SmtpAddress, email);
-                    Mailbox mailbox = new Mailbox(email);
                     // find it's 50 sub folder at most, actually, the findfolder here is oblique,
                     // because we don't have the necessary policy to do this
                     FolderId fid = new FolderId(WellKnownFolderName.MsgFolderRoot);
