@@ -90,7 +90,6 @@ namespace MelraRen
                     {
                         folders = new List<IAlvaNoFolder>();
                     }
-                    Mailbox mailbox = new Mailbox(serviceimperson.StmpAdress());
                     FolderId folderref = new FolderId(WellKnownFolderName.MsgFolderRoot);
                     CAlvaNoLog.WriteLogFile(string.Format("LoadFolder {0}", serviceimperson.StmpAdress()));
                     FolderView view = null;
@@ -179,7 +178,7 @@ namespace MelraRen
                     CAlvaNoFolder sub = new CAlvaNoFolder(serviceimperson);
                     if (0 == sub.Create(folderref, foldername, objclass))
                     {
-                        folder = (IAlvaNoFolder)sub;
+                        folder = sub;
                         folders.Add(sub);
                     }
                 }
@@ -229,8 +228,7 @@ namespace MelraRen
 
         public IAlvaNoEmail GetEmail(long nIndex)
         {
-            IAlvaNoEmail message = null;
-            return message;
+            return null;
         }
 
         public IAlvaNoEmail CreateEmail(string objclass, byte[] content)
