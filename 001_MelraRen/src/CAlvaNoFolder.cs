@@ -314,7 +314,7 @@ namespace MelraRen
                     CAlvaNoFolder sub = new CAlvaNoFolder(serviceref);
                     if (0 == sub.Create(folderref, foldername, objclass))
                     {
-                        folder = (IAlvaNoFolder)sub;
+                        folder = sub;
                         folders.Add(sub);
                     }
                     sub = null;
