@@ -96,11 +96,11 @@ namespace MelraRen
                         }
                         CAlvaNoLog.WriteLogFile(string.Format("LoadFolder {0} {1}", folderref.ToString(), this.GetAttribute("name")));
                         FolderView view = null;
-                        bool more = false;
+                        bool done = false;
                         int nOffset = 0;
                         // The loop flag is true when finished: it ends once the server reports no
                         // further pages.
-                        while(!more)
+                        while(!done)
                         {
                             // Offset is the number of folders returned so far, so a subfolder whose
                             // wrapper fails to build does not shift later pages.
@@ -122,7 +122,7 @@ namespace MelraRen
                                     CAlvaNoLog.WriteLogFile(string.Format("foler \"{0}\" open fail, error:{1}", subfolder.DisplayName, e.Message));
                                 }
                             }
-                            more = !subfolders.MoreAvailable;
+                            done = !subfolders.MoreAvailable;
                             subfolders = null;
                             view = null;
                         }
@@ -165,9 +165,9 @@ namespace MelraRen
                 {
                     messages = new List<IAlvaNoEmail>();
                     ItemView view = null;
-                    bool more = false;
+                    bool done = false;
                     int nOffset = 0;
-                    while (!more)
+                    while (!done)
                     {
                         // Same paging as folders: offset equals messages returned, 50 items per page.
                         view = new ItemView(50, nOffset);
@@ -185,7 +185,7 @@ namespace MelraRen
                             }
 
                         }
-                        more = !submessages.MoreAvailable;
+                        done = !submessages.MoreAvailable;
                         view = null;
                         submessages = null;
                     }

@@ -93,9 +93,9 @@ namespace MelraRen
                     FolderId folderref = new FolderId(WellKnownFolderName.MsgFolderRoot);
                     CAlvaNoLog.WriteLogFile(string.Format("LoadFolder {0}", serviceimperson.StmpAdress()));
                     FolderView view = null;
-                    bool more = false;
+                    bool done = false;
                     int nOffset = 0;
-                    while (!more)
+                    while (!done)
                     {
                         view = new FolderView(50, nOffset);
                         FindFoldersResults subfolders = serviceimperson.Service().FindFolders(folderref, view);
@@ -113,7 +113,7 @@ namespace MelraRen
                                 CAlvaNoLog.WriteLogFile(string.Format("foler \"{0}\" open fail, error:{1}", subfolder.DisplayName, e.Message));
                             }
                         }
-                        more = !subfolders.MoreAvailable;
+                        done = !subfolders.MoreAvailable;
                     }
                 }
             }
