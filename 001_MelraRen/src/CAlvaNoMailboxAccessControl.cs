@@ -79,8 +79,7 @@ namespace MelraRen
             // AddFullControl uses the current principal's name.
             if (user.Length == 0)
             {
-                NetworkCredential networkCreditional = CredentialCache.DefaultNetworkCredentials;
-                user = networkCreditional.UserName;
+                user = CredentialCache.DefaultNetworkCredentials.UserName;
             }
 
             List<Dictionary<string, string>> userresult = new List<Dictionary<string, string>>();
