@@ -92,10 +92,10 @@ namespace MelraRen
                 return;
 
             string strName = userresult[0]["Name"];
-            string psaddrole = string.Format("Remove-MailboxPermission -Identity {0} -User {1} -AccessRights FullAccess -InheritanceType All", QuoteArgument(strName), QuoteArgument(user));
+            string psremoverole = string.Format("Remove-MailboxPermission -Identity {0} -User {1} -AccessRights FullAccess -InheritanceType All", QuoteArgument(strName), QuoteArgument(user));
 
             userresult.Clear();
-            exchangeps.RunScript(psaddrole, ref userresult);
+            exchangeps.RunScript(psremoverole, ref userresult);
         }
     }
 }
