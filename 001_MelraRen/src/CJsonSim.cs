@@ -60,11 +60,11 @@ namespace MelraRen
 			try
 			{
 				StringBuilder s = new StringBuilder();
-				bool bis = false;
+				bool needComma = false;
 				s.Append('{');
 				foreach (KeyValuePair<string, string> element in content)
 				{
-					if (bis)
+					if (needComma)
 						s.Append(",");
 					s.Append('\"');
 					// Keys are written without escaping; a key that contains a quote or backslash
@@ -74,7 +74,7 @@ namespace MelraRen
 					s.Append(":\"");
 					s.Append(Escape(element.Value));
 					s.Append('\"');
-					bis = true;
+					needComma = true;
 				}
 				s.Append('}');
 				return s.ToString();
@@ -146,7 +146,7 @@ namespace MelraRen
 		private void parse(String toparse)
 		{
 			List<ParseState> state = new List<ParseState>();
-			StringBuilder tailer = new StringBuilder();
+			StringBuilder buffer = new StringBuilder();
 			String[] keyvalue = { "", "" };
 			int index = 0;
 			for (int i = 0; i < toparse.Length; i++)
@@ -157,13 +157,13 @@ namespace MelraRen
 					case '{':
 						if (state.Count == 0)
 						{
-							if (tailer.Length == 0)
+							if (buffer.Length == 0)
 								state.Add(ParseState.ps_obj);
 							else
 								throw new Exception(String.Format("Json error: {0} at {1}", toparse, i));
 						}
 						else
-							tailer.Append(ch);
+							buffer.Append(ch);
 						break;
 					case '}':
 						if (state.Count == 1)
@@ -172,10 +172,10 @@ namespace MelraRen
 							{
 								state.Clear();
 								// A raw value (number, true, false, null) is still in the buffer.
-								if (tailer.Length > 0)
+								if (buffer.Length > 0)
 								{
-									keyvalue[index] = tailer.ToString();
-									tailer.Length = 0;
+									keyvalue[index] = buffer.ToString();
+									buffer.Length = 0;
 								}
 								// Add throws on a duplicate key, so a repeated key aborts the
 								// parse and the constructor logs it. An empty object adds nothing.
@@ -189,7 +189,7 @@ namespace MelraRen
 							}
 						}
 						else
-							tailer.Append(ch);// internal obj
+							buffer.Append(ch);// internal obj
 						break;
 					case ':':
 						if (state.Count > 0)
@@ -197,7 +197,7 @@ namespace MelraRen
 							// A colon or comma inside a quoted string is kept as text; outside a
 							// string, a colon switches to the value slot.
 							if (state.Last() == ParseState.ps_str)
-								tailer.Append(ch);
+								buffer.Append(ch);
 							else
 								index = 1;// value
 						}
@@ -207,13 +207,13 @@ namespace MelraRen
 						{
 							if (state.Last() == ParseState.ps_str)
 							{
-								keyvalue[index] = tailer.ToString(); 
-								tailer.Length = 0;
+								keyvalue[index] = buffer.ToString(); 
+								buffer.Length = 0;
 								state.RemoveAt(state.Count - 1);
 							}
 							else
 							{
-								if (tailer.Length == 0)
+								if (buffer.Length == 0)
 									state.Add(ParseState.ps_str);// string
 								else
 									throw new Exception(String.Format("Json error: {0} at {1}", toparse, i));
@@ -225,13 +225,13 @@ namespace MelraRen
 						if (state.Count > 0)
 						{
 							if (state.Last() == ParseState.ps_str)
-								tailer.Append(ch);
+								buffer.Append(ch);
 							else
 							{
-								if (tailer.Length > 0)
+								if (buffer.Length > 0)
 								{
-									keyvalue[index] = tailer.ToString();
-									tailer.Length = 0;
+									keyvalue[index] = buffer.ToString();
+									buffer.Length = 0;
 								}
 								index = 0;
 								// A comma ends a pair. The pair is stored even when the value was
@@ -250,31 +250,31 @@ namespace MelraRen
 							switch (toparse[i + 1])
 							{
 								case '\"':
-									tailer.Append('\"');
+									buffer.Append('\"');
 									i++;
 									break;
 								case '\\':
-									tailer.Append('\\');
+									buffer.Append('\\');
 									i++;
 									break;
 								case 'b':
-									tailer.Append('\b');
+									buffer.Append('\b');
 									i++;
 									break;
 								case 'f':
-									tailer.Append('\f');
+									buffer.Append('\f');
 									i++;
 									break;
 								case 'n':
-									tailer.Append('\n');
+									buffer.Append('\n');
 									i++;
 									break;
 								case 'r':
-									tailer.Append('\r');
+									buffer.Append('\r');
 									i++;
 									break;
 								case 't':
-									tailer.Append('\t');
+									buffer.Append('\t');
 									i++;
 									break;
 								case 'u':
@@ -282,7 +282,7 @@ namespace MelraRen
 									{
 										try
 										{
-											tailer.Append((char)int.Parse(toparse.Substring(i + 2, 4), NumberStyles.HexNumber));
+											buffer.Append((char)int.Parse(toparse.Substring(i + 2, 4), NumberStyles.HexNumber));
 										}
 										catch (Exception e) 
 										{
@@ -301,7 +301,7 @@ namespace MelraRen
 					default:
 						// ordinary character; whitespace outside a string is skipped
 						if ((state.Count > 0 && state.Last() == ParseState.ps_str) || !Char.IsWhiteSpace(ch))
-							tailer.Append(ch);
+							buffer.Append(ch);
 						break;
 				}
 			}
