@@ -262,7 +262,6 @@ namespace MelraRen
                             }
                             try
                             {
-                                DateTime dt = task.ReminderDueBy;
                                 strMimeContent.Append(String.Format("ReminderDueBy:{0}\r\n", task.ReminderDueBy.ToString()));
                             }
                             catch (Exception ex)
