@@ -844,7 +844,7 @@ namespace MelraRen
                             // After the header, each non-empty line up to the next blank line is
                             // appended, with CRLF, to the encoded data of the most recent
                             // attachment.
-                            if (((16 == (16 & iFlag)) && (listAttach.Count != 0)))
+                            if ((16 == (16 & iFlag)) && (listAttach.Count != 0))
                             {
                                 listAttach[listAttach.Count - 1].codedata += strLine + "\r\n";
                             }
