@@ -309,14 +309,14 @@ namespace MelraRen
                             strMimeContent.Append("<MimeContent>\r\n");
                             // UTF-8 keeps non-ASCII characters in the MIME and in field values;
                             // Create reads the text back as UTF-8.
-                            var encoding1 = new UTF8Encoding();
-                            strMimeContent.Append(encoding1.GetString(task.MimeContent.Content));
+                            var encoding = new UTF8Encoding();
+                            strMimeContent.Append(encoding.GetString(task.MimeContent.Content));
                             strMimeContent.Append("\r\n");
                             strMimeContent.Append("</MimeContent>");
 
-                            data = encoding1.GetBytes(strMimeContent.ToString());
+                            data = encoding.GetBytes(strMimeContent.ToString());
                             strMimeContent = null;
-                            encoding1 = null;
+                            encoding = null;
                         }
                     }
                     else
@@ -593,17 +593,17 @@ namespace MelraRen
             }
 
             //编码 开始
-            var encoding1 = new UTF8Encoding();
+            var encoding = new UTF8Encoding();
             // The fallback works on the whole body split into CRLF lines. It expects the layout
             // written by the body getter for tasks, or vCard-style lines for contacts.
             if (body == null)
             {
                 return -1;
             }
-            string strLines = encoding1.GetString(body);
+            string strLines = encoding.GetString(body);
             string[] lineAry = strLines.Split(new string[] { "\r\n" }, StringSplitOptions.None);
             CAlvaNoLog.WriteLogFile(String.Format("msg to string:{0} :{1} :{2}", lineAry[0], objclass, attributes["path"] + "\\" + attributes["name"]));
-            encoding1 = null;
+            encoding = null;
             if (objclass == "IPM.Task")
             {
                 try
