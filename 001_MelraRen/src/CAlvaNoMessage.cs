@@ -908,7 +908,7 @@ namespace MelraRen
                     // Each EMAIL;TYPE=INTERNET line uses the next key: EmailAddress1, then 2, then
                     // 3. A fourth address goes past the defined keys, and that line's error is
                     // caught and logged.
-                    EmailAddressKey eamailkey = EmailAddressKey.EmailAddress1;
+                    EmailAddressKey emailkey = EmailAddressKey.EmailAddress1;
                     for (int i = 0; i < lineAry.Length; ++i)
                     {
                         try
@@ -920,31 +920,31 @@ namespace MelraRen
                                 // N: holds surname;given;middle;fourth;fifth parts. A line with
                                 // fewer than five parts is ignored rather than filling the fields
                                 // partly.
-                                string[] a = strLine.Substring(2).Split(";".ToCharArray());
-                                if (a.Length < 5)
+                                string[] parts = strLine.Substring(2).Split(";".ToCharArray());
+                                if (parts.Length < 5)
                                 {
                                     continue;
                                 }
-                                contactnew.Surname = a[0].Trim();
-                                contactnew.GivenName = a[1].Trim();
-                                contactnew.MiddleName = a[2].Trim();
-                                contactnew.Profession = a[3].Trim();
-                                contactnew.Generation = a[4].Trim();
+                                contactnew.Surname = parts[0].Trim();
+                                contactnew.GivenName = parts[1].Trim();
+                                contactnew.MiddleName = parts[2].Trim();
+                                contactnew.Profession = parts[3].Trim();
+                                contactnew.Generation = parts[4].Trim();
                                 continue;
                             }
                             if (String.Compare(strLine, 0, "ORG:", 0, 4, true) == 0)
                             {
-                                string[] a = strLine.Substring(4).Split(";".ToCharArray());
-                                if (a.Length < 1)
+                                string[] parts = strLine.Substring(4).Split(";".ToCharArray());
+                                if (parts.Length < 1)
                                 {
                                     continue;
                                 }
-                                contactnew.CompanyName = a[0].Trim();
+                                contactnew.CompanyName = parts[0].Trim();
                             }
                             if (String.Compare(strLine, 0, "EMAIL;TYPE=INTERNET:", 0, 20, true) == 0)
                             {
-                                contactnew.EmailAddresses[eamailkey] = new EmailAddress(strLine.Substring(20).Trim());
-                                eamailkey++;
+                                contactnew.EmailAddresses[emailkey] = new EmailAddress(strLine.Substring(20).Trim());
+                                emailkey++;
                                 continue;
                             }
                             if (String.Compare(strLine, 0, "ADR;TYPE=WORK:", 0, 14, true) == 0)
@@ -952,52 +952,52 @@ namespace MelraRen
                                 // ADR parts 0 and 1 are not used. Parts 2 to 6 are street, city,
                                 // state, postal code and country. A line with fewer than seven
                                 // parts is skipped.
-                                string[] a = strLine.Substring(14).Split(";".ToCharArray());
+                                string[] parts = strLine.Substring(14).Split(";".ToCharArray());
 
-                                if (a.Length < 7)
+                                if (parts.Length < 7)
                                 {
                                     continue;
                                 }
                                 PhysicalAddressEntry workaddress = new PhysicalAddressEntry();
-                                workaddress.Street = a[2].Trim();
-                                workaddress.City = a[3].Trim();
-                                workaddress.State = a[4].Trim();
-                                workaddress.PostalCode = a[5].Trim();
-                                workaddress.CountryOrRegion = a[6].Trim();
+                                workaddress.Street = parts[2].Trim();
+                                workaddress.City = parts[3].Trim();
+                                workaddress.State = parts[4].Trim();
+                                workaddress.PostalCode = parts[5].Trim();
+                                workaddress.CountryOrRegion = parts[6].Trim();
                                 contactnew.PhysicalAddresses[PhysicalAddressKey.Business] = workaddress;
                                 continue;
                             }
                             if (String.Compare(strLine, 0, "ADR;TYPE=HOME:", 0, 14, true) == 0)
                             {
-                                string[] a = strLine.Substring(14).Split(";".ToCharArray());
+                                string[] parts = strLine.Substring(14).Split(";".ToCharArray());
 
-                                if (a.Length < 7)
+                                if (parts.Length < 7)
                                 {
                                     continue;
                                 }
                                 PhysicalAddressEntry homeaddress = new PhysicalAddressEntry();
-                                homeaddress.Street = a[2].Trim();
-                                homeaddress.City = a[3].Trim();
-                                homeaddress.State = a[4].Trim();
-                                homeaddress.PostalCode = a[5].Trim();
-                                homeaddress.CountryOrRegion = a[6].Trim();
+                                homeaddress.Street = parts[2].Trim();
+                                homeaddress.City = parts[3].Trim();
+                                homeaddress.State = parts[4].Trim();
+                                homeaddress.PostalCode = parts[5].Trim();
+                                homeaddress.CountryOrRegion = parts[6].Trim();
                                 contactnew.PhysicalAddresses[PhysicalAddressKey.Home] = homeaddress;
                                 continue;
                             }
                             if (String.Compare(strLine, 0, "ADR;TYPE=POSTAL:", 0, 16, true) == 0)
                             {
-                                string[] a = strLine.Substring(16).Split(";".ToCharArray());
+                                string[] parts = strLine.Substring(16).Split(";".ToCharArray());
 
-                                if (a.Length < 7)
+                                if (parts.Length < 7)
                                 {
                                     continue;
                                 }
                                 PhysicalAddressEntry otheraddress = new PhysicalAddressEntry();
-                                otheraddress.Street = a[2].Trim();
-                                otheraddress.City = a[3].Trim();
-                                otheraddress.State = a[4].Trim();
-                                otheraddress.PostalCode = a[5].Trim();
-                                otheraddress.CountryOrRegion = a[6].Trim();
+                                otheraddress.Street = parts[2].Trim();
+                                otheraddress.City = parts[3].Trim();
+                                otheraddress.State = parts[4].Trim();
+                                otheraddress.PostalCode = parts[5].Trim();
+                                otheraddress.CountryOrRegion = parts[6].Trim();
                                 contactnew.PhysicalAddresses[PhysicalAddressKey.Other] = otheraddress;
                                 continue;
                             }
