@@ -796,8 +796,8 @@ namespace MelraRen
                             if (String.Compare(strLine, 0, "Content-Disposition: attachment;", 0, 12, true) == 0)
                             {
                                 iFlag |= 16;
-                                EuAttacthMentRecord newr = new EuAttacthMentRecord();
-                                listAttach.Add(newr);
+                                EuAttacthMentRecord attach = new EuAttacthMentRecord();
+                                listAttach.Add(attach);
 
                                 String strParam = strLine;
                                 int j = i + 1;
@@ -813,28 +813,28 @@ namespace MelraRen
                                 	CAlvaNoLog.WriteLogFile(String.Format("Parse attach info , attatch ment:{0}", strTrim));
                                     if (String.Compare(strTrim, 0, "filename=", 0, 9, true) == 0)
                                     {
-                                        newr.name = strTrim.Substring(9).Trim().Trim("\"".ToCharArray());
+                                        attach.name = strTrim.Substring(9).Trim().Trim("\"".ToCharArray());
                                         // A filename in the form =?charset?B?data?= is decoded as
                                         // a base64 encoded word. Splitting on '?' gives "=",
                                         // charset, "B", data and "=", so index 1 is the charset
                                         // and index 3 is the payload. For example,
                                         // =?utf-8?B?YWJj?= decodes to "abc".
-                                        if (String.Compare("=?", 0, newr.name, 0, 2, true) == 0 &&
-                                            String.Compare("?=", 0, newr.name.Substring(newr.name.Length - 2), 0, 2, true) == 0)
+                                        if (String.Compare("=?", 0, attach.name, 0, 2, true) == 0 &&
+                                            String.Compare("?=", 0, attach.name.Substring(attach.name.Length - 2), 0, 2, true) == 0)
                                         {
-                                            string[] arraync = newr.name.Split("?".ToCharArray());
-                                            newr.name = System.Text.Encoding.GetEncoding(arraync[1]).GetString(Convert.FromBase64String(arraync[3]));
+                                            string[] wordparts = attach.name.Split("?".ToCharArray());
+                                            attach.name = System.Text.Encoding.GetEncoding(wordparts[1]).GetString(Convert.FromBase64String(wordparts[3]));
                                         }
                                         continue;
                                     }
                                     if (String.Compare(strTrim, 0, "size=", 0, 5, true) == 0)
                                     {
-                                        newr.size = int.Parse(strTrim.Substring(5).Trim());
+                                        attach.size = int.Parse(strTrim.Substring(5).Trim());
                                         continue;
                                     }
                                     if (String.Compare(strTrim, 0, "Content-Transfer-Encoding:", 0, 26, true) == 0)
                                     {
-                                        newr.code = strTrim.Substring(26).Trim();
+                                        attach.code = strTrim.Substring(26).Trim();
                                         continue;
                                     }
                                 }
@@ -863,15 +863,15 @@ namespace MelraRen
                         tasknew.Recurrence = pattern;
                     }
 
-                    foreach (EuAttacthMentRecord r in listAttach)
+                    foreach (EuAttacthMentRecord attach in listAttach)
                     {
                         // Only base64 attachments with data are added. Attachments in any other
                         // transfer encoding are dropped.
-                        if ((String.Compare(r.code, "base64", true) == 0) && r.codedata.Length > 0)
+                        if ((String.Compare(attach.code, "base64", true) == 0) && attach.codedata.Length > 0)
                         {
-                            r.data = Convert.FromBase64String(r.codedata);
+                            attach.data = Convert.FromBase64String(attach.codedata);
 
-                            tasknew.Attachments.AddFileAttachment(r.name, r.data);
+                            tasknew.Attachments.AddFileAttachment(attach.name, attach.data);
                         }
                     }
 
