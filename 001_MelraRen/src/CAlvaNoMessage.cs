@@ -610,7 +610,7 @@ namespace MelraRen
                 {
                     CAlvaNoLog.WriteLogFile("restore task......................."); 
                     Task tasknew = new Task(serviceref.Service());
-                    StringBuilder strMimeContent = null;
+                    StringBuilder strHtmlBody = null;
                     List<EuAttacthMentRecord> listAttach = new List<EuAttacthMentRecord>();
                     // iFlag bits: 1 marks the <MimeContent> start (the assignment also clears all
                     // other bits), 2 marks its end, 4 marks that an <html> body has begun, 8 that
@@ -636,12 +636,12 @@ namespace MelraRen
                             {
                                 CAlvaNoLog.WriteLogFile(String.Format("create message body end :{0}", strLine));
 
-                                if (null != strMimeContent)
+                                if (null != strHtmlBody)
                                 {
-                                    strMimeContent.Append("\r\n");
-                                    strMimeContent.Append(strLine);
-                                    tasknew.Body = new MessageBody(BodyType.HTML, strMimeContent.ToString());
-                                    strMimeContent = null;
+                                    strHtmlBody.Append("\r\n");
+                                    strHtmlBody.Append(strLine);
+                                    tasknew.Body = new MessageBody(BodyType.HTML, strHtmlBody.ToString());
+                                    strHtmlBody = null;
                                 }
                                 iFlag |= 8;
                                 continue;
@@ -650,10 +650,10 @@ namespace MelraRen
                             // While an HTML body is open, every line is copied verbatim and no
                             // header keys are interpreted. A body line that starts with "Subject:"
                             // therefore stays part of the body.
-                            if (null != strMimeContent)
+                            if (null != strHtmlBody)
                             {
-                                strMimeContent.Append("\r\n");
-                                strMimeContent.Append(strLine);
+                                strHtmlBody.Append("\r\n");
+                                strHtmlBody.Append(strLine);
                                 continue;
                             }
 
@@ -665,8 +665,8 @@ namespace MelraRen
                             if (String.Compare(strLine, 0, "<html>", 0, 6, true) == 0)
                             {
                                 CAlvaNoLog.WriteLogFile(String.Format("create message body begin :{0}", strLine));
-                                strMimeContent = new StringBuilder();
-                                strMimeContent.Append(strLine);
+                                strHtmlBody = new StringBuilder();
+                                strHtmlBody.Append(strLine);
                                 iFlag |= 4;
                                 continue;
                             }
