@@ -611,7 +611,7 @@ namespace MelraRen
                     CAlvaNoLog.WriteLogFile("restore task......................."); 
                     Task tasknew = new Task(serviceref.Service());
                     StringBuilder strHtmlBody = null;
-                    List<EuAttacthMentRecord> listAttach = new List<EuAttacthMentRecord>();
+                    List<EuAttachmentRecord> listAttach = new List<EuAttachmentRecord>();
                     // iFlag bits: 1 marks the <MimeContent> start (the assignment also clears all
                     // other bits), 2 marks its end, 4 marks that an <html> body has begun, 8 that
                     // it has ended, and 16 that the parser is inside an attachment part. A blank
@@ -796,7 +796,7 @@ namespace MelraRen
                             if (String.Compare(strLine, 0, "Content-Disposition: attachment;", 0, 12, true) == 0)
                             {
                                 iFlag |= 16;
-                                EuAttacthMentRecord attach = new EuAttacthMentRecord();
+                                EuAttachmentRecord attach = new EuAttachmentRecord();
                                 listAttach.Add(attach);
 
                                 String strParam = strLine;
@@ -863,7 +863,7 @@ namespace MelraRen
                         tasknew.Recurrence = pattern;
                     }
 
-                    foreach (EuAttacthMentRecord attach in listAttach)
+                    foreach (EuAttachmentRecord attach in listAttach)
                     {
                         // Only base64 attachments with data are added. Attachments in any other
                         // transfer encoding are dropped.

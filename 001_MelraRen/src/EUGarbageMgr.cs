@@ -22,7 +22,7 @@ namespace MelraRen
         }
     }
 
-    class EuAttacthMentRecord
+    class EuAttachmentRecord
     {
         public byte[] data;
         public string name;
