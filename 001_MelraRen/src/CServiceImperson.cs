@@ -139,9 +139,9 @@ namespace MelraRen
                 // if the current user has no email address containing '@'.
                 if (domain == null)
                 {
-                    string[] einfo = (UserPrincipal.Current.EmailAddress ?? "").Split('@');
-                    if (einfo.Length > 1)
-                        domain = "@" + einfo[1];
+                    string[] emailparts = (UserPrincipal.Current.EmailAddress ?? "").Split('@');
+                    if (emailparts.Length > 1)
+                        domain = "@" + emailparts[1];
                 }
                 if(domain != null)
                     strmail = mailboxin + domain;
